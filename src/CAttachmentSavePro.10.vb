@@ -141,7 +141,7 @@ Partial Public Class CAttachmentSavePro
 
                 If theTypeName = ("MailItem") Then
 
-                    Dim fwdMsgMailItem = m_olMailItem1.Forward
+                    Dim fwdMsgMailItem = CObj(m_olMailItem1).Forward
 
                     Dim tempMail As Object = fwdMsgMailItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -166,7 +166,7 @@ Partial Public Class CAttachmentSavePro
 
                     ' The Forward result is converted to PostItem here, and the conversion is
                     ' checked at run time.
-                    Dim fwdMsgPostItem = CType(m_olPostItem1.Forward, PostItem)
+                    Dim fwdMsgPostItem = CType(CObj(m_olPostItem1).Forward, PostItem)
 
                     Dim tempMail As Object = fwdMsgPostItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -182,7 +182,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "MeetingItem" Then
 
-                    Dim fwdMsgMeetingItem = m_olMeetingItem1.Forward
+                    Dim fwdMsgMeetingItem = CObj(m_olMeetingItem1).Forward
 
                     Dim tempMail As Object = fwdMsgMeetingItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -221,7 +221,7 @@ Partial Public Class CAttachmentSavePro
 
                 If theTypeName = ("MailItem") Then
 
-                    Dim fwdMsgMailItem = m_olMailItem2.Forward
+                    Dim fwdMsgMailItem = CObj(m_olMailItem2).Forward
 
                     Dim tempMail As Object = fwdMsgMailItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -237,7 +237,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "PostItem" Then
 
-                    Dim fwdMsgPostItem = CType(m_olPostItem2.Forward, PostItem)
+                    Dim fwdMsgPostItem = CType(CObj(m_olPostItem2).Forward, PostItem)
 
                     Dim tempMail As Object = fwdMsgPostItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -253,7 +253,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "MeetingItem" Then
 
-                    Dim fwdMsgMeetingItem = m_olMeetingItem2.Forward
+                    Dim fwdMsgMeetingItem = CObj(m_olMeetingItem2).Forward
 
                     Dim tempMail As Object = fwdMsgMeetingItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -289,7 +289,7 @@ Partial Public Class CAttachmentSavePro
 
                 If theTypeName = ("MailItem") Then
 
-                    Dim fwdMsgMailItem = m_olMailItem3.Forward
+                    Dim fwdMsgMailItem = CObj(m_olMailItem3).Forward
 
                     Dim tempMail As Object = fwdMsgMailItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -305,7 +305,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "PostItem" Then
 
-                    Dim fwdMsgPostItem = CType(m_olPostItem3.Forward, PostItem)
+                    Dim fwdMsgPostItem = CType(CObj(m_olPostItem3).Forward, PostItem)
 
                     Dim tempMail As Object = fwdMsgPostItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -321,7 +321,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "MeetingItem" Then
 
-                    Dim fwdMsgMeetingItem = m_olMeetingItem3.Forward
+                    Dim fwdMsgMeetingItem = CObj(m_olMeetingItem3).Forward
 
                     Dim tempMail As Object = fwdMsgMeetingItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -357,7 +357,7 @@ Partial Public Class CAttachmentSavePro
 
                 If theTypeName = ("MailItem") Then
 
-                    Dim fwdMsgMailItem = m_olMailItem4.Forward
+                    Dim fwdMsgMailItem = CObj(m_olMailItem4).Forward
 
                     Dim tempMail As Object = fwdMsgMailItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -373,7 +373,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "PostItem" Then
 
-                    Dim fwdMsgPostItem = CType(m_olPostItem4.Forward, PostItem)
+                    Dim fwdMsgPostItem = CType(CObj(m_olPostItem4).Forward, PostItem)
 
                     Dim tempMail As Object = fwdMsgPostItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -389,7 +389,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "MeetingItem" Then
 
-                    Dim fwdMsgMeetingItem = m_olMeetingItem4.Forward
+                    Dim fwdMsgMeetingItem = CObj(m_olMeetingItem4).Forward
 
                     Dim tempMail As Object = fwdMsgMeetingItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -426,7 +426,7 @@ Partial Public Class CAttachmentSavePro
 
                 If theTypeName = ("MailItem") Then
 
-                    Dim fwdMsgMailItem = m_olMailItem5.Forward
+                    Dim fwdMsgMailItem = CObj(m_olMailItem5).Forward
 
                     Dim tempMail As Object = fwdMsgMailItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -442,7 +442,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "PostItem" Then
 
-                    Dim fwdMsgPostItem = CType(m_olPostItem5.Forward, PostItem)
+                    Dim fwdMsgPostItem = CType(CObj(m_olPostItem5).Forward, PostItem)
 
                     Dim tempMail As Object = fwdMsgPostItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -458,7 +458,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "MeetingItem" Then
 
-                    Dim fwdMsgMeetingItem = m_olMeetingItem5.Forward
+                    Dim fwdMsgMeetingItem = CObj(m_olMeetingItem5).Forward
 
                     Dim tempMail As Object = fwdMsgMeetingItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -494,7 +494,7 @@ Partial Public Class CAttachmentSavePro
 
                 If theTypeName = ("MailItem") Then
 
-                    Dim fwdMsgMailItem = m_olMailItem6.Forward
+                    Dim fwdMsgMailItem = CObj(m_olMailItem6).Forward
 
                     Dim tempMail As Object = fwdMsgMailItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -510,7 +510,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "PostItem" Then
 
-                    Dim fwdMsgPostItem = CType(m_olPostItem6.Forward, PostItem)
+                    Dim fwdMsgPostItem = CType(CObj(m_olPostItem6).Forward, PostItem)
 
                     Dim tempMail As Object = fwdMsgPostItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -526,7 +526,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "MeetingItem" Then
 
-                    Dim fwdMsgMeetingItem = m_olMeetingItem6.Forward
+                    Dim fwdMsgMeetingItem = CObj(m_olMeetingItem6).Forward
 
                     Dim tempMail As Object = fwdMsgMeetingItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -562,7 +562,7 @@ Partial Public Class CAttachmentSavePro
 
                 If theTypeName = ("MailItem") Then
 
-                    Dim fwdMsgMailItem = m_olMailItem7.Forward
+                    Dim fwdMsgMailItem = CObj(m_olMailItem7).Forward
 
                     Dim tempMail As Object = fwdMsgMailItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -578,7 +578,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "PostItem" Then
 
-                    Dim fwdMsgPostItem = CType(m_olPostItem7.Forward, PostItem)
+                    Dim fwdMsgPostItem = CType(CObj(m_olPostItem7).Forward, PostItem)
 
                     Dim tempMail As Object = fwdMsgPostItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -594,7 +594,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "MeetingItem" Then
 
-                    Dim fwdMsgMeetingItem = m_olMeetingItem7.Forward
+                    Dim fwdMsgMeetingItem = CObj(m_olMeetingItem7).Forward
 
                     Dim tempMail As Object = fwdMsgMeetingItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -630,7 +630,7 @@ Partial Public Class CAttachmentSavePro
 
                 If theTypeName = ("MailItem") Then
 
-                    Dim fwdMsgMailItem = m_olMailItem8.Forward
+                    Dim fwdMsgMailItem = CObj(m_olMailItem8).Forward
 
                     Dim tempMail As Object = fwdMsgMailItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -646,7 +646,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "PostItem" Then
 
-                    Dim fwdMsgPostItem = CType(m_olPostItem8.Forward, PostItem)
+                    Dim fwdMsgPostItem = CType(CObj(m_olPostItem8).Forward, PostItem)
 
                     Dim tempMail As Object = fwdMsgPostItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -662,7 +662,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "MeetingItem" Then
 
-                    Dim fwdMsgMeetingItem = m_olMeetingItem8.Forward
+                    Dim fwdMsgMeetingItem = CObj(m_olMeetingItem8).Forward
 
                     Dim tempMail As Object = fwdMsgMeetingItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -697,7 +697,7 @@ Partial Public Class CAttachmentSavePro
 
                 If theTypeName = ("MailItem") Then
 
-                    Dim fwdMsgMailItem = m_olMailItem9.Forward
+                    Dim fwdMsgMailItem = CObj(m_olMailItem9).Forward
 
                     Dim tempMail As Object = fwdMsgMailItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -713,7 +713,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "PostItem" Then
 
-                    Dim fwdMsgPostItem = CType(m_olPostItem9.Forward, PostItem)
+                    Dim fwdMsgPostItem = CType(CObj(m_olPostItem9).Forward, PostItem)
 
                     Dim tempMail As Object = fwdMsgPostItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -729,7 +729,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "MeetingItem" Then
 
-                    Dim fwdMsgMeetingItem = m_olMeetingItem9.Forward
+                    Dim fwdMsgMeetingItem = CObj(m_olMeetingItem9).Forward
 
                     Dim tempMail As Object = fwdMsgMeetingItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -768,7 +768,7 @@ Partial Public Class CAttachmentSavePro
                 ' m_demoLimit equals one of them, that earlier branch runs instead.
                 If theTypeName = ("MailItem") Then
 
-                    Dim fwdMsgMailItem = m_olMailItem10.Forward
+                    Dim fwdMsgMailItem = CObj(m_olMailItem10).Forward
 
                     Dim tempMail As Object = fwdMsgMailItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -784,7 +784,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "PostItem" Then
 
-                    Dim fwdMsgPostItem = CType(m_olPostItem10.Forward, PostItem)
+                    Dim fwdMsgPostItem = CType(CObj(m_olPostItem10).Forward, PostItem)
 
                     Dim tempMail As Object = fwdMsgPostItem
                     ReplaceLinksWithAttachments(tempMail)
@@ -800,7 +800,7 @@ Partial Public Class CAttachmentSavePro
 
                 ElseIf theTypeName = "MeetingItem" Then
 
-                    Dim fwdMsgMeetingItem = m_olMeetingItem10.Forward
+                    Dim fwdMsgMeetingItem = CObj(m_olMeetingItem10).Forward
 
                     Dim tempMail As Object = fwdMsgMeetingItem
                     ReplaceLinksWithAttachments(tempMail)

@@ -11,50 +11,6 @@ Partial Public Class CAttachmentSavePro
     Implements IModuleAPI
 
 
-    ''' <summary>
-    ''' Ten slots per item family, numbered 1 to 10 to match theIndex in ReplyItem. These properties
-    ''' have no setter here, so they keep whatever value they were given when the object was built.
-    ''' </summary>
-    Private ReadOnly Property m_olMailItem1 As MailItem
-    Private ReadOnly Property m_olMailItem2 As MailItem
-    Private ReadOnly Property m_olMailItem3 As MailItem
-    Private ReadOnly Property m_olMailItem4 As MailItem
-    Private ReadOnly Property m_olMailItem5 As MailItem
-    Private ReadOnly Property m_olMailItem6 As MailItem
-    Private ReadOnly Property m_olMailItem7 As MailItem
-    Private ReadOnly Property m_olMailItem8 As MailItem
-    Private ReadOnly Property m_olMailItem9 As MailItem
-    Private ReadOnly Property m_olMailItem10 As MailItem
-    Private ReadOnly Property m_olPostItem1 As PostItem
-    Private ReadOnly Property m_olPostItem2 As PostItem
-    Private ReadOnly Property m_olPostItem3 As PostItem
-    Private ReadOnly Property m_olPostItem4 As PostItem
-    Private ReadOnly Property m_olPostItem5 As PostItem
-    Private ReadOnly Property m_olPostItem6 As PostItem
-    Private ReadOnly Property m_olPostItem7 As PostItem
-    Private ReadOnly Property m_olPostItem8 As PostItem
-    Private ReadOnly Property m_olPostItem9 As PostItem
-    Private ReadOnly Property m_olPostItem10 As PostItem
-    Private ReadOnly Property m_olMeetingItem1 As MeetingItem
-    Private ReadOnly Property m_olMeetingItem2 As MeetingItem
-    Private ReadOnly Property m_olMeetingItem3 As MeetingItem
-    Private ReadOnly Property m_olMeetingItem4 As MeetingItem
-    Private ReadOnly Property m_olMeetingItem5 As MeetingItem
-    Private ReadOnly Property m_olMeetingItem6 As MeetingItem
-    Private ReadOnly Property m_olMeetingItem7 As MeetingItem
-    Private ReadOnly Property m_olMeetingItem8 As MeetingItem
-    Private ReadOnly Property m_olMeetingItem9 As MeetingItem
-    Private ReadOnly Property m_olMeetingItem10 As MeetingItem
-    Private ReadOnly Property m_olReportItem1 As ReportItem
-    Private ReadOnly Property m_olReportItem2 As ReportItem
-    Private ReadOnly Property m_olReportItem3 As ReportItem
-    Private ReadOnly Property m_olReportItem4 As ReportItem
-    Private ReadOnly Property m_olReportItem5 As ReportItem
-    Private ReadOnly Property m_olReportItem6 As ReportItem
-    Private ReadOnly Property m_olReportItem7 As ReportItem
-    Private ReadOnly Property m_olReportItem8 As ReportItem
-    Private ReadOnly Property m_olReportItem9 As ReportItem
-    Private ReadOnly Property m_olReportItem10 As ReportItem
 
 
     ''' <summary>
@@ -121,17 +77,17 @@ Partial Public Class CAttachmentSavePro
             ' another family, which may hold nothing, and the resulting error goes to
             ' EmergencyExit.
             If theTypeName = "MailItem" Then
-                Dim olMailItem As MailItem = m_olMailItem1.Reply
+                Dim olMailItem As MailItem = CObj(m_olMailItem1).Reply
                 JustEraseLinks(olMailItem)
                 olMailItem.Display()
                 olMailItem = Nothing
             ElseIf theTypeName = "PostItem" Then
-                Dim olPostItem As PostItem = m_olPostItem1.Reply
+                Dim olPostItem As PostItem = CObj(m_olPostItem1).Reply
                 JustEraseLinks(olPostItem)
                 olPostItem.Display()
                 olPostItem = Nothing
             ElseIf theTypeName = "MeetingItem" Then
-                Dim olMeetingItem As MeetingItem = m_olMeetingItem1.Reply
+                Dim olMeetingItem As MeetingItem = CObj(m_olMeetingItem1).Reply
                 JustEraseLinks(olMeetingItem)
                 olMeetingItem.Display()
                 olMeetingItem = Nothing
@@ -145,17 +101,17 @@ Partial Public Class CAttachmentSavePro
             End If
         ElseIf theIndex = 2 Then '----- Reply
             If theTypeName = "MailItem" Then
-                Dim olMailItem As MailItem = m_olMailItem2.Reply
+                Dim olMailItem As MailItem = CObj(m_olMailItem2).Reply
                 JustEraseLinks(olMailItem)
                 olMailItem.Display()
                 olMailItem = Nothing
             ElseIf theTypeName = "PostItem" Then
-                Dim olPostItem As PostItem = m_olPostItem2.Reply
+                Dim olPostItem As PostItem = CObj(m_olPostItem2).Reply
                 JustEraseLinks(olPostItem)
                 olPostItem.Display()
                 olPostItem = Nothing
             ElseIf theTypeName = "MeetingItem" Then
-                Dim olMeetingItem As MeetingItem = m_olMeetingItem2.Reply
+                Dim olMeetingItem As MeetingItem = CObj(m_olMeetingItem2).Reply
                 JustEraseLinks(olMeetingItem)
                 olMeetingItem.Display()
                 olMeetingItem = Nothing
@@ -167,17 +123,17 @@ Partial Public Class CAttachmentSavePro
             End If
         ElseIf theIndex = 3 Then
             If theTypeName = "MailItem" Then
-                Dim olMailItem As MailItem = m_olMailItem3.Reply
+                Dim olMailItem As MailItem = CObj(m_olMailItem3).Reply
                 JustEraseLinks(olMailItem)
                 olMailItem.Display()
                 olMailItem = Nothing
             ElseIf theTypeName = "PostItem" Then
-                Dim olPostItem As PostItem = m_olPostItem3.Reply
+                Dim olPostItem As PostItem = CObj(m_olPostItem3).Reply
                 JustEraseLinks(olPostItem)
                 olPostItem.Display()
                 olPostItem = Nothing
             ElseIf theTypeName = "MeetingItem" Then
-                Dim olMeetingItem As MeetingItem = m_olMeetingItem3.Reply
+                Dim olMeetingItem As MeetingItem = CObj(m_olMeetingItem3).Reply
                 JustEraseLinks(olMeetingItem)
                 olMeetingItem.Display()
                 olMeetingItem = Nothing
@@ -189,17 +145,17 @@ Partial Public Class CAttachmentSavePro
             End If
         ElseIf theIndex = 4 Then
             If theTypeName = "MailItem" Then
-                Dim olMailItem As MailItem = m_olMailItem4.Reply
+                Dim olMailItem As MailItem = CObj(m_olMailItem4).Reply
                 JustEraseLinks(olMailItem)
                 olMailItem.Display()
                 olMailItem = Nothing
             ElseIf theTypeName = "PostItem" Then
-                Dim olPostItem As PostItem = m_olPostItem4.Reply
+                Dim olPostItem As PostItem = CObj(m_olPostItem4).Reply
                 JustEraseLinks(olPostItem)
                 olPostItem.Display()
                 olPostItem = Nothing
             ElseIf theTypeName = "MeetingItem" Then
-                Dim olMeetingItem As MeetingItem = m_olMeetingItem4.Reply
+                Dim olMeetingItem As MeetingItem = CObj(m_olMeetingItem4).Reply
                 JustEraseLinks(olMeetingItem)
                 olMeetingItem.Display()
                 olMeetingItem = Nothing
@@ -211,17 +167,17 @@ Partial Public Class CAttachmentSavePro
             End If
         ElseIf theIndex = 5 Then
             If theTypeName = "MailItem" Then
-                Dim olMailItem As MailItem = m_olMailItem5.Reply
+                Dim olMailItem As MailItem = CObj(m_olMailItem5).Reply
                 JustEraseLinks(olMailItem)
                 olMailItem.Display()
                 olMailItem = Nothing
             ElseIf theTypeName = "PostItem" Then
-                Dim olPostItem As PostItem = m_olPostItem5.Reply
+                Dim olPostItem As PostItem = CObj(m_olPostItem5).Reply
                 JustEraseLinks(olPostItem)
                 olPostItem.Display()
                 olPostItem = Nothing
             ElseIf theTypeName = "MeetingItem" Then
-                Dim olMeetingItem As MeetingItem = m_olMeetingItem5.Reply
+                Dim olMeetingItem As MeetingItem = CObj(m_olMeetingItem5).Reply
                 JustEraseLinks(olMeetingItem)
                 olMeetingItem.Display()
                 olMeetingItem = Nothing
@@ -233,17 +189,17 @@ Partial Public Class CAttachmentSavePro
             End If
         ElseIf theIndex = 6 Then
             If theTypeName = "MailItem" Then
-                Dim olMailItem As MailItem = m_olMailItem6.Reply
+                Dim olMailItem As MailItem = CObj(m_olMailItem6).Reply
                 JustEraseLinks(olMailItem)
                 olMailItem.Display()
                 olMailItem = Nothing
             ElseIf theTypeName = "PostItem" Then
-                Dim olPostItem As PostItem = m_olPostItem6.Reply
+                Dim olPostItem As PostItem = CObj(m_olPostItem6).Reply
                 JustEraseLinks(olPostItem)
                 olPostItem.Display()
                 olPostItem = Nothing
             ElseIf theTypeName = "MeetingItem" Then
-                Dim olMeetingItem As MeetingItem = m_olMeetingItem6.Reply
+                Dim olMeetingItem As MeetingItem = CObj(m_olMeetingItem6).Reply
                 JustEraseLinks(olMeetingItem)
                 olMeetingItem.Display()
                 olMeetingItem = Nothing
@@ -255,17 +211,17 @@ Partial Public Class CAttachmentSavePro
             End If
         ElseIf theIndex = 7 Then
             If theTypeName = "MailItem" Then
-                Dim olMailItem As MailItem = m_olMailItem7.Reply
+                Dim olMailItem As MailItem = CObj(m_olMailItem7).Reply
                 JustEraseLinks(olMailItem)
                 olMailItem.Display()
                 olMailItem = Nothing
             ElseIf theTypeName = "PostItem" Then
-                Dim olPostItem As PostItem = m_olPostItem7.Reply
+                Dim olPostItem As PostItem = CObj(m_olPostItem7).Reply
                 JustEraseLinks(olPostItem)
                 olPostItem.Display()
                 olPostItem = Nothing
             ElseIf theTypeName = "MeetingItem" Then
-                Dim olMeetingItem As MeetingItem = m_olMeetingItem7.Reply
+                Dim olMeetingItem As MeetingItem = CObj(m_olMeetingItem7).Reply
                 JustEraseLinks(olMeetingItem)
                 olMeetingItem.Display()
                 olMeetingItem = Nothing
@@ -277,17 +233,17 @@ Partial Public Class CAttachmentSavePro
             End If
         ElseIf theIndex = 8 Then
             If theTypeName = "MailItem" Then
-                Dim olMailItem As MailItem = m_olMailItem8.Reply
+                Dim olMailItem As MailItem = CObj(m_olMailItem8).Reply
                 JustEraseLinks(olMailItem)
                 olMailItem.Display()
                 olMailItem = Nothing
             ElseIf theTypeName = "PostItem" Then
-                Dim olPostItem As PostItem = m_olPostItem8.Reply
+                Dim olPostItem As PostItem = CObj(m_olPostItem8).Reply
                 JustEraseLinks(olPostItem)
                 olPostItem.Display()
                 olPostItem = Nothing
             ElseIf theTypeName = "MeetingItem" Then
-                Dim olMeetingItem As MeetingItem = m_olMeetingItem8.Reply
+                Dim olMeetingItem As MeetingItem = CObj(m_olMeetingItem8).Reply
                 JustEraseLinks(olMeetingItem)
                 olMeetingItem.Display()
                 olMeetingItem = Nothing
@@ -299,17 +255,17 @@ Partial Public Class CAttachmentSavePro
             End If
         ElseIf theIndex = 9 Then
             If theTypeName = "MailItem" Then
-                Dim olMailItem As MailItem = m_olMailItem9.Reply
+                Dim olMailItem As MailItem = CObj(m_olMailItem9).Reply
                 JustEraseLinks(olMailItem)
                 olMailItem.Display()
                 olMailItem = Nothing
             ElseIf theTypeName = "PostItem" Then
-                Dim olPostItem As PostItem = m_olPostItem9.Reply
+                Dim olPostItem As PostItem = CObj(m_olPostItem9).Reply
                 JustEraseLinks(olPostItem)
                 olPostItem.Display()
                 olPostItem = Nothing
             ElseIf theTypeName = "MeetingItem" Then
-                Dim olMeetingItem As MeetingItem = m_olMeetingItem9.Reply
+                Dim olMeetingItem As MeetingItem = CObj(m_olMeetingItem9).Reply
                 JustEraseLinks(olMeetingItem)
                 olMeetingItem.Display()
                 olMeetingItem = Nothing
@@ -321,17 +277,17 @@ Partial Public Class CAttachmentSavePro
             End If
         ElseIf theIndex = 10 Then
             If theTypeName = "MailItem" Then
-                Dim olMailItem As MailItem = m_olMailItem10.Reply
+                Dim olMailItem As MailItem = CObj(m_olMailItem10).Reply
                 JustEraseLinks(olMailItem)
                 olMailItem.Display()
                 olMailItem = Nothing
             ElseIf theTypeName = "PostItem" Then
-                Dim olPostItem As PostItem = m_olPostItem10.Reply
+                Dim olPostItem As PostItem = CObj(m_olPostItem10).Reply
                 JustEraseLinks(olPostItem)
                 olPostItem.Display()
                 olPostItem = Nothing
             ElseIf theTypeName = "MeetingItem" Then
-                Dim olMeetingItem As MeetingItem = m_olMeetingItem10.Reply
+                Dim olMeetingItem As MeetingItem = CObj(m_olMeetingItem10).Reply
                 JustEraseLinks(olMeetingItem)
                 olMeetingItem.Display()
                 olMeetingItem = Nothing

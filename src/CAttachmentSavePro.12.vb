@@ -105,7 +105,7 @@ Partial Public Class CAttachmentSavePro
             ' instead of returning False.
             If theTypeName = "MailItem" Then
                 Dim theMail As Microsoft.Office.Interop.Outlook.MailItem
-                theMail = m_olMailItem1.ReplyAll
+                theMail = CObj(m_olMailItem1).ReplyAll
                 ' The links are erased from the new draft, not from the stored item, so the item
                 ' being replied to keeps its links.
                 JustEraseLinks(theMail)
@@ -124,7 +124,7 @@ Partial Public Class CAttachmentSavePro
                 thePost = Nothing
             ElseIf theTypeName = "MeetingItem" Then
                 Dim theMeeting As Microsoft.Office.Interop.Outlook.MeetingItem
-                theMeeting = m_olMeetingItem1.ReplyAll
+                theMeeting = CObj(m_olMeetingItem1).ReplyAll
                 JustEraseLinks(theMeeting)
                 theMeeting.Display()
                 theMeeting = Nothing
@@ -140,7 +140,7 @@ Partial Public Class CAttachmentSavePro
         ElseIf theIndex = 2 Then
             If theTypeName = "MailItem" Then
                 Dim theMail As Microsoft.Office.Interop.Outlook.MailItem
-                theMail = m_olMailItem2.ReplyAll
+                theMail = CObj(m_olMailItem2).ReplyAll
                 JustEraseLinks(theMail)
                 theMail.Display()
                 theMail = Nothing
@@ -152,7 +152,7 @@ Partial Public Class CAttachmentSavePro
                 thePost = Nothing
             ElseIf theTypeName = "MeetingItem" Then
                 Dim theMeeting As Microsoft.Office.Interop.Outlook.MeetingItem
-                theMeeting = m_olMeetingItem2.ReplyAll
+                theMeeting = CObj(m_olMeetingItem2).ReplyAll
                 JustEraseLinks(theMeeting)
                 theMeeting.Display()
                 theMeeting = Nothing
@@ -166,7 +166,7 @@ Partial Public Class CAttachmentSavePro
         ElseIf theIndex = 3 Then
             If theTypeName = "MailItem" Then
                 Dim theMail As Microsoft.Office.Interop.Outlook.MailItem
-                theMail = m_olMailItem3.ReplyAll
+                theMail = CObj(m_olMailItem3).ReplyAll
                 JustEraseLinks(theMail)
                 theMail.Display()
                 theMail = Nothing
@@ -178,7 +178,7 @@ Partial Public Class CAttachmentSavePro
                 thePost = Nothing
             ElseIf theTypeName = "MeetingItem" Then
                 Dim theMeeting As Microsoft.Office.Interop.Outlook.MeetingItem
-                theMeeting = m_olMeetingItem3.ReplyAll
+                theMeeting = CObj(m_olMeetingItem3).ReplyAll
                 JustEraseLinks(theMeeting)
                 theMeeting.Display()
                 theMeeting = Nothing
@@ -192,7 +192,7 @@ Partial Public Class CAttachmentSavePro
         ElseIf theIndex = 4 Then
             If theTypeName = "MailItem" Then
                 Dim theMail As Microsoft.Office.Interop.Outlook.MailItem
-                theMail = m_olMailItem4.ReplyAll
+                theMail = CObj(m_olMailItem4).ReplyAll
                 JustEraseLinks(theMail)
                 theMail.Display()
                 theMail = Nothing
@@ -204,7 +204,7 @@ Partial Public Class CAttachmentSavePro
                 thePost = Nothing
             ElseIf theTypeName = "MeetingItem" Then
                 Dim theMeeting As Microsoft.Office.Interop.Outlook.MeetingItem
-                theMeeting = m_olMeetingItem4.ReplyAll
+                theMeeting = CObj(m_olMeetingItem4).ReplyAll
                 JustEraseLinks(theMeeting)
                 theMeeting.Display()
                 theMeeting = Nothing
@@ -218,7 +218,7 @@ Partial Public Class CAttachmentSavePro
         ElseIf theIndex = 5 Then
             If theTypeName = "MailItem" Then
                 Dim theMail As Microsoft.Office.Interop.Outlook.MailItem
-                theMail = m_olMailItem5.ReplyAll
+                theMail = CObj(m_olMailItem5).ReplyAll
                 JustEraseLinks(theMail)
                 theMail.Display()
                 theMail = Nothing
@@ -230,7 +230,7 @@ Partial Public Class CAttachmentSavePro
                 thePost = Nothing
             ElseIf theTypeName = "MeetingItem" Then
                 Dim theMeeting As Microsoft.Office.Interop.Outlook.MeetingItem
-                theMeeting = m_olMeetingItem5.ReplyAll
+                theMeeting = CObj(m_olMeetingItem5).ReplyAll
                 JustEraseLinks(theMeeting)
                 theMeeting.Display()
                 theMeeting = Nothing
@@ -244,7 +244,7 @@ Partial Public Class CAttachmentSavePro
         ElseIf theIndex = 6 Then
             If theTypeName = "MailItem" Then
                 Dim theMail As Microsoft.Office.Interop.Outlook.MailItem
-                theMail = m_olMailItem6.ReplyAll
+                theMail = CObj(m_olMailItem6).ReplyAll
                 JustEraseLinks(theMail)
                 theMail.Display()
                 theMail = Nothing
@@ -256,7 +256,7 @@ Partial Public Class CAttachmentSavePro
                 thePost = Nothing
             ElseIf theTypeName = "MeetingItem" Then
                 Dim theMeeting As Microsoft.Office.Interop.Outlook.MeetingItem
-                theMeeting = m_olMeetingItem6.ReplyAll
+                theMeeting = CObj(m_olMeetingItem6).ReplyAll
                 JustEraseLinks(theMeeting)
                 theMeeting.Display()
                 theMeeting = Nothing
@@ -270,7 +270,7 @@ Partial Public Class CAttachmentSavePro
         ElseIf theIndex = 7 Then
             If theTypeName = "MailItem" Then
                 Dim theMail As Microsoft.Office.Interop.Outlook.MailItem
-                theMail = m_olMailItem7.ReplyAll
+                theMail = CObj(m_olMailItem7).ReplyAll
                 JustEraseLinks(theMail)
                 theMail.Display()
                 theMail = Nothing
@@ -282,7 +282,7 @@ Partial Public Class CAttachmentSavePro
                 thePost = Nothing
             ElseIf theTypeName = "MeetingItem" Then
                 Dim theMeeting As Microsoft.Office.Interop.Outlook.MeetingItem
-                theMeeting = m_olMeetingItem7.ReplyAll
+                theMeeting = CObj(m_olMeetingItem7).ReplyAll
                 JustEraseLinks(theMeeting)
                 theMeeting.Display()
                 theMeeting = Nothing
@@ -296,7 +296,7 @@ Partial Public Class CAttachmentSavePro
         ElseIf theIndex = 8 Then
             If theTypeName = "MailItem" Then
                 Dim theMail As Microsoft.Office.Interop.Outlook.MailItem
-                theMail = m_olMailItem8.ReplyAll
+                theMail = CObj(m_olMailItem8).ReplyAll
                 JustEraseLinks(theMail)
                 theMail.Display()
                 theMail = Nothing
@@ -308,7 +308,7 @@ Partial Public Class CAttachmentSavePro
                 thePost = Nothing
             ElseIf theTypeName = "MeetingItem" Then
                 Dim theMeeting As Microsoft.Office.Interop.Outlook.MeetingItem
-                theMeeting = m_olMeetingItem8.ReplyAll
+                theMeeting = CObj(m_olMeetingItem8).ReplyAll
                 JustEraseLinks(theMeeting)
                 theMeeting.Display()
                 theMeeting = Nothing
@@ -322,7 +322,7 @@ Partial Public Class CAttachmentSavePro
         ElseIf theIndex = 9 Then
             If theTypeName = "MailItem" Then
                 Dim theMail As Microsoft.Office.Interop.Outlook.MailItem
-                theMail = m_olMailItem9.ReplyAll
+                theMail = CObj(m_olMailItem9).ReplyAll
                 JustEraseLinks(theMail)
                 theMail.Display()
                 theMail = Nothing
@@ -334,7 +334,7 @@ Partial Public Class CAttachmentSavePro
                 thePost = Nothing
             ElseIf theTypeName = "MeetingItem" Then
                 Dim theMeeting As Microsoft.Office.Interop.Outlook.MeetingItem
-                theMeeting = m_olMeetingItem9.ReplyAll
+                theMeeting = CObj(m_olMeetingItem9).ReplyAll
                 JustEraseLinks(theMeeting)
                 theMeeting.Display()
                 theMeeting = Nothing
@@ -348,7 +348,7 @@ Partial Public Class CAttachmentSavePro
         ElseIf theIndex = m_demoLimit Then
             If theTypeName = "MailItem" Then
                 Dim theMail As Microsoft.Office.Interop.Outlook.MailItem
-                theMail = m_olMailItem10.ReplyAll
+                theMail = CObj(m_olMailItem10).ReplyAll
                 JustEraseLinks(theMail)
                 theMail.Display()
                 theMail = Nothing
@@ -360,7 +360,7 @@ Partial Public Class CAttachmentSavePro
                 thePost = Nothing
             ElseIf theTypeName = "MeetingItem" Then
                 Dim theMeeting As Microsoft.Office.Interop.Outlook.MeetingItem
-                theMeeting = m_olMeetingItem10.ReplyAll
+                theMeeting = CObj(m_olMeetingItem10).ReplyAll
                 JustEraseLinks(theMeeting)
                 theMeeting.Display()
                 theMeeting = Nothing

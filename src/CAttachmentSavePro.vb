@@ -138,7 +138,7 @@ Partial Public Class CAttachmentSavePro
     ''' </summary>
     Private Sub Class_Terminate_Renamed()
         GlobalShared.m_engine = Nothing
-        IModuleAPI_YSShutdown()
+        YSShutdown()
     End Sub
 
     Private ReadOnly Property IModuleAPI_Key() As String Implements IModuleAPI.Key

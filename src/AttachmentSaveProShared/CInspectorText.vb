@@ -27,6 +27,28 @@ PROC_ERR:
     End Function
 
     ''' <summary>
+    ''' Puts the text in place of the editor's current selection, which is the insertion point when
+    ''' nothing is selected.
+    ''' </summary>
+    Public Function InsertTextAtCurrentPosition(ByRef insp As Outlook.Inspector, ByVal textToInsert As String) As Boolean
+        On Error GoTo PROC_ERR
+
+        Dim wDoc As Word.Document
+        Dim lngLineNum As Long
+
+        lngLineNum = 2
+        wDoc = insp.WordEditor
+        lngLineNum = 4
+        wDoc.Application.Selection.Range.Text = textToInsert
+        InsertTextAtCurrentPosition = True
+
+        wDoc = Nothing
+        Exit Function
+PROC_ERR:
+        ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred at line " & lngLineNum & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "CInspectorText.InsertTextAtCurrentPosition(inspector)")
+    End Function
+
+    ''' <summary>
     ''' This overload only clears its locals and returns True, and the text is not used.
     ''' </summary>
     Public Function InsertTextAtStart(ByRef insp As Outlook.Inspector, ByVal textToInsert As String) As Boolean
