@@ -1065,7 +1065,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Friend Shared Function HtmlToText(ByVal html As String) As String
             Dim s As String = Regex.Replace(html, "\r?\n", "")
-            s = Regex.Replace(s, "<(br|/p|/div|/tr)\b[^>]*>", vbCrLf, RegexOptions.IgnoreCase)
+            s = Regex.Replace(s, "<(br|p|div|tr)\b[^>]*>", vbCrLf, RegexOptions.IgnoreCase)
             s = Regex.Replace(s, "<(head|style|script)\b.*?</\1>", "", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             s = Regex.Replace(s, "<[^>]*>", "")
             Return Net.WebUtility.HtmlDecode(s)
