@@ -297,6 +297,7 @@ Failed:
             m_frmProgress.ProgressBar1.Maximum = selection.Count
             m_frmProgress.ProgressBar1.Value = 0
             m_frmProgress.ProgressBar1.Visible = True
+            m_frmProgress.Show()
 
             Dim rules As New CRules
 
@@ -414,6 +415,7 @@ Failed:
             m_frmProgress.ProgressBar1.Maximum = selection.Count
             m_frmProgress.ProgressBar1.Value = 0
             m_frmProgress.ProgressBar1.Visible = True
+            m_frmProgress.Show()
 
             Dim rules As New CRules
 

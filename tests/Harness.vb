@@ -89,7 +89,8 @@ End Class
 ''' <summary>
 ''' Answers the module's modal dialogs, in order, from a timer on the test's thread: each answer is
 ''' the text of the button to press ("Yes", "OK", ...), "[x]" before it first ticks every check box.
-''' Every dialog seen is recorded as "caption: message"; one with no answer left is cancelled.
+''' Every dialog seen is recorded as "caption: message"; one with no answer left is cancelled. The
+''' other windows shown meanwhile are recorded by name, with the values of their progress bars.
 ''' </summary>
 Public Class Dialogs
     Implements IDisposable
@@ -97,6 +98,7 @@ Public Class Dialogs
     Private WithEvents m_timer As New Timer With {.Interval = 50}
     Private ReadOnly m_answers As Queue(Of String)
     Public ReadOnly Seen As New List(Of String)
+    Public ReadOnly Shown As New HashSet(Of String)
 
     Public Sub New(ParamArray answers As String())
         m_answers = New Queue(Of String)(answers)
@@ -105,6 +107,7 @@ Public Class Dialogs
 
     Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs) Handles m_timer.Tick
         For Each f In System.Windows.Forms.Application.OpenForms.Cast(Of Form).ToList()
+            If f.Visible AndAlso Not f.Modal Then Shown.Add(f.Name & String.Concat(Controls(f).OfType(Of ProgressBar).Select(Function(p) " " & p.Value & "/" & p.Maximum)))
             If Not (f.Modal AndAlso f.Visible) Then Continue For
             Seen.Add(f.Text & ": " & Message(f))
             Dim answer As String = If(m_answers.Count > 0, m_answers.Dequeue(), Nothing)

@@ -159,7 +159,7 @@ HandleError:
                     ' "\\Mailbox\Inbox\Reports". Searching from index 3 finds the separator after
                     ' the name, leaving "\Inbox\Reports".
                     If Not m_rule.SaveOptionsIncludeMailboxNameWanted AndAlso tempPostPathFixer.StartsWith("\\") Then
-                        Dim ix As Integer = tempPostPathFixer.IndexOf(Path.DirectorySeparatorChar, 3)
+                        Dim ix As Integer = tempPostPathFixer.IndexOf("\"c, 3)
                         If ix <> -1 Then
                             tempPostPathFixer = tempPostPathFixer.Substring(ix)
                         End If
@@ -429,7 +429,7 @@ HandleError:
                     baseWindowsFolder = olParent.FolderPath()
                     curLineNumber = 10
                     If Not m_rule.SaveOptionsIncludeMailboxNameWanted AndAlso baseWindowsFolder.StartsWith("\\") Then
-                        Dim ix As Integer = baseWindowsFolder.IndexOf(Path.DirectorySeparatorChar, 3)
+                        Dim ix As Integer = baseWindowsFolder.IndexOf("\"c, 3)
                         If ix <> -1 Then
                             baseWindowsFolder = baseWindowsFolder.Substring(ix)
                         End If
