@@ -49,7 +49,7 @@ PROC_ERR:
     End Function
 
     ''' <summary>
-    ''' This overload only clears its locals and returns True, and the text is not used.
+    ''' Puts the text ahead of everything else in the open inspector's body.
     ''' </summary>
     Public Function InsertTextAtStart(ByRef insp As Outlook.Inspector, ByVal textToInsert As String) As Boolean
         On Error GoTo PROC_ERR
@@ -59,6 +59,9 @@ PROC_ERR:
         Dim lngLineNum As Long
 
         lngLineNum = 2
+        wDoc = insp.WordEditor
+        textRange = wDoc.Range(0, 0)
+        textRange.Text = textToInsert
         lngLineNum = 9
         textRange = Nothing
         wDoc = Nothing
@@ -93,6 +96,7 @@ PROC_ERR:
         lngLineNum = 7
         textRange.Text = textToInsert
         olMailItem.Save()
+        InsertTextAtStart = True
 
         insp = Nothing
         Exit Function
@@ -156,6 +160,7 @@ PROC_ERR:
             lngLineNum = 8
             oNewRange.Select()
         End If
+        oNewRange.Text = textToInsert
         'Save the state of the clipboard
         lngLineNum = 10
         ' Formats are checked in order from HTML to OEM text, and only the first one present is
