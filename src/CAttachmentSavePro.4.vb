@@ -369,7 +369,7 @@ ErrHandler:
 
         'Do not execute this process while deletion is temporarily disabled
         If CBool(GetSetting(YSUtil_GetAppTitle(), YSUtil_GetAppTitle(), "YPTemporarilyDisabled", CStr(False))) Then
-            SaveSetting(YSUtil_GetAppTitle(), YSUtil_GetAppTitle(), "YPTemporarilyDisabled", CStr(True))
+            SaveSetting(YSUtil_GetAppTitle(), YSUtil_GetAppTitle(), "YPTemporarilyDisabled", CStr(False))
             WriteToLog("Connect.DeletedItems_ItemAdd", "Delete action is temporarily disabled")
             Exit Function
         End If
@@ -429,7 +429,6 @@ ErrHandler:
         Dim objExplorer As Outlook.Explorer = m_olApp.ActiveExplorer()
 
         If Not objExplorer Is Nothing Then
-            Dim deleteIsOK As Boolean = False
 
             Dim dontAsk As Boolean = False
             If m_resetNeeded Then
@@ -458,6 +457,7 @@ ErrHandler:
             lineNum = &HE
 
             While CheckForLink(body, depth, bodyFormat, fileName, itemOK)
+                Dim deleteIsOK As Boolean = False
                 lineNum = &H10
                 Dim fileFound As Boolean = My.Computer.FileSystem.FileExists(fileName)
                 lineNum = 18

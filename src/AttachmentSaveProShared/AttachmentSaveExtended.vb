@@ -86,7 +86,7 @@ ErrorHandler:
         found = True
         stage = 6
 
-        Dim Pattern As New Regex("file:///([^><]+?)(?=>|</)")
+        Dim Pattern As New Regex("file:///([^><""]+?)(?=>|</|"")")
         Dim result As Match
         result = Pattern.Match(body, pos)
         If result.Success Then
