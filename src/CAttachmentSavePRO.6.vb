@@ -104,43 +104,43 @@ ErrorHandler:
     ''' forward when Cancel comes back True, so the ProcessClick result decides whether it goes
     ''' ahead.
     ''' </summary>
-    Private Sub m_olMailItem1_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem1_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem1.Forward
 ' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 1, "Forward")
     End Sub
-    Private Sub m_olMailItem2_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem2_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem2.Forward
 ' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 2, "Forward")
     End Sub
-    Private Sub m_olMailItem3_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem3_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem3.Forward
 ' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 3, "Forward")
     End Sub
-    Private Sub m_olMailItem4_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem4_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem4.Forward
 ' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 4, "Forward")
     End Sub
-    Private Sub m_olMailItem5_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem5_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem5.Forward
 ' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 5, "Forward")
     End Sub
-    Private Sub m_olMailItem6_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem6_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem6.Forward
 ' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 6, "Forward")
     End Sub
-    Private Sub m_olMailItem7_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem7_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem7.Forward
 ' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 7, "Forward")
     End Sub
-    Private Sub m_olMailItem8_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem8_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem8.Forward
 ' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 8, "Forward")
     End Sub
-    Private Sub m_olMailItem9_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem9_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem9.Forward
 ' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 9, "Forward")
     End Sub
-    Private Sub m_olMailItem10_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem10_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem10.Forward
 ' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", m_demoLimit, "Forward")
     End Sub
@@ -151,43 +151,43 @@ ErrorHandler:
     ''' The reply handlers follow the same pattern as the forward ones, passing "Reply" so the
     ''' shared handler can tell the action apart. A True result cancels the reply.
     ''' </summary>
-    Private Sub m_olMailItem1_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem1_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem1.Reply
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 1, "Reply")
     End Sub
-    Private Sub m_olMailItem2_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem2_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem2.Reply
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 2, "Reply")
     End Sub
-    Private Sub m_olMailItem3_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem3_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem3.Reply
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 3, "Reply")
     End Sub
-    Private Sub m_olMailItem4_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem4_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem4.Reply
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 4, "Reply")
     End Sub
-    Private Sub m_olMailItem5_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem5_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem5.Reply
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 5, "Reply")
     End Sub
-    Private Sub m_olMailItem6_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem6_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem6.Reply
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 6, "Reply")
     End Sub
-    Private Sub m_olMailItem7_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem7_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem7.Reply
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 7, "Reply")
     End Sub
-    Private Sub m_olMailItem8_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem8_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem8.Reply
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 8, "Reply")
     End Sub
-    Private Sub m_olMailItem9_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem9_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem9.Reply
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 9, "Reply")
     End Sub
-    Private Sub m_olMailItem10_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem10_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem10.Reply
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", m_demoLimit, "Reply")
     End Sub
@@ -198,43 +198,43 @@ ErrorHandler:
     ''' The action name passed here is "ReplyToAll", not "ReplyAll", and it must match what
     ''' ProcessClick compares against.
     ''' </summary>
-    Private Sub m_olMailItem1_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem1_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem1.ReplyAll
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 1, "ReplyToAll")
     End Sub
-    Private Sub m_olMailItem2_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem2_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem2.ReplyAll
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 2, "ReplyToAll")
     End Sub
-    Private Sub m_olMailItem3_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem3_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem3.ReplyAll
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 3, "ReplyToAll")
     End Sub
-    Private Sub m_olMailItem4_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem4_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem4.ReplyAll
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 4, "ReplyToAll")
     End Sub
-    Private Sub m_olMailItem5_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem5_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem5.ReplyAll
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 5, "ReplyToAll")
     End Sub
-    Private Sub m_olMailItem6_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem6_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem6.ReplyAll
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 6, "ReplyToAll")
     End Sub
-    Private Sub m_olMailItem7_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem7_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem7.ReplyAll
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 7, "ReplyToAll")
     End Sub
-    Private Sub m_olMailItem8_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem8_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem8.ReplyAll
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 8, "ReplyToAll")
     End Sub
-    Private Sub m_olMailItem9_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem9_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem9.ReplyAll
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 9, "ReplyToAll")
     End Sub
-    Private Sub m_olMailItem10_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olMailItem10_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem10.ReplyAll
 ' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", m_demoLimit, "ReplyToAll")
     End Sub
@@ -245,43 +245,43 @@ ErrorHandler:
     ''' Once the item is sent, the slot is cleared so it no longer holds this item. Cancel is left
     ''' untouched, so the send always proceeds.
     ''' </summary>
-    Private Sub m_olMailItem1_Send(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem1_Send(ByRef Cancel As Boolean) Handles m_olMailItem1.Send
 ' parameters: Cancel
         m_olMailItem1 = Nothing
     End Sub
-    Private Sub m_olMailItem2_Send(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem2_Send(ByRef Cancel As Boolean) Handles m_olMailItem2.Send
 ' parameters: Cancel
         m_olMailItem2 = Nothing
     End Sub
-    Private Sub m_olMailItem3_Send(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem3_Send(ByRef Cancel As Boolean) Handles m_olMailItem3.Send
 ' parameters: Cancel
         m_olMailItem3 = Nothing
     End Sub
-    Private Sub m_olMailItem4_Send(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem4_Send(ByRef Cancel As Boolean) Handles m_olMailItem4.Send
 ' parameters: Cancel
         m_olMailItem4 = Nothing
     End Sub
-    Private Sub m_olMailItem5_Send(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem5_Send(ByRef Cancel As Boolean) Handles m_olMailItem5.Send
 ' parameters: Cancel
         m_olMailItem5 = Nothing
     End Sub
-    Private Sub m_olMailItem6_Send(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem6_Send(ByRef Cancel As Boolean) Handles m_olMailItem6.Send
 ' parameters: Cancel
         m_olMailItem6 = Nothing
     End Sub
-    Private Sub m_olMailItem7_Send(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem7_Send(ByRef Cancel As Boolean) Handles m_olMailItem7.Send
 ' parameters: Cancel
         m_olMailItem7 = Nothing
     End Sub
-    Private Sub m_olMailItem8_Send(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem8_Send(ByRef Cancel As Boolean) Handles m_olMailItem8.Send
 ' parameters: Cancel
         m_olMailItem8 = Nothing
     End Sub
-    Private Sub m_olMailItem9_Send(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem9_Send(ByRef Cancel As Boolean) Handles m_olMailItem9.Send
 ' parameters: Cancel
         m_olMailItem9 = Nothing
     End Sub
-    Private Sub m_olMailItem10_Send(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem10_Send(ByRef Cancel As Boolean) Handles m_olMailItem10.Send
 ' parameters: Cancel
         m_olMailItem10 = Nothing
     End Sub

@@ -153,6 +153,7 @@ Failed:
             m_deletedItemsFolderStoreId = .StoreID
             GlobalShared.m_engine.YSSubscribeToItemEvent(Me, EventSelectors.EventSelectorType.eTypeFolder, .EntryID, .StoreID)
         End With
+        m_outboxFolderEntryId = olNs.GetDefaultFolder(OlDefaultFolders.olFolderOutbox).EntryID
 
         ' Prompt state starts fresh for each explorer that opens.
         m_resetNeeded = True

@@ -163,7 +163,8 @@ Do_Error:
         CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "AttachmentSavePro.ProcessClick")
     End Function
 
-    Private Sub m_olExplorer_SelectionChange()
+    Private Sub m_olExplorer_SelectionChange() Handles m_olExplorer.SelectionChange
+        ExplorerMapUnderlyingItem(m_olExplorer.Selection)
     End Sub
     Public Function GetMachineName() As String
         On Error GoTo Do_Error
@@ -324,7 +325,7 @@ Do_Error:
     ''' Each handler only records the item type and action and starts the timer. Cancel = False lets
     ''' Outlook go ahead and create the response.
     ''' </summary>
-    Private Sub m_olExplorerMailItem_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerMailItem_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olExplorerMailItem.Forward
 
         m_ProcessClickType = "MailItem"
         m_ProcessClickAction = "Forward"
@@ -334,7 +335,7 @@ Do_Error:
         Exit Sub
     End Sub
 
-    Private Sub m_olExplorerMailItem_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerMailItem_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olExplorerMailItem.Reply
         m_ProcessClickType = "MailItem"
         m_ProcessClickAction = "Reply"
         StartTimer()
@@ -342,7 +343,7 @@ Do_Error:
         Exit Sub
     End Sub
 
-    Private Sub m_olExplorerMailItem_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerMailItem_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olExplorerMailItem.ReplyAll
 
         m_ProcessClickType = "MailItem"
         m_ProcessClickAction = "ReplyToAll"
@@ -353,7 +354,7 @@ Do_Error:
     End Sub
 
 
-    Private Sub m_olExplorerPostItem_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerPostItem_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olExplorerPostItem.Forward
 
         m_ProcessClickType = "PostItem"
         m_ProcessClickAction = "Forward"
@@ -363,7 +364,7 @@ Do_Error:
         Exit Sub
     End Sub
 
-    Private Sub m_olExplorerPostItem_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerPostItem_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olExplorerPostItem.Reply
         m_ProcessClickType = "PostItem"
         m_ProcessClickAction = "Reply"
         StartTimer()
@@ -371,7 +372,7 @@ Do_Error:
         Exit Sub
     End Sub
 
-    Private Sub m_olExplorerPostItem_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerPostItem_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olExplorerPostItem.ReplyAll
 
         m_ProcessClickType = "PostItem"
         m_ProcessClickAction = "ReplyToAll"
@@ -381,7 +382,7 @@ Do_Error:
         Exit Sub
     End Sub
 
-    Private Sub m_olExplorerMeetingItem_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerMeetingItem_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olExplorerMeetingItem.Forward
 
         m_ProcessClickType = "MeetingItem"
         m_ProcessClickAction = "Forward"
@@ -391,7 +392,7 @@ Do_Error:
         Exit Sub
     End Sub
 
-    Private Sub m_olExplorerMeetingItem_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerMeetingItem_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olExplorerMeetingItem.Reply
         m_ProcessClickType = "MeetingItem"
         m_ProcessClickAction = "Reply"
         StartTimer()
@@ -399,7 +400,7 @@ Do_Error:
         Exit Sub
     End Sub
 
-    Private Sub m_olExplorerMeetingItem_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerMeetingItem_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olExplorerMeetingItem.ReplyAll
 
         m_ProcessClickType = "MeetingItem"
         m_ProcessClickAction = "ReplyToAll"
@@ -409,7 +410,7 @@ Do_Error:
         Exit Sub
     End Sub
 
-    Private Sub m_olExplorerReportItem_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerReportItem_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olExplorerReportItem.Forward
 
         m_ProcessClickType = "ReportItem"
         m_ProcessClickAction = "Forward"
@@ -419,7 +420,7 @@ Do_Error:
         Exit Sub
     End Sub
 
-    Private Sub m_olExplorerReportItem_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerReportItem_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olExplorerReportItem.Reply
         m_ProcessClickType = "ReportItem"
         m_ProcessClickAction = "Reply"
         StartTimer()
@@ -427,7 +428,7 @@ Do_Error:
         Exit Sub
     End Sub
 
-    Private Sub m_olExplorerReportItem_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerReportItem_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olExplorerReportItem.ReplyAll
 
         m_ProcessClickType = "ReportItem"
         m_ProcessClickAction = "ReplyToAll"

@@ -130,7 +130,7 @@ Err1:
     ' ==========================
     ' If item was saved by user, EntryID will not be "" so add it to
     ' list of saved items.  Otherwise, add it to pending list.
-    Private Sub m_olMailItem1_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem1_Write(ByRef Cancel As Boolean) Handles m_olMailItem1.Write
         Dim itemName As String
 
         ' This handler never sets Cancel, so it never stops the save. Mail slots 2 to 10 repeat
@@ -145,7 +145,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olMailItem2_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem2_Write(ByRef Cancel As Boolean) Handles m_olMailItem2.Write
         Dim itemName As String
 
         If (m_olMailItem2.EntryID <> "") Then
@@ -156,7 +156,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olMailItem3_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem3_Write(ByRef Cancel As Boolean) Handles m_olMailItem3.Write
         Dim itemName As String
 
         If (m_olMailItem3.EntryID <> "") Then
@@ -167,7 +167,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olMailItem4_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem4_Write(ByRef Cancel As Boolean) Handles m_olMailItem4.Write
         Dim itemName As String
 
         If (m_olMailItem4.EntryID <> "") Then
@@ -178,7 +178,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olMailItem5_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem5_Write(ByRef Cancel As Boolean) Handles m_olMailItem5.Write
         Dim itemName As String
 
         If (m_olMailItem5.EntryID <> "") Then
@@ -189,7 +189,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olMailItem6_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem6_Write(ByRef Cancel As Boolean) Handles m_olMailItem6.Write
         Dim itemName As String
 
         If (m_olMailItem6.EntryID <> "") Then
@@ -200,7 +200,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olMailItem7_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem7_Write(ByRef Cancel As Boolean) Handles m_olMailItem7.Write
         Dim itemName As String
 
         If (m_olMailItem7.EntryID <> "") Then
@@ -211,7 +211,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olMailItem8_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem8_Write(ByRef Cancel As Boolean) Handles m_olMailItem8.Write
         Dim itemName As String
 
         If (m_olMailItem8.EntryID <> "") Then
@@ -222,7 +222,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olMailItem9_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem9_Write(ByRef Cancel As Boolean) Handles m_olMailItem9.Write
         Dim itemName As String
 
         If (m_olMailItem9.EntryID <> "") Then
@@ -233,7 +233,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olMailItem10_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem10_Write(ByRef Cancel As Boolean) Handles m_olMailItem10.Write
         Dim itemName As String
 
         If (m_olMailItem10.EntryID <> "") Then
@@ -249,7 +249,7 @@ Err1:
     ' DisplayEvent
     ' MailItem Close
     ' ==========================
-    Private Sub m_olMailItem1_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem1_Close(ByRef Cancel As Boolean) Handles m_olMailItem1.Close
 
         ' Mail slots 2 to 10 and post slots 1 to 8 repeat these steps for their own field.
         Dim result As Integer
@@ -274,10 +274,9 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        ' The timeout is in milliseconds, so the wait is capped at 150 ms. The call returns a
-        ' status rather than raising when the time runs out.
+        ' The finalizers of what was collected run before the close goes on.
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -289,7 +288,7 @@ Err1:
 
     End Sub
 
-    Private Sub m_olMailItem2_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem2_Close(ByRef Cancel As Boolean) Handles m_olMailItem2.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -309,7 +308,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -320,7 +319,7 @@ Err1:
 
     End Sub
 
-    Private Sub m_olMailItem3_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem3_Close(ByRef Cancel As Boolean) Handles m_olMailItem3.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -340,7 +339,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -351,7 +350,7 @@ Err1:
 
     End Sub
 
-    Private Sub m_olMailItem4_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem4_Close(ByRef Cancel As Boolean) Handles m_olMailItem4.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -371,7 +370,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -382,7 +381,7 @@ Err1:
 
     End Sub
 
-    Private Sub m_olMailItem5_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem5_Close(ByRef Cancel As Boolean) Handles m_olMailItem5.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -402,7 +401,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -413,7 +412,7 @@ Err1:
 
     End Sub
 
-    Private Sub m_olMailItem6_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem6_Close(ByRef Cancel As Boolean) Handles m_olMailItem6.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -433,7 +432,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -444,7 +443,7 @@ Err1:
 
     End Sub
 
-    Private Sub m_olMailItem7_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem7_Close(ByRef Cancel As Boolean) Handles m_olMailItem7.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -464,7 +463,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -475,7 +474,7 @@ Err1:
 
     End Sub
 
-    Private Sub m_olMailItem8_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem8_Close(ByRef Cancel As Boolean) Handles m_olMailItem8.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -495,7 +494,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -506,7 +505,7 @@ Err1:
 
     End Sub
 
-    Private Sub m_olMailItem9_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem9_Close(ByRef Cancel As Boolean) Handles m_olMailItem9.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -526,7 +525,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -537,7 +536,7 @@ Err1:
 
     End Sub
 
-    Private Sub m_olMailItem10_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem10_Close(ByRef Cancel As Boolean) Handles m_olMailItem10.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -557,7 +556,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -572,45 +571,45 @@ Err1:
     ' DisplayEvent
     ' PostItem Forward
     ' ==========================
-    Private Sub m_olPostItem1_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem1_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem1.Forward
         ' The Boolean from ProcessClick becomes Cancel, so True stops the forward. For slots 1 to
         ' 9 the second argument equals the slot number.
         Cancel = ProcessClick("PostItem", 1, "Forward")
     End Sub
 
-    Private Sub m_olPostItem2_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem2_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem2.Forward
         Cancel = ProcessClick("PostItem", 2, "Forward")
     End Sub
 
-    Private Sub m_olPostItem3_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem3_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem3.Forward
         Cancel = ProcessClick("PostItem", 3, "Forward")
     End Sub
 
-    Private Sub m_olPostItem4_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem4_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem4.Forward
         Cancel = ProcessClick("PostItem", 4, "Forward")
     End Sub
 
-    Private Sub m_olPostItem5_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem5_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem5.Forward
         Cancel = ProcessClick("PostItem", 5, "Forward")
     End Sub
 
-    Private Sub m_olPostItem6_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem6_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem6.Forward
         Cancel = ProcessClick("PostItem", 6, "Forward")
     End Sub
 
-    Private Sub m_olPostItem7_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem7_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem7.Forward
         Cancel = ProcessClick("PostItem", 7, "Forward")
     End Sub
 
-    Private Sub m_olPostItem8_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem8_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem8.Forward
         Cancel = ProcessClick("PostItem", 8, "Forward")
     End Sub
 
-    Private Sub m_olPostItem9_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem9_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem9.Forward
         Cancel = ProcessClick("PostItem", 9, "Forward")
     End Sub
 
-    Private Sub m_olPostItem10_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem10_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem10.Forward
         ' Slot 10 passes m_demoLimit here, where every other slot passes its own number.
         Cancel = ProcessClick("PostItem", m_demoLimit, "Forward")
     End Sub
@@ -619,44 +618,44 @@ Err1:
     ' DisplayEvent
     ' PostItem Reply
     ' ==========================
-    Private Sub m_olPostItem1_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem1_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem1.Reply
         ' Reply uses the same rule as Forward, with the action text "Reply".
         Cancel = ProcessClick("PostItem", 1, "Reply")
     End Sub
 
-    Private Sub m_olPostItem2_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem2_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem2.Reply
         Cancel = ProcessClick("PostItem", 2, "Reply")
     End Sub
 
-    Private Sub m_olPostItem3_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem3_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem3.Reply
         Cancel = ProcessClick("PostItem", 3, "Reply")
     End Sub
 
-    Private Sub m_olPostItem4_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem4_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem4.Reply
         Cancel = ProcessClick("PostItem", 4, "Reply")
     End Sub
 
-    Private Sub m_olPostItem5_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem5_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem5.Reply
         Cancel = ProcessClick("PostItem", 5, "Reply")
     End Sub
 
-    Private Sub m_olPostItem6_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem6_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem6.Reply
         Cancel = ProcessClick("PostItem", 6, "Reply")
     End Sub
 
-    Private Sub m_olPostItem7_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem7_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem7.Reply
         Cancel = ProcessClick("PostItem", 7, "Reply")
     End Sub
 
-    Private Sub m_olPostItem8_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem8_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem8.Reply
         Cancel = ProcessClick("PostItem", 8, "Reply")
     End Sub
 
-    Private Sub m_olPostItem9_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem9_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem9.Reply
         Cancel = ProcessClick("PostItem", 9, "Reply")
     End Sub
 
-    Private Sub m_olPostItem10_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem10_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem10.Reply
         ' As with Forward, slot 10 passes m_demoLimit instead of its number.
         Cancel = ProcessClick("PostItem", m_demoLimit, "Reply")
     End Sub
@@ -665,45 +664,45 @@ Err1:
     ' DisplayEvent
     ' PostItem ReplyToAll
     ' ==========================
-    Private Sub m_olPostItem1_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem1_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem1.ReplyAll
         ' The action text is "ReplyToAll", although the event is ReplyAll. ProcessClick receives
         ' the text, not the handler name.
         Cancel = ProcessClick("PostItem", 1, "ReplyToAll")
     End Sub
 
-    Private Sub m_olPostItem2_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem2_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem2.ReplyAll
         Cancel = ProcessClick("PostItem", 2, "ReplyToAll")
     End Sub
 
-    Private Sub m_olPostItem3_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem3_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem3.ReplyAll
         Cancel = ProcessClick("PostItem", 3, "ReplyToAll")
     End Sub
 
-    Private Sub m_olPostItem4_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem4_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem4.ReplyAll
         Cancel = ProcessClick("PostItem", 4, "ReplyToAll")
     End Sub
 
-    Private Sub m_olPostItem5_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem5_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem5.ReplyAll
         Cancel = ProcessClick("PostItem", 5, "ReplyToAll")
     End Sub
 
-    Private Sub m_olPostItem6_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem6_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem6.ReplyAll
         Cancel = ProcessClick("PostItem", 6, "ReplyToAll")
     End Sub
 
-    Private Sub m_olPostItem7_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem7_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem7.ReplyAll
         Cancel = ProcessClick("PostItem", 7, "ReplyToAll")
     End Sub
 
-    Private Sub m_olPostItem8_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem8_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem8.ReplyAll
         Cancel = ProcessClick("PostItem", 8, "ReplyToAll")
     End Sub
 
-    Private Sub m_olPostItem9_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem9_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem9.ReplyAll
         Cancel = ProcessClick("PostItem", 9, "ReplyToAll")
     End Sub
 
-    Private Sub m_olPostItem10_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem10_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem10.ReplyAll
         ' As with Forward and Reply, slot 10 passes m_demoLimit instead of its number.
         Cancel = ProcessClick("PostItem", m_demoLimit, "ReplyToAll")
     End Sub
@@ -712,45 +711,45 @@ Err1:
     ' DisplayEvent
     ' PostItem Send
     ' ==========================
-    Private Sub m_olPostItem1_Send(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem1_Send(ByRef Cancel As Boolean) Handles m_olPostItem1.Send
         ' Send only drops the reference. Cancel is not set and neither list is touched. Slots 2 to
         ' 10 do the same.
         m_olPostItem1 = Nothing
     End Sub
 
-    Private Sub m_olPostItem2_Send(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem2_Send(ByRef Cancel As Boolean) Handles m_olPostItem2.Send
         m_olPostItem2 = Nothing
     End Sub
 
-    Private Sub m_olPostItem3_Send(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem3_Send(ByRef Cancel As Boolean) Handles m_olPostItem3.Send
         m_olPostItem3 = Nothing
     End Sub
 
-    Private Sub m_olPostItem4_Send(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem4_Send(ByRef Cancel As Boolean) Handles m_olPostItem4.Send
         m_olPostItem4 = Nothing
     End Sub
 
-    Private Sub m_olPostItem5_Send(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem5_Send(ByRef Cancel As Boolean) Handles m_olPostItem5.Send
         m_olPostItem5 = Nothing
     End Sub
 
-    Private Sub m_olPostItem6_Send(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem6_Send(ByRef Cancel As Boolean) Handles m_olPostItem6.Send
         m_olPostItem6 = Nothing
     End Sub
 
-    Private Sub m_olPostItem7_Send(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem7_Send(ByRef Cancel As Boolean) Handles m_olPostItem7.Send
         m_olPostItem7 = Nothing
     End Sub
 
-    Private Sub m_olPostItem8_Send(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem8_Send(ByRef Cancel As Boolean) Handles m_olPostItem8.Send
         m_olPostItem8 = Nothing
     End Sub
 
-    Private Sub m_olPostItem9_Send(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem9_Send(ByRef Cancel As Boolean) Handles m_olPostItem9.Send
         m_olPostItem9 = Nothing
     End Sub
 
-    Private Sub m_olPostItem10_Send(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem10_Send(ByRef Cancel As Boolean) Handles m_olPostItem10.Send
         m_olPostItem10 = Nothing
     End Sub
 
@@ -760,7 +759,7 @@ Err1:
     ' ==========================
     ' If item was saved by user, EntryID will not be "" so add it to
     ' list of saved items.  Otherwise, add it to pending list.
-    Private Sub m_olPostItem1_Write(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem1_Write(ByRef Cancel As Boolean) Handles m_olPostItem1.Write
         Dim itemName As String
 
         ' This follows the mail Write handlers: a non-empty EntryID goes to the saved list,
@@ -775,7 +774,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olPostItem2_Write(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem2_Write(ByRef Cancel As Boolean) Handles m_olPostItem2.Write
         Dim itemName As String
 
         If (m_olPostItem2.EntryID <> "") Then
@@ -786,7 +785,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olPostItem3_Write(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem3_Write(ByRef Cancel As Boolean) Handles m_olPostItem3.Write
         Dim itemName As String
 
         If (m_olPostItem3.EntryID <> "") Then
@@ -797,7 +796,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olPostItem4_Write(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem4_Write(ByRef Cancel As Boolean) Handles m_olPostItem4.Write
         Dim itemName As String
 
         If (m_olPostItem4.EntryID <> "") Then
@@ -808,7 +807,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olPostItem5_Write(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem5_Write(ByRef Cancel As Boolean) Handles m_olPostItem5.Write
         Dim itemName As String
 
         If (m_olPostItem5.EntryID <> "") Then
@@ -819,7 +818,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olPostItem6_Write(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem6_Write(ByRef Cancel As Boolean) Handles m_olPostItem6.Write
         Dim itemName As String
 
         If (m_olPostItem6.EntryID <> "") Then
@@ -830,7 +829,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olPostItem7_Write(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem7_Write(ByRef Cancel As Boolean) Handles m_olPostItem7.Write
         Dim itemName As String
 
         If (m_olPostItem7.EntryID <> "") Then
@@ -841,7 +840,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olPostItem8_Write(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem8_Write(ByRef Cancel As Boolean) Handles m_olPostItem8.Write
         Dim itemName As String
 
         If (m_olPostItem8.EntryID <> "") Then
@@ -852,7 +851,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olPostItem9_Write(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem9_Write(ByRef Cancel As Boolean) Handles m_olPostItem9.Write
         Dim itemName As String
 
         If (m_olPostItem9.EntryID <> "") Then
@@ -863,7 +862,7 @@ Err1:
             AddToPendingList(itemName)
         End If
     End Sub
-    Private Sub m_olPostItem10_Write(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem10_Write(ByRef Cancel As Boolean) Handles m_olPostItem10.Write
         Dim itemName As String
 
         If (m_olPostItem10.EntryID <> "") Then
@@ -879,7 +878,7 @@ Err1:
     ' DisplayEvent
     ' PostItem Close
     ' ==========================
-    Private Sub m_olPostItem1_Close(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem1_Close(ByRef Cancel As Boolean) Handles m_olPostItem1.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -900,7 +899,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -911,7 +910,7 @@ Err1:
 
     End Sub
 
-    Private Sub m_olPostItem2_Close(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem2_Close(ByRef Cancel As Boolean) Handles m_olPostItem2.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -931,7 +930,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -942,7 +941,7 @@ Err1:
 
     End Sub
 
-    Private Sub m_olPostItem3_Close(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem3_Close(ByRef Cancel As Boolean) Handles m_olPostItem3.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -962,7 +961,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -973,7 +972,7 @@ Err1:
 
     End Sub
 
-    Private Sub m_olPostItem4_Close(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem4_Close(ByRef Cancel As Boolean) Handles m_olPostItem4.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -993,7 +992,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -1004,7 +1003,7 @@ Err1:
 
     End Sub
 
-    Private Sub m_olPostItem5_Close(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem5_Close(ByRef Cancel As Boolean) Handles m_olPostItem5.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -1024,7 +1023,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -1035,7 +1034,7 @@ Err1:
 
     End Sub
 
-    Private Sub m_olPostItem6_Close(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem6_Close(ByRef Cancel As Boolean) Handles m_olPostItem6.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -1055,7 +1054,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -1066,7 +1065,7 @@ Err1:
 
     End Sub
 
-    Private Sub m_olPostItem7_Close(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem7_Close(ByRef Cancel As Boolean) Handles m_olPostItem7.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -1086,7 +1085,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then
@@ -1097,7 +1096,7 @@ Err1:
 
     End Sub
 
-    Private Sub m_olPostItem8_Close(ByRef Cancel As Boolean)
+    Private Sub m_olPostItem8_Close(ByRef Cancel As Boolean) Handles m_olPostItem8.Close
 
         Dim result As Integer
         Dim wait As System.GCNotificationStatus
@@ -1117,7 +1116,7 @@ Err1:
         ' to complete
         GC.Collect()
         timeout = 150
-        wait = GC.WaitForFullGCComplete(timeout)
+        GC.WaitForPendingFinalizers()
 
         ' if we did notsave
         If result = 0 Then

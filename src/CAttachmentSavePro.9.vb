@@ -23,7 +23,7 @@ Partial Public Class CAttachmentSavePro
     ''' field's name. That string has to match the field name, so renaming a field means updating
     ''' its string. Cancel is never set here, so the save always goes ahead.
     ''' </summary>
-    Private Sub m_olReportItem5_Write(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem5_Write(ByRef Cancel As Boolean) Handles m_olReportItem5.Write
 
         If m_olReportItem5.EntryID <> "" Then
             AddToUserSavedList(m_olReportItem5.EntryID)
@@ -37,7 +37,7 @@ Partial Public Class CAttachmentSavePro
     ''' Same rule as item 5: a saved item is tracked by EntryID, a new one by the field name
     ''' "m_olReportItem6".
     ''' </summary>
-    Private Sub m_olReportItem6_Write(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem6_Write(ByRef Cancel As Boolean) Handles m_olReportItem6.Write
 
         If m_olReportItem6.EntryID <> "" Then
             AddToUserSavedList(m_olReportItem6.EntryID)
@@ -50,7 +50,7 @@ Partial Public Class CAttachmentSavePro
     ''' <summary>
     ''' Same rule as item 5, with the field name "m_olReportItem7".
     ''' </summary>
-    Private Sub m_olReportItem7_Write(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem7_Write(ByRef Cancel As Boolean) Handles m_olReportItem7.Write
 
         If m_olReportItem7.EntryID <> "" Then
             AddToUserSavedList(m_olReportItem7.EntryID)
@@ -63,7 +63,7 @@ Partial Public Class CAttachmentSavePro
     ''' <summary>
     ''' Same rule as item 5, with the field name "m_olReportItem8".
     ''' </summary>
-    Private Sub m_olReportItem8_Write(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem8_Write(ByRef Cancel As Boolean) Handles m_olReportItem8.Write
 
         If m_olReportItem8.EntryID <> "" Then
             AddToUserSavedList(m_olReportItem8.EntryID)
@@ -76,7 +76,7 @@ Partial Public Class CAttachmentSavePro
     ''' <summary>
     ''' Same rule as item 5, with the field name "m_olReportItem9".
     ''' </summary>
-    Private Sub m_olReportItem9_Write(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem9_Write(ByRef Cancel As Boolean) Handles m_olReportItem9.Write
 
         If m_olReportItem9.EntryID <> "" Then
             AddToUserSavedList(m_olReportItem9.EntryID)
@@ -89,7 +89,7 @@ Partial Public Class CAttachmentSavePro
     ''' <summary>
     ''' Same rule as item 5, with the field name "m_olReportItem10".
     ''' </summary>
-    Private Sub m_olReportItem10_Write(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem10_Write(ByRef Cancel As Boolean) Handles m_olReportItem10.Write
 
         If m_olReportItem10.EntryID <> "" Then
             AddToUserSavedList(m_olReportItem10.EntryID)
@@ -103,7 +103,7 @@ Partial Public Class CAttachmentSavePro
     ''' Cancel starts True, so only a return code of 0 from CloseItem lets the close go through. A
     ''' code of 1 (dialog up) or any other code leaves the close cancelled.
     ''' </summary>
-    Private Sub m_olReportItem1_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem1_Close(ByRef Cancel As Boolean) Handles m_olReportItem1.Close
 
         Cancel = True
 
@@ -118,11 +118,10 @@ Partial Public Class CAttachmentSavePro
         End If
 
         ' The collection runs after the field is cleared so the dropped item wrapper can be
-        ' reclaimed in this pass. The wait is capped at 150 ms so the close event is not held up
-        ' longer than that.
+        ' reclaimed in this pass, and its finalizer runs before the close goes on.
         GC.Collect()
         Dim iTimeOutMilliseconds As Integer = 150
-        Dim m_eGCStatus As GCNotificationStatus = GC.WaitForFullGCComplete(iTimeOutMilliseconds)
+        GC.WaitForPendingFinalizers()
 
         ' 0 allows the close; every other code, including 1 and error codes, keeps it cancelled.
         If iCloseItemReturnCode = 0 Then
@@ -136,7 +135,7 @@ Partial Public Class CAttachmentSavePro
     ''' <summary>
     ''' Same flow as item 1: Cancel stays True unless CloseItem returns 0.
     ''' </summary>
-    Private Sub m_olReportItem2_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem2_Close(ByRef Cancel As Boolean) Handles m_olReportItem2.Close
 
         Cancel = True
 
@@ -150,7 +149,7 @@ Partial Public Class CAttachmentSavePro
 
         GC.Collect()
         Dim iTimeOutMilliseconds As Integer = 150
-        Dim m_eGCStatus As GCNotificationStatus = GC.WaitForFullGCComplete(iTimeOutMilliseconds)
+        GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
             Cancel = False
@@ -163,7 +162,7 @@ Partial Public Class CAttachmentSavePro
     ''' <summary>
     ''' Same flow as item 1: Cancel stays True unless CloseItem returns 0.
     ''' </summary>
-    Private Sub m_olReportItem3_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem3_Close(ByRef Cancel As Boolean) Handles m_olReportItem3.Close
 
         Cancel = True
 
@@ -177,7 +176,7 @@ Partial Public Class CAttachmentSavePro
 
         GC.Collect()
         Dim iTimeOutMilliseconds As Integer = 150
-        Dim m_eGCStatus As GCNotificationStatus = GC.WaitForFullGCComplete(iTimeOutMilliseconds)
+        GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
             Cancel = False
@@ -190,7 +189,7 @@ Partial Public Class CAttachmentSavePro
     ''' <summary>
     ''' Same flow as item 1: Cancel stays True unless CloseItem returns 0.
     ''' </summary>
-    Private Sub m_olReportItem4_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem4_Close(ByRef Cancel As Boolean) Handles m_olReportItem4.Close
 
         Cancel = True
 
@@ -204,7 +203,7 @@ Partial Public Class CAttachmentSavePro
 
         GC.Collect()
         Dim iTimeOutMilliseconds As Integer = 150
-        Dim m_eGCStatus As GCNotificationStatus = GC.WaitForFullGCComplete(iTimeOutMilliseconds)
+        GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
             Cancel = False
@@ -217,7 +216,7 @@ Partial Public Class CAttachmentSavePro
     ''' <summary>
     ''' Same flow as item 1: Cancel stays True unless CloseItem returns 0.
     ''' </summary>
-    Private Sub m_olReportItem5_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem5_Close(ByRef Cancel As Boolean) Handles m_olReportItem5.Close
 
         Cancel = True
 
@@ -231,7 +230,7 @@ Partial Public Class CAttachmentSavePro
 
         GC.Collect()
         Dim iTimeOutMilliseconds As Integer = 150
-        Dim m_eGCStatus As GCNotificationStatus = GC.WaitForFullGCComplete(iTimeOutMilliseconds)
+        GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
             Cancel = False
@@ -244,7 +243,7 @@ Partial Public Class CAttachmentSavePro
     ''' <summary>
     ''' Same flow as item 1: Cancel stays True unless CloseItem returns 0.
     ''' </summary>
-    Private Sub m_olReportItem6_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem6_Close(ByRef Cancel As Boolean) Handles m_olReportItem6.Close
 
         Cancel = True
 
@@ -258,7 +257,7 @@ Partial Public Class CAttachmentSavePro
 
         GC.Collect()
         Dim iTimeOutMilliseconds As Integer = 150
-        Dim m_eGCStatus As GCNotificationStatus = GC.WaitForFullGCComplete(iTimeOutMilliseconds)
+        GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
             Cancel = False
@@ -271,7 +270,7 @@ Partial Public Class CAttachmentSavePro
     ''' <summary>
     ''' Same flow as item 1: Cancel stays True unless CloseItem returns 0.
     ''' </summary>
-    Private Sub m_olReportItem7_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem7_Close(ByRef Cancel As Boolean) Handles m_olReportItem7.Close
 
         Cancel = True
 
@@ -285,7 +284,7 @@ Partial Public Class CAttachmentSavePro
 
         GC.Collect()
         Dim iTimeOutMilliseconds As Integer = 150
-        Dim m_eGCStatus As GCNotificationStatus = GC.WaitForFullGCComplete(iTimeOutMilliseconds)
+        GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
             Cancel = False
@@ -298,7 +297,7 @@ Partial Public Class CAttachmentSavePro
     ''' <summary>
     ''' Same flow as item 1: Cancel stays True unless CloseItem returns 0.
     ''' </summary>
-    Private Sub m_olReportItem8_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem8_Close(ByRef Cancel As Boolean) Handles m_olReportItem8.Close
 
         Cancel = True
 
@@ -312,7 +311,7 @@ Partial Public Class CAttachmentSavePro
 
         GC.Collect()
         Dim iTimeOutMilliseconds As Integer = 150
-        Dim m_eGCStatus As GCNotificationStatus = GC.WaitForFullGCComplete(iTimeOutMilliseconds)
+        GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
             Cancel = False
@@ -325,7 +324,7 @@ Partial Public Class CAttachmentSavePro
     ''' <summary>
     ''' Same flow as item 1: Cancel stays True unless CloseItem returns 0.
     ''' </summary>
-    Private Sub m_olReportItem9_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem9_Close(ByRef Cancel As Boolean) Handles m_olReportItem9.Close
 
         Cancel = True
         Dim iCloseItemReturnCode As Integer = CloseItem(m_olReportItem9)
@@ -338,7 +337,7 @@ Partial Public Class CAttachmentSavePro
 
         GC.Collect()
         Dim iTimeOutMilliseconds As Integer = 150
-        Dim m_eGCStatus As GCNotificationStatus = GC.WaitForFullGCComplete(iTimeOutMilliseconds)
+        GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
             Cancel = False
@@ -351,7 +350,7 @@ Partial Public Class CAttachmentSavePro
     ''' <summary>
     ''' Same flow as item 1: Cancel stays True unless CloseItem returns 0.
     ''' </summary>
-    Private Sub m_olReportItem10_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem10_Close(ByRef Cancel As Boolean) Handles m_olReportItem10.Close
 
         Cancel = True
 
@@ -365,7 +364,7 @@ Partial Public Class CAttachmentSavePro
 
         GC.Collect()
         Dim iTimeOutMilliseconds As Integer = 150
-        Dim m_eGCStatus As GCNotificationStatus = GC.WaitForFullGCComplete(iTimeOutMilliseconds)
+        GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
             Cancel = False

@@ -977,8 +977,18 @@ Namespace Microsoft.Office.Interop.Outlook
             Dim r As OutlookItem = NewItem()
             r.Subject = prefix & " " & Subject
             r.m_format = m_format
-            Dim quote As String = vbCrLf & vbCrLf & "-----Original Message-----" & vbCrLf & Headers() & vbCrLf & Body
-            r.Body = quote
+            ' The original body is quoted in its own format, below the original's headers.
+            Dim header As String = vbCrLf & vbCrLf & "-----Original Message-----" & vbCrLf & Headers() & vbCrLf
+            Select Case m_format
+                Case OlBodyFormat.olFormatHTML
+                    Dim at As Integer = m_text.IndexOf("<body", StringComparison.OrdinalIgnoreCase)
+                    at = If(at < 0, 0, m_text.IndexOf(">", at) + 1)
+                    r.m_text = m_text.Insert(at, "<p>" & Net.WebUtility.HtmlEncode(header).Replace(vbCrLf, "<br>") & "</p>")
+                Case OlBodyFormat.olFormatRichText
+                    r.m_text = TextToRtf(header).TrimEnd("}"c) & m_text.Substring(m_text.IndexOf(" ") + 1)
+                Case Else
+                    r.m_text = header & m_text
+            End Select
             If prefix = "FW:" Then
                 r.m_attachments.CopyFrom(m_attachments)
             Else

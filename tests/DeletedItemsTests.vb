@@ -13,7 +13,7 @@ Public Class DeletedItemsTests
     End Function
 
     ''' <summary>A mail whose body links these files as the saves write it, in the given body format.</summary>
-    Private Shared Function LinkedMail(ByVal host As TestHost, ByVal format As String, ParamArray files As String()) As Outlook.MailItem
+    Friend Shared Function LinkedMail(ByVal host As TestHost, ByVal format As String, ParamArray files As String()) As Outlook.MailItem
         Dim mail = host.Deliver("Inbox", "Linked", "bob@example.com")
         Select Case format
             Case "HTML" : mail.HTMLBody = "<html><body>Hi" & String.Concat(files.Select(Function(f) "<p>Attachment saved to <a href=""file:///" & f & """>file:///" & f & "</a></p>")) & "</body></html>"
