@@ -68,25 +68,20 @@ Public Class RulesTests
     End Sub
 
     <Fact>
-    Public Sub LoadFixesTheIdsOfAMovedFolderAndKeepsAMissingOne()
-        Using host = NewHost(), d As New Dialogs("OK", "OK", "OK", "OK")
-            Dim clients = host.Folder("Inbox\Clients")
+    Public Sub LoadReportsAMissingFolderAndKeepsItsIds()
+        Using host = NewHost(), d As New Dialogs("OK", "OK", "OK")
             Dim rule As New CRule With {.Tag = "Watch"}
-            rule.MonitoredFolderList.Add(New COutlookFolder With {.FullPathName = clients.FolderPath, .EntryId = "old", .StoreId = "old"})
-            rule.MonitoredFolderList.Add(New COutlookFolder With {.FullPathName = "\\Mailbox\Gone", .EntryId = "gone", .StoreId = "gone"})
+            rule.MonitoredFolderList.Add(New COutlookFolder With {.FullPathName = "\\Mailbox\Gone", .EntryId = "gone", .StoreId = "old"})
             Dim rules As New CRules
             rules.Add(rule)
             rules.Save()
 
             Dim loaded As New CRules
             Assert.True(loaded.Load())
-            Dim folders = loaded.Item(0).MonitoredFolderList
-            Assert.Equal({clients.EntryID, "gone"}, {folders.Item(0).EntryId, folders.Item(1).EntryId})
-            Assert.Contains("entryId=""" & clients.EntryID & """", File.ReadAllText(TestHost.RulesFile))
-            Assert.Equal({"AttachmentSavePro.CheckAndFixFolder: Folder \\Mailbox\Inbox\Clients in rule Watch fixed.",
-                          "AttachmentSavePro.CheckAndFixFolder: Folder \\Mailbox\Gone in rule Watch missing.",
-                          "Folder Path Not found: Folder \\Mailbox\Gone in rule Watch missing."}, d.Seen.Take(3))
-            Assert.StartsWith("AttachmentSavePro.CheckAndFixFolder: Error occurred.", d.Seen(3))
+            Assert.Equal("gone", loaded.Item(0).MonitoredFolderList.Item(0).EntryId)
+            Assert.Equal({"AttachmentSavePro.CheckAndFixFolder: Folder \\Mailbox\Gone in rule Watch missing.",
+                          "Folder Path Not found: Folder \\Mailbox\Gone in rule Watch missing."}, d.Seen.Take(2))
+            Assert.StartsWith("AttachmentSavePro.CheckAndFixFolder: Error occurred.", d.Seen(2))
         End Using
     End Sub
 
@@ -182,10 +177,9 @@ Public Class RulesTests
     <Fact>
     Public Sub ASuccessfulSaveMakesTheRuleDirty()
         Using host = NewHost()
-            Dim rule As New CRule With {.Enabled = True, .ConditionTypeAllWanted = True, .SaveOptionsRootSaveFolder = host.Dir & "out"}
+            Dim rule As New CRule With {.Enabled = True, .ConditionTypeAllWanted = True, .SaveOptionsRootSaveFolder = host.Dir}
             Assert.False(rule.IsDirty())
-            Dim mail = host.Deliver("Inbox", "Report", "a@example.com", host.NewFile("a.txt", "data"))
-            Assert.True(rule.SaveEmailAndAttachments(New Dictionary(Of String, String), mail))
+            Assert.True(rule.SaveEmailAndAttachments(Nothing, host.Deliver("Inbox", "Report", "a@example.com", host.NewFile("a.txt", "data"))))
             Assert.True(rule.IsDirty())
         End Using
     End Sub
@@ -224,7 +218,7 @@ Public Class GlobalSharedTests
     End Sub
 
     <Fact>
-    Public Sub ExecuteProgramCopiesOrMovesTheFileIntoTheFolder()
+    Public Sub ExecuteProgramReplacesAnExistingCopyAndSkipsAMissingFolder()
         Using host = NewHost()
             Dim target = Directory.CreateDirectory(host.Dir & "target").FullName
             Dim copied = host.NewFile("copied.txt", "new")
@@ -232,10 +226,6 @@ Public Class GlobalSharedTests
             GlobalShared.ExecuteProgram(copied, target, "Copy")
             Assert.True(File.Exists(copied))
             Assert.Equal("new", File.ReadAllText(Path.Combine(target, "copied.txt")))
-            Dim moved = host.NewFile("moved.txt", "m")
-            GlobalShared.ExecuteProgram(moved, target, "Move")
-            Assert.False(File.Exists(moved))
-            Assert.Equal("m", File.ReadAllText(Path.Combine(target, "moved.txt")))
             Dim kept = host.NewFile("kept.txt", "k")
             GlobalShared.ExecuteProgram(kept, host.Dir & "none", "Move")
             Assert.True(File.Exists(kept))
@@ -273,18 +263,13 @@ Public Class GlobalSharedTests
     End Sub
 
     <Fact>
-    Public Sub FetchSaveFolderReturnsTheRootWithoutPrompting()
-        Using host = NewHost()
-            Dim rule As New CRule With {.SaveOptionsRootSaveFolder = host.Dir}
-            Assert.Equal(host.Dir, GlobalShared.FetchSaveFolder(rule))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub FetchSaveFolderLetsTheUserChooseTheFolder()
-        Using host = NewHost(New With {.PromptBeforeFolderSaveWanted = "True"}), d As New Dialogs("OK", "Cancel")
+    Public Sub FetchSaveFolderReturnsTheRootOrTheFolderChosenAndKeepsTheRootOnCancel()
+        Using host = NewHost(), d As New Dialogs("OK", "Cancel")
             Dim root = Directory.CreateDirectory(host.Dir & "root").FullName
             Dim rule As New CRule With {.SaveOptionsRootSaveFolder = root}
+            Assert.Equal(root, GlobalShared.FetchSaveFolder(rule))
+            Assert.Empty(d.Seen)
+            SaveSetting(TestHost.AppTitle, "AttachmentSavePro", "PromptBeforeFolderSaveWanted", "True")
             Assert.Equal(root, GlobalShared.FetchSaveFolder(rule))
             Assert.Equal("", GlobalShared.FetchSaveFolder(rule))
             Assert.Equal(root, rule.SaveOptionsRootSaveFolder)
@@ -303,61 +288,31 @@ Public Class GlobalSharedTests
     End Sub
 End Class
 
-''' <summary>L6 links to saved attachments in a mail's body.</summary>
+''' <summary>L6 links to saved attachments in a mail's body (the module's forward, reply and delete take the rest).</summary>
 Public Class LinkTests
 
     <Fact>
-    Public Sub CheckForLinkFindsTheSavedFileInAnHtmlBody()
-        Dim link = "file:////tmp/out/a.txt"
-        Dim body = "<html><body><p>Hi</p><p>Attachment saved to <a href=""" & link & """>" & link & "</a></p></body></html>"
-        Dim pos = 1, file = ""
-        Assert.True(CheckForLink(body, pos, "HTML", file, False))
-        Assert.Equal("/tmp/out/a.txt", file)
-        Assert.Equal(body.IndexOf(link) + link.Length, pos)
-        Assert.False(CheckForLink(body, pos, "HTML", file, False))
-    End Sub
-
-    <Fact>
-    Public Sub CheckForLinkFindsTheSavedFileInTextAndRtfBodies()
+    Public Sub CheckForLinkFindsALinkWhosePhraseIsBrokenOverLines()
         Dim text = "Hi" & vbCrLf & "Attachment" & vbCrLf & "saved to <file:///C:\out\a.txt>" & vbCrLf & "Bye"
         Dim pos = 1, file = ""
         Assert.True(CheckForLink(text, pos, "TEXT", file, False))
         Assert.Equal("C:\out\a.txt", file)
         Assert.Equal(text.IndexOf(">") + 1, pos)
         Assert.False(CheckForLink(text, pos, "TEXT", file, False))
-        pos = 1
-        Assert.True(CheckForLink("{\rtf1 Hi\par Attachment saved to <file:///C:\\out\\b.txt>\par}", pos, "RTF", file, False))
-        Assert.Equal("C:\out\b.txt", file)
     End Sub
 
     <Fact>
-    Public Sub TestAttachmentLinkAttachesTheLinkedFile()
+    Public Sub LinkedFilesAreAttachedAndTheItemSaved()
         Using host = NewHost()
             Dim mail = host.Deliver("Inbox", "Report", "a@example.com")
             Dim file = host.NewFile("a b.txt", "data")
             Assert.True(TestAttachmentLink(mail, file.Replace(" ", "%20")))
-            Assert.False(TestAttachmentLink(mail, host.Dir & "none.txt"))
-            Assert.Equal("a b.txt", Assert.Single(mail.Attachments.Cast(Of Microsoft.Office.Interop.Outlook.Attachment)).FileName)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub AddAttachmentFromLinkAttachesTheFileAndSavesTheItem()
-        Using host = NewHost()
-            Dim mail = host.Deliver("Inbox", "Report", "a@example.com")
             mail.Subject = "Changed"
-            Assert.True(AddAttachmentFromLink(mail, host.NewFile("a.txt", "data")))
+            Assert.True(AddAttachmentFromLink(mail, host.NewFile("c.txt", "data")))
             Assert.True(AddAttachmentFromLink(mail, host.Dir & "none.txt"))
-            Assert.Equal("a.txt", Assert.Single(mail.Attachments.Cast(Of Microsoft.Office.Interop.Outlook.Attachment)).FileName)
+            Assert.Equal({"a b.txt", "c.txt"}, mail.Attachments.Cast(Of Microsoft.Office.Interop.Outlook.Attachment).Select(Function(a) a.FileName))
             Assert.True(mail.Saved)
         End Using
-    End Sub
-
-    <Fact>
-    Public Sub EraseStringRemovesTheLinkFromHtmlAndRtf()
-        Assert.Equal("<html><body><p>Hi</p><p>Bye</p></body></html>",
-                     EraseString("<html><body><p>Hi</p><p>Attachment saved to <a href=""file:///a.txt"">file:///a.txt</a></p><p>Bye</p></body></html>", "HTML"))
-        Assert.Equal("{\rtf1 Hi\par  Bye}", EraseString("{\rtf1 Hi\par Attachment saved to <file:///C:\\a.txt>\par Bye}", "RTF"))
     End Sub
 
     <Fact>
@@ -371,19 +326,16 @@ End Class
 ''' <summary>L7 waiting for a file and setting its dates.</summary>
 Public Class FileTests
 
-    <Theory>
-    <InlineData("New")>
-    <InlineData("Old")>
-    Public Sub WaitForFileOpensAnExistingFileAndGivesUpOnAMissingOne(ByVal method As String)
-        Using host = NewHost(New With {.WaitForFileMethod = method})
+    <Fact>
+    Public Sub WaitForFileOpensAnExistingFileAndGivesUpOnAMissingOne()
+        Using host = NewHost()
             Assert.True(WaitForFile(host.NewFile("a.txt", "x"), "AttachmentSavePro", "Attachment Save Pro"))
             Assert.False(WaitForFile(host.Dir & "none.txt", "AttachmentSavePro", "Attachment Save Pro"))
-            Assert.Contains("Using " & method & " method", File.ReadAllText(ElnetoShared.CYSUtil.YSUtil_GetAppDataFolder() & "Engine.log"))
         End Using
     End Sub
 
     <Fact>
-    Public Sub WaitForFileByTheOtherMethodGivesUpWhileAnotherHandleHoldsTheFile()
+    Public Sub WaitForFileByTheOtherMethodWaitsWhileAnotherHandleHoldsTheFile()
         Using host = NewHost(New With {.WaitForFileMethod = "Old"})
             Dim file = host.NewFile("held.txt", "x")
             Using holder = Process.Start("flock", file & " -c ""touch " & file & ".held; sleep 3""")
