@@ -139,7 +139,7 @@ Module Program
     Private Sub Show(ByVal i As OutlookItem)
         Console.WriteLine("Subject: " & i.Subject)
         Console.WriteLine("From: " & i.SenderName & " <" & i.SenderEmailAddress & ">")
-        Console.WriteLine("Read: " & Not i.UnRead & "; Categories: " & i.Categories)
+        Console.WriteLine("Read: " & (Not i.UnRead) & "; Categories: " & i.Categories)
         For Each a As Attachment In i.Attachments
             Console.WriteLine("Attachment: " & a.FileName & " (" & a.Size & " bytes)")
         Next
