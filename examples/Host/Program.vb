@@ -13,6 +13,8 @@ Module Program
 
     <STAThread>
     Sub Main()
+        ' The programs the module starts by name (the cmd.exe stand-in) lie beside the host: on the path, as on Windows.
+        Environment.SetEnvironmentVariable("PATH", AppDomain.CurrentDomain.BaseDirectory & IO.Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
         ui = New Control
         ui.CreateControl()
         engine = New Engine(olApp)

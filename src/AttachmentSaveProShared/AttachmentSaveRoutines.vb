@@ -1681,7 +1681,7 @@ L0:
         extItem = email
 
         Dim modifiedAlreadySaved As Boolean = False
-        If extItem.Modified = False Then
+        If extItem.Saved = False Then
             'Modify it
             lastStatement = 3
             On Error Resume Next
