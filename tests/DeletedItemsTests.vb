@@ -7,9 +7,10 @@ Public Class DeletedItemsTests
 
     Private Shared ReadOnly Trash As String = Path.Combine(Environment.GetEnvironmentVariable("HOME"), ".local", "share", "Trash")
 
+    ''' <summary>The file was moved to the trash, with the .trashinfo that tells where it was.</summary>
     Private Shared Function Trashed(ByVal file As String) As Boolean
-        Return IO.File.Exists(Path.Combine(Trash, "files", Path.GetFileName(file))) AndAlso
-            IO.File.ReadAllText(Path.Combine(Trash, "info", Path.GetFileName(file) & ".trashinfo")).Contains("Path=" & file)
+        Return Directory.GetFiles(Path.Combine(Trash, "info")).Any(Function(info) IO.File.ReadAllText(info).Contains("Path=" & file & vbLf) AndAlso
+            IO.File.Exists(Path.Combine(Trash, "files", Path.GetFileNameWithoutExtension(info))))
     End Function
 
     ''' <summary>A mail whose body links these files as the saves write it, in the given body format.</summary>
