@@ -923,7 +923,7 @@ Namespace Microsoft.Office.Interop.Outlook
         Private Function Headers() As String
             Dim sb As New StringBuilder
             sb.Append("From:" & vbTab & SenderName & If(SenderEmailAddress = "", "", " <" & SenderEmailAddress & ">") & vbCrLf)
-            If SentOn.Year <> 4501 Then sb.Append("Sent:" & vbTab & SentOn.ToString("R") & vbCrLf)
+            If SentOn.Year <> 4501 Then sb.Append("Sent:" & vbTab & SentOn.ToUniversalTime().ToString("R") & vbCrLf)
             sb.Append("To:" & vbTab & [To] & vbCrLf)
             If CC <> "" Then sb.Append("Cc:" & vbTab & CC & vbCrLf)
             sb.Append("Subject:" & vbTab & Subject & vbCrLf)
@@ -953,7 +953,7 @@ Namespace Microsoft.Office.Interop.Outlook
             sb.Append("To: " & [To] & vbCrLf)
             If CC <> "" Then sb.Append("Cc: " & CC & vbCrLf)
             sb.Append("Subject: " & Subject & vbCrLf)
-            If SentOn.Year <> 4501 Then sb.Append("Date: " & SentOn.ToString("R") & vbCrLf)
+            If SentOn.Year <> 4501 Then sb.Append("Date: " & SentOn.ToUniversalTime().ToString("R") & vbCrLf)
             sb.Append("MIME-Version: 1.0" & vbCrLf)
             sb.Append("Content-Type: multipart/mixed; boundary=""" & boundary & """" & vbCrLf & vbCrLf)
             sb.Append("--" & boundary & vbCrLf)

@@ -39,7 +39,9 @@ Module Program
         Dim rest As String = String.Join(" ", args.Skip(1))
         Try
             Select Case args(0).ToLowerInvariant()
-                Case "folder" : Console.WriteLine("folder " & FindFolder(rest, True).FolderPath)
+                Case "folder"
+                    Dim f As MAPIFolder = FindFolder(rest, True)
+                    Console.WriteLine("folder " & f.FolderPath & " (entry id " & f.EntryID & ", store id " & f.StoreID & ")")
                 Case "mail" : Deliver(args)
                 Case "goto"
                     olApp.ActiveExplorer().CurrentFolder = FindFolder(rest, False)
