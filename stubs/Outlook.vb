@@ -42,7 +42,6 @@ Namespace Microsoft.Office.Interop.Outlook
     End Enum
 
     Public Enum OlBodyFormat
-        olFormatUnspecified = 0
         olFormatPlain = 1
         olFormatHTML = 2
         olFormatRichText = 3
@@ -61,7 +60,6 @@ Namespace Microsoft.Office.Interop.Outlook
     Public Enum OlInspectorClose
         olSave = 0
         olDiscard = 1
-        olPromptForSave = 2
     End Enum
 
     Public Enum OlMailRecipientType
@@ -244,13 +242,7 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public ReadOnly Property Parent As Object
-            Get
-                Return m_parent
-            End Get
-        End Property
-
-        Public ReadOnly Property Application As Application
+        Friend ReadOnly Property Application As Application
             Get
                 Return m_app
             End Get
@@ -608,12 +600,6 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public ReadOnly Property Index As Integer
-            Get
-                Return m_owner.IndexOf(Me)
-            End Get
-        End Property
-
         Public Sub SaveAsFile(ByVal Path As String)
             File.WriteAllBytes(Path, m_data)
         End Sub
@@ -664,15 +650,6 @@ Namespace Microsoft.Office.Interop.Outlook
             For Each a In other.m_list
                 m_list.Add(New Attachment(Me, a.FileName, a.DisplayName, a.m_data, a.Type))
             Next
-        End Sub
-
-        Friend Function IndexOf(ByVal a As Attachment) As Integer
-            Return m_list.IndexOf(a) + 1
-        End Function
-
-        Public Sub Remove(ByVal Index As Integer)
-            m_list.RemoveAt(Index - 1)
-            m_item.Saved = False
         End Sub
 
         Friend Sub Remove(ByVal a As Attachment)
