@@ -89,63 +89,24 @@ Public Class ToolbarTests
         File.WriteAllBytes(scan, New Byte(2047) {})
         mail.Attachments.Add(scan)
         mail.ReceivedTime = Now.AddDays(-3).AddHours(-1)
+        Dim d As New Dialogs()
 
-        Dim matches = Function(condition As Action(Of CRule)) As Boolean
-                          Dim rule As New CRule With {.Enabled = True}
-                          condition(rule)
-                          Return rule.IsAMatch(mail)
-                      End Function
-        Assert.True(matches(Sub(r) r.ConditionTypeAllWanted = True))
-        Assert.False(matches(Sub(r) r.Enabled = False))
-        For Each pair In {("invoice", True), ("receipt", False)}
-            Assert.Equal(pair.Item2, matches(Sub(r)
-                                                 r.ConditionTypeSubjectWanted = True
-                                                 r.ConditionSubjectValue = pair.Item1
-                                             End Sub))
+        ' Each case: the condition, its value, the size quantifier, and whether the mail matches.
+        For Each c In {("Subject", "invoice", "", True), ("Subject", "receipt", "", False), ("To", "me@mailbox", "", True), ("To", "someone", "", False),
+                       ("SenderName", "bob", "", True), ("SenderName", "ann", "", False), ("SenderAddress", "*@example.com", "", True),
+                       ("SenderAddress", "*@example.org", "", False), ("Filename", "*.pdf", "", True), ("Filename", "*.doc", "", False),
+                       ("AttachmentSize", "1", "Greater", True), ("AttachmentSize", "2", "Greater", False), ("AttachmentSize", "3", "Less", True),
+                       ("AttachmentSize", "2", "Less", False), ("EmailAgeOver", "2", "", True), ("EmailAgeOver", "3", "", False),
+                       ("EmailAgeUnder", "4", "", True), ("EmailAgeUnder", "3", "", False)}
+            Dim rule As New CRule With {.Enabled = True, .ConditionAttachmentSizeQuantifierValue = c.Item3}
+            CallByName(rule, "ConditionType" & c.Item1 & "Wanted", CallType.Let, True)
+            CallByName(rule, "Condition" & c.Item1 & "Value", CallType.Let, c.Item2)
+            Assert.True(c.Item4 = rule.IsAMatch(mail), c.Item1 & " " & c.Item2)
         Next
-        For Each pair In {("me@mailbox", True), ("someone", False)}
-            Assert.Equal(pair.Item2, matches(Sub(r)
-                                                 r.ConditionTypeToWanted = True
-                                                 r.ConditionToValue = pair.Item1
-                                             End Sub))
-        Next
-        For Each pair In {("bob", True), ("ann", False)}
-            Assert.Equal(pair.Item2, matches(Sub(r)
-                                                 r.ConditionTypeSenderNameWanted = True
-                                                 r.ConditionSenderNameValue = pair.Item1
-                                             End Sub))
-        Next
-        For Each pair In {("*@example.com", True), ("*@example.org", False)}
-            Assert.Equal(pair.Item2, matches(Sub(r)
-                                                 r.ConditionTypeSenderAddressWanted = True
-                                                 r.ConditionSenderAddressValue = pair.Item1
-                                             End Sub))
-        Next
-        For Each pair In {("*.pdf", True), ("*.doc", False)}
-            Assert.Equal(pair.Item2, matches(Sub(r)
-                                                 r.ConditionTypeFilenameWanted = True
-                                                 r.ConditionFilenameValue = pair.Item1
-                                             End Sub))
-        Next
-        For Each size In {("Greater", 1, True), ("Greater", 2, False), ("Less", 3, True), ("Less", 2, False)}
-            Assert.Equal(size.Item3, matches(Sub(r)
-                                                 r.ConditionTypeAttachmentSizeWanted = True
-                                                 r.ConditionAttachmentSizeQuantifierValue = size.Item1
-                                                 r.ConditionAttachmentSizeValue = size.Item2
-                                             End Sub))
-        Next
-        For Each age In {(2, True), (3, False)}
-            Assert.Equal(age.Item2, matches(Sub(r)
-                                                r.ConditionTypeEmailAgeOverWanted = True
-                                                r.ConditionEmailAgeOverValue = age.Item1
-                                            End Sub))
-        Next
-        For Each age In {(4, True), (3, False)}
-            Assert.Equal(age.Item2, matches(Sub(r)
-                                                r.ConditionTypeEmailAgeUnderWanted = True
-                                                r.ConditionEmailAgeUnderValue = age.Item1
-                                            End Sub))
-        Next
+        Assert.True(New CRule With {.Enabled = True, .ConditionTypeAllWanted = True}.IsAMatch(mail))
+        Assert.False(New CRule With {.Enabled = False, .ConditionTypeAllWanted = True}.IsAMatch(mail))
+        d.Dispose()
+        Assert.Empty(d.Seen)
     End Sub
 
     <Fact>
