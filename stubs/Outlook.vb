@@ -2,8 +2,9 @@
 ' One in-memory store "Mailbox" with its default folders; items keep their bodies, recipients,
 ' categories and attachments (with their bytes). Item events are raised only by the user actions
 ' (UserForward, UserReply, UserReplyAll, UserSave, UserSend, UserClose) that the host triggers,
-' never by the methods. The methods of the same names live on the run-time item classes, so the
-' module calls them late-bound. Enum values are those of the public documentation.
+' never by the methods. The methods Forward, Reply and ReplyAll, which share their names with
+' events, live on the run-time item classes, so the module calls them late-bound. Enum values are
+' those of the public documentation.
 Imports System.IO
 Imports System.Text
 Imports System.Text.RegularExpressions
@@ -664,7 +665,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
     ''' <summary>
     ''' What every item of the store holds. The item types below inherit it; the events are
-    ''' declared here, the methods Forward, Reply, ReplyAll, Send and Close on the run-time classes.
+    ''' declared here, the methods Forward, Reply and ReplyAll on the run-time classes.
     ''' </summary>
     Public MustInherit Class OutlookItem
         Private ReadOnly m_app As Application
@@ -980,7 +981,7 @@ Namespace Microsoft.Office.Interop.Outlook
         End Function
 
         ''' <summary>Sends the item: it goes to Sent Items and its window closes.</summary>
-        Protected Sub SendItem()
+        Private Sub SendItem()
             SentOn = Now
             Dim insp As Inspector = m_app.FindInspector(Me)
             If insp IsNot Nothing Then m_app.CloseInspector(insp)
@@ -988,7 +989,7 @@ Namespace Microsoft.Office.Interop.Outlook
             Move(Session.GetDefaultFolder(OlDefaultFolders.olFolderSentMail))
         End Sub
 
-        Protected Sub CloseItem(ByVal SaveMode As OlInspectorClose)
+        Private Sub CloseItem(ByVal SaveMode As OlInspectorClose)
             Dim insp As Inspector = m_app.FindInspector(Me)
             If insp IsNot Nothing Then insp.Close(SaveMode)
         End Sub
@@ -1162,7 +1163,7 @@ Namespace Microsoft.Office.Interop.Outlook
         End Function
     End Class
 
-    ' ---- Run-time item classes: the methods that share their names with the item events. ----
+    ' ---- Run-time item classes: the methods the module calls that share their names with the item events. ----
 
     Public NotInheritable Class MailItemObject
         Inherits MailItem
@@ -1178,12 +1179,6 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Shadows Function ReplyAll() As MailItem
             Return MakeResponse("RE:", True)
         End Function
-        Public Shadows Sub Send()
-            SendItem()
-        End Sub
-        Public Shadows Sub Close(ByVal SaveMode As OlInspectorClose)
-            CloseItem(SaveMode)
-        End Sub
     End Class
 
     Public NotInheritable Class PostItemObject
@@ -1200,9 +1195,6 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Shadows Function ReplyAll() As PostItem
             Return MakeResponse("RE:", True)
         End Function
-        Public Shadows Sub Close(ByVal SaveMode As OlInspectorClose)
-            CloseItem(SaveMode)
-        End Sub
     End Class
 
     Public NotInheritable Class MeetingItemObject
@@ -1219,12 +1211,6 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Shadows Function ReplyAll() As MeetingItem
             Return MakeResponse("RE:", True)
         End Function
-        Public Shadows Sub Send()
-            SendItem()
-        End Sub
-        Public Shadows Sub Close(ByVal SaveMode As OlInspectorClose)
-            CloseItem(SaveMode)
-        End Sub
     End Class
 
     Public NotInheritable Class ReportItemObject
@@ -1241,9 +1227,6 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Shadows Function ReplyAll() As ReportItem
             Return MakeResponse("RE:", True)
         End Function
-        Public Shadows Sub Close(ByVal SaveMode As OlInspectorClose)
-            CloseItem(SaveMode)
-        End Sub
     End Class
 
 End Namespace
