@@ -132,12 +132,10 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class [NameSpace]
-        Private ReadOnly m_app As Application
         Private ReadOnly m_root As Folder
         Private ReadOnly m_defaults As New Dictionary(Of OlDefaultFolders, Folder)
 
         Friend Sub New(ByVal app As Application)
-            m_app = app
             m_root = New Folder(app, Nothing, "Mailbox", NewId())
             For Each pair In {OlDefaultFolders.olFolderInbox, OlDefaultFolders.olFolderDrafts, OlDefaultFolders.olFolderOutbox,
                               OlDefaultFolders.olFolderSentMail, OlDefaultFolders.olFolderDeletedItems}
@@ -158,12 +156,6 @@ Namespace Microsoft.Office.Interop.Outlook
         Friend Shared Function NewId() As String
             Return "00000000" & Guid.NewGuid().ToString("N").ToUpperInvariant()
         End Function
-
-        Public ReadOnly Property Application As Application
-            Get
-                Return m_app
-            End Get
-        End Property
 
         ''' <summary>The MAPI session object that Redemption's RDOSession.MAPIOBJECT is given.</summary>
         Public ReadOnly Property MAPIOBJECT As Object
