@@ -52,15 +52,17 @@ Public Class InspectorTextTests
     ''' <summary>Paragraphs are written with "|" for a line break.</summary>
     <Theory>
     <InlineData("From: b|Hi", "Note||From: b|Hi")>
+    <InlineData("Thanks|From: b|Hi", "Note||Thanks|From: b|Hi")>
     <InlineData("Thanks|||From: b|Hi|-----Original Message", "Thanks|Note||From: b|Hi|-----Original Message")>
     <InlineData("Thanks|Sent: today", "Thanks|Sent: todayNote")>
     Public Sub InsertTextBeforeNextEmailHeaderPutsTheTextAboveTheFirstHeaderElseAtTheEnd(ByVal body As String, ByVal expected As String)
-        Using host As New TestHost(openExplorer:=False)
+        Using host As New TestHost(openExplorer:=False), d As New Dialogs()
             Dim mail = OpenMail(host, body.Replace("|", vbCrLf))
             Assert.True(New CInspectorText().InsertTextBeforeNextEmailHeader(mail, "Note"))
             Assert.Equal(expected, mail.Body.Replace(vbCrLf, "|"))
             Assert.True(mail.Saved)
             Assert.Null(host.App.ActiveInspector())
+            Assert.Empty(d.Seen)
         End Using
     End Sub
 End Class

@@ -247,7 +247,7 @@ PROC_ERR:
             If strText.StartsWith("From:") Or strText.StartsWith("-----Original Message") Then
                 ' The paragraph two before the header is the anchor. With the header at paragraph
                 ' 5, paragraph 3 is used, which leaves a blank line above the header.
-                If i >= 2 Then
+                If i >= 3 Then
                     parIndex = i - 2
                     oNewRange = wDoc.Paragraphs(parIndex).Range
                     oNewRange.InsertParagraphAfter()
