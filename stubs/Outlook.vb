@@ -48,10 +48,6 @@ Namespace Microsoft.Office.Interop.Outlook
         olFormatRichText = 3
     End Enum
 
-    Public Enum OlUserPropertyType
-        olText = 1
-    End Enum
-
     Public Enum OlAddressEntryUserType
         olExchangeUserAddressEntry = 0
         olExchangeRemoteUserAddressEntry = 5
@@ -424,6 +420,7 @@ Namespace Microsoft.Office.Interop.Outlook
     Public Class Inspector
         Private ReadOnly m_item As OutlookItem
         Private m_editor As Object
+        Private m_closed As Boolean
 
         Friend Sub New(ByVal item As OutlookItem)
             m_item = item
@@ -451,7 +448,10 @@ Namespace Microsoft.Office.Interop.Outlook
             Display()
         End Sub
 
+        ''' <summary>An inspector that was closed cannot be closed again.</summary>
         Public Sub Close(ByVal SaveMode As OlInspectorClose)
+            If m_closed Then Throw New System.Runtime.InteropServices.COMException("The inspector has been closed.")
+            m_closed = True
             If SaveMode = OlInspectorClose.olSave Then m_item.Save()
             m_item.Application.CloseInspector(Me)
         End Sub

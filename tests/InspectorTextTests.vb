@@ -53,7 +53,7 @@ Public Class InspectorTextTests
     <Theory>
     <InlineData("From: b|Hi", "Note||From: b|Hi")>
     <InlineData("Thanks|From: b|Hi", "Note||Thanks|From: b|Hi")>
-    <InlineData("Thanks|||From: b|Hi|-----Original Message", "Thanks|Note||From: b|Hi|-----Original Message")>
+    <InlineData("Hi|Thanks||From: b|-----Original Message", "Hi|Thanks|Note|||From: b|-----Original Message")>
     <InlineData("Thanks|Sent: today", "Thanks|Sent: todayNote")>
     Public Sub InsertTextBeforeNextEmailHeaderPutsTheTextAboveTheFirstHeaderElseAtTheEnd(ByVal body As String, ByVal expected As String)
         Using host As New TestHost(openExplorer:=False), d As New Dialogs()

@@ -87,20 +87,23 @@ Public Class RulesTests
 
     <Fact>
     Public Sub AMalformedFileIsReportedAndLoadsNothingPastTheFault()
-        Using host = NewHost(), d As New Dialogs("OK", "OK", "OK", "OK")
+        Using host = NewHost(), d As New Dialogs("OK", "OK", "OK", "OK", "OK")
             File.WriteAllText(TestHost.RulesFile, "<AttachmentSaveRules><Rule>")
             Dim broken As New CRules
             Assert.False(broken.Load())
             Assert.Equal(0, broken.Count())
 
-            File.WriteAllText(TestHost.RulesFile, "<AttachmentSaveRules><Rule><Tag>A</Tag></Rule><Rule><Tag>B</Tag><Enabled>maybe</Enabled></Rule><Rule><Tag>C</Tag></Rule></AttachmentSaveRules>")
+            Dim text As String = "<AttachmentSaveRules><Rule><Tag>A</Tag><MonitoredFolders><MonitoredFolder0 entryId=""stale"" storeId=""old"">\\Mailbox\Inbox</MonitoredFolder0></MonitoredFolders></Rule>" &
+                "<Rule><Tag>B</Tag><Enabled>maybe</Enabled></Rule><Rule><Tag>C</Tag></Rule></AttachmentSaveRules>"
+            File.WriteAllText(TestHost.RulesFile, text)
             Dim partly As New CRules
             Assert.False(partly.Load())
             Assert.Equal(1, partly.Count())
             Assert.Equal("A", partly.Item(0).Tag)
-            Assert.Equal(4, d.Seen.Count)
+            Assert.Equal(text, File.ReadAllText(TestHost.RulesFile))
+            Assert.Equal(5, d.Seen.Count)
             Assert.StartsWith("AttachmentSavePro.ReadSettingsFromXML: Error occurred at line 2.", d.Seen(0))
-            Assert.StartsWith("AttachmentSavePro.ReadSettingsFromXML: Error occurred at line 10.", d.Seen(2))
+            Assert.StartsWith("AttachmentSavePro.ReadSettingsFromXML: Error occurred at line 500.", d.Seen(3))
         End Using
     End Sub
 
@@ -192,8 +195,7 @@ Public Class GlobalSharedTests
     Public Sub MakeValidPathReplacesIllegalCharactersKeepsTheDriveAndCollapsesDoubledBackslashes()
         Assert.Equal("C:\a-b-c", GlobalShared.MakeValidPath("C:\a:b?c"))
         Assert.Equal("C:\dir_1\a_b.txt", GlobalShared.MakeValidPath("C:\\dir#1\a/b.txt", "_"))
-        ' The callers put back the UNC root's second backslash themselves (CSaveItem).
-        Assert.Equal("\server\share\a-b", GlobalShared.MakeValidPath("\\server\share\a*b"))
+        Assert.Equal("\\server\share\a-b", GlobalShared.MakeValidPath("\\server\share\a*b"))
     End Sub
 
     <Fact>
@@ -299,6 +301,9 @@ Public Class LinkTests
         Assert.Equal("C:\out\a.txt", file)
         Assert.Equal(text.IndexOf(">") + 1, pos)
         Assert.False(CheckForLink(text, pos, "TEXT", file, False))
+        pos = 1
+        Assert.True(CheckForLink("<file:///C:\\out\\b.txt>", pos, "OTHER", file, False))
+        Assert.Equal("C:\out\b.txt", file)
     End Sub
 
     <Fact>
@@ -309,7 +314,7 @@ Public Class LinkTests
             Assert.True(TestAttachmentLink(mail, file.Replace(" ", "%20")))
             mail.Subject = "Changed"
             Assert.True(AddAttachmentFromLink(mail, host.NewFile("c.txt", "data")))
-            Assert.True(AddAttachmentFromLink(mail, host.Dir & "none.txt"))
+            Assert.False(AddAttachmentFromLink(mail, host.Dir & "none.txt"))
             Assert.Equal({"a b.txt", "c.txt"}, mail.Attachments.Cast(Of Microsoft.Office.Interop.Outlook.Attachment).Select(Function(a) a.FileName))
             Assert.True(mail.Saved)
         End Using

@@ -68,6 +68,35 @@ Public Class RoutinesTests
     End Sub
 
     <Fact>
+    Public Sub AnAttachmentThatCannotBeSavedStaysAndTheMailIsNotDeleted()
+        Using host As New TestHost(openExplorer:=False), d As New Dialogs("OK")
+            Dim mail As Outlook.MailItem = Invoice(host)
+            Directory.CreateDirectory(Path.Combine(host.Dir, "out", "a.txt"))
+            Assert.Equal(1, Save(host, mail, postProcessing:=2, remove:=1))
+            Assert.Equal("b.pdf", Saved(host))
+            Assert.Equal({"a.txt"}, mail.Attachments.Cast(Of Outlook.Attachment).Select(Function(a) a.FileName))
+            Assert.Equal("Inbox", CType(mail.Parent, Outlook.MAPIFolder).Name)
+            Assert.StartsWith("AttachmentSavePro.SaveAttachment: Error occurred at or near line 8.", Assert.Single(d.Seen))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub APostsAttachmentsAreSavedAndRunThroughTheCommandLineGiven()
+        Using host As New TestHost(openExplorer:=False, settings:=New With {.ExecuteWanted = 1, .ExecuteOn = 1}), d As New Dialogs()
+            SaveSetting(TestHost.AppTitle, "AttachmentSavePro", "ExecuteCommandLine", "cmd.exe /c copy %1 " & Path.Combine(host.Dir, "copies"))
+            Directory.CreateDirectory(Path.Combine(host.Dir, "copies"))
+            Dim post As Object = host.App.CreateItem(Outlook.OlItemType.olPostItem)
+            post.Subject = "Minutes"
+            post.Attachments.Add(host.NewFile("m.txt", "minutes"))
+            host.Folder("Inbox").Deliver(post)
+            Assert.Equal(1, Save(host, post))
+            Assert.Equal("m.txt", Saved(host))
+            Assert.True(SpinWait.SpinUntil(Function() Saved(host, "copies") = "m.txt", 5000))
+            Assert.Empty(d.Seen)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WhenSendingTheOptionsRemoveTheAttachmentsAndPutTheSavedFilesInTheRecycleBin()
         Using host As New TestHost(openExplorer:=False, settings:=New With {.SendRemoveAttachments = 1, .SendDeleteAttachments = 1, .RetainPaperclip = 0}), d As New Dialogs()
             Dim mail As Outlook.MailItem = Invoice(host)

@@ -107,6 +107,11 @@ Public Class ToolbarTests
         Assert.False(New CRule With {.Enabled = False, .ConditionTypeAllWanted = True}.IsAMatch(mail))
         d.Dispose()
         Assert.Empty(d.Seen)
+        ' A size whose bytes overflow cannot be compared: the error is shown and the mail does not match.
+        Using failed As New Dialogs("OK")
+            Assert.False(New CRule With {.Enabled = True, .ConditionTypeAttachmentSizeWanted = True, .ConditionAttachmentSizeValue = 3000000}.IsAMatch(mail))
+            Assert.StartsWith("AttachmentSavePro.CRule.IsAMatch: Error occurred.", Assert.Single(failed.Seen))
+        End Using
     End Sub
 
     <Fact>
@@ -137,8 +142,8 @@ Public Class ToolbarTests
 
     <Fact>
     Public Sub MimickedFoldersCategoriesAndReadStateFollowTheRule()
-        Using host As New TestHost()
-            Dim rule As New CRule With {.Enabled = True, .ConditionTypeAllWanted = True, .SaveOptionsRootSaveFolder = host.Dir,
+        Using host As New TestHost(settings:=New With {.SaveEmailsAs2 = 2})
+            Dim rule As New CRule With {.Enabled = True, .ConditionTypeAllWanted = True, .SaveOptionsRootSaveFolder = host.Dir, .SaveOptionsSaveEmailsWanted = True,
                 .SaveOptionsMimicWanted = True, .SaveOptionsRemoveAttachmentWanted = False, .SaveOptionsRetainPaperclipWanted = False,
                 .ActionsCategorySuccessfulWanted = True, .ActionsCategoriesSuccessful = "Saved", .ActionsPostProcessEmail = 1}
             Dim mail = host.Deliver("Inbox\Clients", "Plan", "bob@example.com", host.NewFile("plan.txt", "p"))
@@ -149,6 +154,7 @@ Public Class ToolbarTests
             Assert.True(rule.SaveEmailAndAttachments(Nothing, mail))
 
             Assert.True(File.Exists(host.Dir & "Inbox/Clients/plan.txt"))
+            Assert.StartsWith("From:" & vbTab & "bob", File.ReadAllText(host.Dir & "Inbox/Clients/Plan.txt"))
             Assert.True(File.Exists(host.Dir & "Mailbox/Inbox/Clients/plan.txt"))
             Assert.Contains("Saved", mail.Categories)
             Assert.True(mail.UnRead)

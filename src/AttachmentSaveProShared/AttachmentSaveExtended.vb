@@ -149,6 +149,7 @@ ErrorHandler:
 
             pos = pos2 + 1
           End If
+          found = True
         End If
       End If
       stage = 130
@@ -199,9 +200,10 @@ ErrorHandler:
 
       localFile = filePath
 
-      oDir = New System.IO.DriveInfo(IO.Path.GetPathRoot(filePath))
+      ' A UNC path (\\server\share) has no drive; it is on the network
+      If Not filePath.StartsWith("\\") Then oDir = New System.IO.DriveInfo(IO.Path.GetPathRoot(filePath))
       stage = 6
-      If oDir.DriveType = IO.DriveType.Network Then
+      If oDir Is Nothing OrElse oDir.DriveType = IO.DriveType.Network Then
         Dim shortName As String = IO.Path.GetFileName(filePath)
         localFile = IO.Path.GetTempPath() & Path.DirectorySeparatorChar & shortName
 
@@ -216,7 +218,7 @@ ErrorHandler:
       result = True
 
       stage = 12
-      If oDir.DriveType = IO.DriveType.Network Then
+      If oDir Is Nothing OrElse oDir.DriveType = IO.DriveType.Network Then
         File.Delete(localFile)
       End If
 
@@ -235,6 +237,7 @@ ErrorHandler:
 ErrorHandler:
 
     oAttachments = Nothing
+    If stage = 10 AndAlso localFile <> filePath Then File.Delete(localFile)
     TestAttachmentLink = result
     YSUtil_MsgBox("Error occurred at line " & stage & ". Reason: " & Err.Description, 0, "AttachmentSavePro.TestAttachmentLink")
     Exit Function
@@ -263,9 +266,9 @@ ErrorHandler:
 
     If My.Computer.FileSystem.FileExists(attachmentURL) Then
       Attachments.Add(attachmentURL, OlAttachmentType.olByValue, , Mid(attachmentURL, slashPos + 1))
+      success = True
     End If
     olItem.Save()
-    success = True
     AddAttachmentFromLink = success
     Exit Function
 ErrorHandler:

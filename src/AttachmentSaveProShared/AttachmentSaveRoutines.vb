@@ -770,7 +770,7 @@ L0:
 
         nextStatementDebug = 80
         If Not doSaveProcessing Then
-            If Not newSaveAttachmentMethod Then
+            If Not savedAttachment Then
                 If saveBySizeEnabled Then
                     textFileSize = textFileSize * 1024          'Convert to bytes
 
@@ -1064,7 +1064,8 @@ L0:
         End If
         rAttach = Nothing
         currentItem = Nothing
-        Return True
+        'An attachment that could not be saved ends the loop and fails the whole save
+        Return statusInteger <> 0 Or attachmentsCount = 0
 
 L0:
         lastError = Err.Description
@@ -1085,7 +1086,7 @@ L0:
 
     End Function
 
-    Private Function AutomaticallyRename(ByVal olMailItem As Microsoft.Office.Interop.Outlook.MailItem, ByVal rawFileName As String, Optional ByVal wantedPath As String = "") As String
+    Private Function AutomaticallyRename(ByVal olMailItem As Object, ByVal rawFileName As String, Optional ByVal wantedPath As String = "") As String
         Dim lastLineNumber As Integer = 10
         'The assumption is that Outlook behaves like VB6 and that the "On Error GoTo L0" statements are
         'for each function.
@@ -1406,6 +1407,7 @@ L0:
                 displayResult = True
                 tempString = "Error occurred at or near line " & nextstatement & ".  Reason: " & Err.Description & " (" & Err.LastDllError & ").  Path: " & path
                 YSUtil_MsgBox(tempString, MsgBoxResult.Ok, "AttachmentSavePro.SaveAttachment")
+                Return 0                        'Failure: nothing more is done with an attachment that was not saved
             End If
 
             On Error GoTo L0
@@ -1631,12 +1633,12 @@ L0:
                     lastLineNumber = 14
                     If Not commandLineEntry = "" Then
                         Dim pos As Integer = InStrRev(commandLineEntry, "\")
-                        Dim tempProgramDir As String = Left(commandLineEntry, pos - 1)
+                        Dim tempProgramDir As String = Left(commandLineEntry, Math.Max(pos - 1, 0))
                         lastLineNumber = 16
                         Dim tempCommand As String = Right(commandLineEntry, Len(commandLineEntry) - pos)
                         tempCommand = Replace(tempCommand, "%1", pathName)
                         WriteToLog("ExecuteProgram", "Executing " & tempProgramDir & "\" & tempCommand)
-                        commandLine = tempProgramDir & "\" & tempCommand
+                        commandLine = If(pos = 0, tempCommand, tempProgramDir & "\" & tempCommand)
                     End If
                 End If
                 If Not commandLine = String.Empty Then
@@ -1752,6 +1754,7 @@ L0:
                 openCurrentPart = Left(emailRTFBody, position - 1)
                 lastStatement = 222
                 theStr = Replace(theStr, "\", "\\")
+                theStr = Replace(Replace(theStr, "{", "\{"), "}", "\}")
 
                 lastStatement = 224
                 emailRTFBody = openCurrentPart & "\par" & vbCrLf & theStr & "\par}"

@@ -246,12 +246,15 @@ PROC_ERR:
             strText = oNewRange.Text
             If strText.StartsWith("From:") Or strText.StartsWith("-----Original Message") Then
                 ' The paragraph two before the header is the anchor. With the header at paragraph
-                ' 5, paragraph 3 is used, which leaves a blank line above the header.
+                ' 5, the text goes after paragraph 3, followed by a blank line.
                 If i >= 3 Then
                     parIndex = i - 2
                     oNewRange = wDoc.Paragraphs(parIndex).Range
                     oNewRange.InsertParagraphAfter()
                     oNewRange.InsertParagraphAfter()
+                    ' The range has grown over the new paragraphs, so the first new one is fetched
+                    ' to take the text and the anchor keeps its own.
+                    oNewRange = wDoc.Paragraphs(parIndex + 1).Range
                     oNewRange.Text = textToInsert
                     oNewRange.InsertParagraphAfter()
                 Else
@@ -279,8 +282,9 @@ PROC_ERR:
             InsertTextBeforeNextEmailHeader = True
         End If
 
-        ' The inspector is always closed with save, so the edit persists without the user saving.
-        insp.Close(Outlook.OlInspectorClose.olSave)
+        ' The inspector is closed with save, so the edit persists without the user saving;
+        ' InsertTextAtEnd has closed it already when no header was found.
+        If foundLocation Then insp.Close(Outlook.OlInspectorClose.olSave)
         insp = Nothing
         wDoc = Nothing
         Exit Function

@@ -71,9 +71,10 @@ Public Class COutlookFolder
                 ' The store-qualified lookup is tried when the ID alone does not resolve.
                 olFolder = olNs.GetFolderFromID(Me.EntryId, Me.StoreId)
             End If
+            Dim reason As String = Err.Description
             Err.Clear()
             If (olFolder Is Nothing) Then
-                ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred fetching folder " & m_fullPathName & ".  Reason: " & Err.Description, vbOKOnly, "AttachmentSavePro.COutlookFolder.FetchOutlookFolder")
+                ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred fetching folder " & m_fullPathName & ".  Reason: " & reason, vbOKOnly, "AttachmentSavePro.COutlookFolder.FetchOutlookFolder")
             Else
                 ' On success all cached fields are replaced with the live values from Outlook.
                 m_fullPathName = olFolder.FolderPath

@@ -1232,9 +1232,9 @@ lHandler:
         Return bIsAMatch
 
 lHandler:
-        ' An error shows a message and returns the result as it stood when the error occurred.
+        ' An error shows a message, and an email whose conditions could not be checked does not match.
         Call CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err().Description, vbOKOnly, "AttachmentSavePro.CRule.IsAMatch")
-        Return bIsAMatch
+        Return False
 
     End Function
 
@@ -1420,6 +1420,8 @@ lHandler:
                 Call WriteToLog("CRule.SaveEmailAndAttachments", "Setting email to 'Unread'")
                 olItem.UnRead = True
             End If
+            ' Stores the category removal and the read state, which no save above may have stored.
+            olItem.Save()
 
             iErrorLine = 20
             If (Me.ActionsExecuteProgramWanted) Then
@@ -1462,7 +1464,8 @@ lHandler:
                     Call CYSUtil.YSUtil_MsgBox("Error occurred trying to create destination folder: " & Me.m_actionsMoveToFolderName, vbOK, "AttachmentSavePro.CRule.SaveToPDF")
                     MsgBox("Warning: Could not obtain destination folder " & Me.m_actionsMoveToFolderName, vbOKOnly, "Attachment Save Pro")
                 Else
-                    olItem.Move(myFolder)
+                    ' The moved email is the one a delete below must act on.
+                    olItem = olItem.Move(myFolder)
                 End If
                 myFolder = Nothing
             End If

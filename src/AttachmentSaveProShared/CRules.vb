@@ -150,6 +150,7 @@ L0:
 
         Dim contents As String
         Dim filename As String
+        Dim isr As StreamReader = Nothing
 
         If backupFullPathName <> "" Then
             filename = backupFullPathName
@@ -159,7 +160,7 @@ L0:
 
         If filename <> "" Then
             If File.Exists(filename) Then
-                Dim isr As New StreamReader(filename)
+                isr = New StreamReader(filename)
                 contents = isr.ReadToEnd()
 
                 success = ReadSettingsFromXML(contents)
@@ -169,8 +170,8 @@ L0:
                 isr = Nothing
                 ' Set when CheckAndFixFolder corrected a folder's ids. Save is called with no
                 ' path, so the corrected rules go to the configured location even when this load
-                ' read a backup file.
-                If m_SaveRules Then
+                ' read a backup file. A read that failed part way leaves the file as it is.
+                If m_SaveRules And success Then
                     Save()
                 End If
 
@@ -185,6 +186,7 @@ L0:
 
 L0:
         CYSUtil.YSUtil_MsgBox(("Error occurred.  Reason: " & Err.Description), , "AttachmentSavePro.CRules.Load")
+        If isr IsNot Nothing Then isr.Close()
         Return False
 
     End Function

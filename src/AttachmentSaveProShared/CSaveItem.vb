@@ -151,7 +151,7 @@ HandleError:
             Dim olParent As Outlook.Folder
 
             If Not olMailItem.Parent Is Nothing Then
-                If CYSUtil.OutlookTypeName(olMailItem) <> "MailItem" Then
+                If CYSUtil.OutlookTypeName(olMailItem.Parent) <> "MailItem" Then
                     olParent = olMailItem.Parent
                     tempPostPathFixer = olParent.FolderPath()
 
@@ -199,8 +199,10 @@ HandleError:
         'determine extension
         If m_rule.SaveOptionsEmailFormat = Redemption.rdoSaveAsType.olDoc Then
             sTempHTMLFilename = ".docx"
-        ElseIf m_rule.SaveOptionsEmailFormat = Redemption.rdoSaveAsType.olHTML Or m_rule.SaveOptionsEmailFormat = Redemption.rdoSaveAsType.olMHTML Then
+        ElseIf m_rule.SaveOptionsEmailFormat = Redemption.rdoSaveAsType.olHTML Then
             sTempHTMLFilename = ".html"
+        ElseIf m_rule.SaveOptionsEmailFormat = Redemption.rdoSaveAsType.olMHTML Then
+            sTempHTMLFilename = ".mht"
         ElseIf m_rule.SaveOptionsEmailFormat = Redemption.rdoSaveAsType.olMSG Or m_rule.SaveOptionsEmailFormat = Redemption.rdoSaveAsType.olMSGUnicode Then
             sTempHTMLFilename = ".msg"
         ElseIf m_rule.SaveOptionsEmailFormat = Redemption.rdoSaveAsType.olRTF Then
@@ -287,7 +289,7 @@ HandleError:
             sTempHTMLFilename = ".html"
         ElseIf choice = 2 Then
             saveItemTwice = True
-            fmat = Outlook.OlUserPropertyType.olText
+            fmat = Outlook.OlSaveAsType.olTXT
             sTempHTMLFilename = ".txt"
         End If
 
@@ -518,6 +520,7 @@ HandleError:
                     If olAtt.FileName.ToLower = "paperclip.ico" Or olAtt.FileName.ToLower = "sperrysoftware.ico" Then
 
                         retainedPaperclipSaved = True
+                        CYSUtil.YSUtil_DestroyComObject(olAtt)
                         Continue For
 
                     Else
@@ -735,6 +738,7 @@ HandleError:
                                 End If
                             End If
                         Else
+                            CYSUtil.YSUtil_DestroyComObject(olAtt)
                             Continue For
                         End If
 
@@ -863,11 +867,10 @@ HandleError:
 
             lineNumber = 18
 
-            ' With an empty HTML body, the link is only appended to m_HTMLBody, which builds up
-            ' across calls on this instance. The item's body is not changed.
+            ' An empty HTML body becomes the link alone.
             If olMailItem.HTMLBody = "" Then
 
-                m_HTMLBody += linkHtml
+                olMailItem.HTMLBody = linkHtml
 
             Else
                 ' Determine before <Body> or last </body>
@@ -918,7 +921,7 @@ HandleError:
 
             If olMailItem.HTMLBody = "" Then
 
-                m_HTMLBody += linkHtml
+                olMailItem.HTMLBody = linkHtml
 
             Else
                 ' Determine before <Body> or last </body>
@@ -967,7 +970,7 @@ HandleError:
 
             If olMailItem.HTMLBody = "" Then
 
-                m_HTMLBody += linkHtml
+                olMailItem.HTMLBody = linkHtml
 
             Else
                 ' Determine before <Body> or last </body>

@@ -44,9 +44,9 @@ Public Module GlobalShared
 
     ''' <summary>
     ''' Replaces NTFS-illegal characters and those from Path.GetInvalidPathChars with
-    ''' replacementChar, collapses doubled backslashes and keeps a drive colon. Example: "C:\a:b?c"
-    ''' becomes "C-\a-b-c", then "C:\a-b-c" once the colon is restored. Errors are skipped, so the
-    ''' result is whatever was built so far.
+    ''' replacementChar, collapses doubled backslashes past a UNC path's leading pair and keeps a
+    ''' drive colon. Example: "C:\a:b?c" becomes "C-\a-b-c", then "C:\a-b-c" once the colon is
+    ''' restored. Errors are skipped, so the result is whatever was built so far.
     ''' </summary>
     Public Function MakeValidPath(ByRef newDir As String, Optional ByRef replacementChar As String = "-") As String
         On Error Resume Next
@@ -73,8 +73,8 @@ Public Module GlobalShared
             CurrentPath = Replace(CurrentPath, CurrentChar, replacementChar)
         Next
 
-        'Remove any occurrences of \\ (should only occur once in UNC path)
-        CurrentPath = CurrentPath.Replace("\\", "\")
+        'Remove any occurrences of \\ past the first character, which keeps the leading pair of a UNC path
+        CurrentPath = Left(CurrentPath, 1) & Mid(CurrentPath, 2).Replace("\\", "\")
 
         'Replace the drive with the correct character
         If start = True Then
@@ -103,21 +103,20 @@ Public Module GlobalShared
                 ' Contains is case-sensitive, so only "Copy" copies. Any other non-empty
                 ' dosCommand, including "copy", moves the file.
                 If dosCommand.Contains("Copy") Then
-                    CopyFileWithLogging(filepath, commandLine + "\" + filename, lastLineNumber)
+                    ExecuteProgram = CopyFileWithLogging(filepath, commandLine + "\" + filename, lastLineNumber)
                 Else
-                    MoveFileWithLogging(filepath, commandLine + "\" + filename, lastLineNumber)
+                    ExecuteProgram = MoveFileWithLogging(filepath, commandLine + "\" + filename, lastLineNumber)
                 End If
             Else
                 WriteToLog("ExecuteProgram", "Executing  Directory not found " & commandLine)
             End If
         Else
-            WriteToLog("ExecuteProgram", "Executing " & Command())
+            WriteToLog("ExecuteProgram", "Executing " & filepath & " " & commandLine)
 
             ' Drops a "%1" placeholder, as used in shell command strings, so the rest can be
             ' started directly.
             filepath = filepath.Replace("%1", "")
-            ProcessStart(filepath, commandLine, True)
-            Return False
+            Return ProcessStart(filepath, commandLine, True)
         End If
 
         Exit Function
@@ -208,7 +207,7 @@ errHandler:
         Dim intPos As Integer
 
         ' Find the last "\"
-        For intPos = Path.Length - 1 To 1 Step -1
+        For intPos = Path.Length - 1 To 0 Step -1
             If Path.Substring(intPos, 1) = "/" Or Path.Substring(intPos, 1) = "\" Then
                 Exit For
             End If
@@ -368,9 +367,9 @@ errHandler:
 
     Public Function XMLDecode(ByVal expression As String) As String
         Dim s As String = expression
-        s = s.Replace("&amp;", "&")
         s = s.Replace("&lt;", "<")
         s = s.Replace("&gt;", ">")
+        s = s.Replace("&amp;", "&")
         Return s
     End Function
 
