@@ -111,12 +111,14 @@ Friend Class frmYesNoPrompt
         On Error GoTo ErrorHandler
 
         YSUtil_SetTheme(Me)
+
+        'Calling this function for design changes regarding labels and description
+        ' (first, as it sets the generic message that the one with the file path replaces)
+        SetControlsWithLocalStrings()
+
         lblWindowMessage.Text = YSUtil_GetHelpForControl(m_langStrings, 246) & m_filePath & vbCrLf & YSUtil_GetHelpForControl(m_langStrings, 247)
 
         YSUtil_CenterForm(Me)
-
-        'Calling this function for design changes regarding labels and description
-        SetControlsWithLocalStrings()
 
         ' Raises the prompt in front of other windows.
         SetForegroundWindow(Me.Handle.ToInt32)

@@ -39,7 +39,7 @@ Public Class DeletedItemsTests
 
             Using d As New Dialogs("Yes", "No")
                 mail.Delete()
-                Assert.Equal("Delete Saved Attachment?: An attachment was saved from this email.  Would you like to delete that as well?", d.Seen(0))
+                Assert.Equal("Delete Saved Attachment?: The attachment was saved to " & host.Dir & "a.txt" & vbCrLf & "Would you like to delete it as well?", d.Seen(0))
                 Assert.Equal(2, d.Seen.Count)
             End Using
             Assert.True(Trashed(host.Dir & "a.txt"))
