@@ -311,6 +311,8 @@ Do_Error:
 
             olcurrentexplorer = m_engine.olApp.ActiveExplorer()
             aobj = olcurrentexplorer.ActiveInlineResponse
+            ' No response is open (not yet, or no longer), so there is nothing to process.
+            If aobj Is Nothing Then Exit Sub
             olNil =
             aobj.GetInspector()
             olNil.Activate()

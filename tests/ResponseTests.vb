@@ -85,6 +85,25 @@ Public Class ResponseTests
     End Sub
 
     <Fact>
+    Public Sub AResponseSentBeforeTheTimerTicksLeavesNothingToDo()
+        Using host As New TestHost(), d As New Dialogs()
+            Dim mail = SavedMail(host, "Invoice", "a.txt")
+            host.SelectItems("Inbox", mail)
+
+            Dim response As Outlook.MailItem = mail.UserForward()
+            Assert.True(response.UserSend())
+            Dim until As Date = Now.AddSeconds(1)
+            While Now < until
+                System.Windows.Forms.Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            End While
+
+            Assert.Same(host.Folder("Sent Items"), response.Parent)
+            Assert.Empty(d.Seen)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WriteSendAndCloseOfOpenedMailsAreTracked()
         Using host As New TestHost(), d As New Dialogs()
             Dim tracker = CType(host.Module, CAttachmentSavePro)
