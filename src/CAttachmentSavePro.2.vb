@@ -501,6 +501,8 @@ Failed:
         Exit Function
 
 Failed:
+        If m_frmProgress IsNot Nothing Then m_frmProgress.Close() : m_frmProgress = Nothing
+        If m_saveManager IsNot Nothing Then m_saveManager.Dispose() : m_saveManager = Nothing
         GlobalShared.m_engine.YSSendMessageToModule("EngineQueue", "AttachmentSavePro; Status:Ready")
         CYSUtil.YSUtil_MsgBox($"Error occurred.  Reason: {Err.Description}", MsgBoxResult.Ok, "AttachmentSavePro.YSButtonAction")
 

@@ -220,7 +220,10 @@ errorhandler:
             ' already mark the item as signed.
             If Not isSigned Then
                 prop = olEmail.PropertyAccessor
+                ' An item without the flags property raises an error here and keeps flags 0.
+                On Error Resume Next
                 MessageFlags = prop.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x6E010003")
+                On Error GoTo errorhandler
 
                 WriteToLog("IsItSigned", "Original flag value is: " & MessageFlags)
 
@@ -300,8 +303,8 @@ errorhandler:
 
                 ' Allow IPM.Note.* to be both with and without the "IPM.Note" prefix. This for backwards compatibility.
 
-                If messageClassName.StartsWith("IPM.Note.") Then
-                    OtherVersion = messageClassName.Replace("IPM.Note.", "")
+                If messageClassName.StartsWith("IPM.Note.", StringComparison.CurrentCultureIgnoreCase) Then
+                    OtherVersion = Replace(messageClassName, "IPM.Note.", "", 1, -1, vbTextCompare)
 
                     WriteToLog("AllowedMessageClass", "Checking " & OtherVersion & " vs " & keyword)
 
