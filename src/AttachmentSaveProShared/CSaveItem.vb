@@ -60,7 +60,6 @@ Public Class CSaveItem
             Return m_newFileNames
         End Get
     End Property
-    Private m_HTMLBody As String
 
     ''' <summary>
     ''' Saves the email first, then its attachments, as the rule asks. A failed email save stops
