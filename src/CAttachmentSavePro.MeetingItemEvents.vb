@@ -28,7 +28,6 @@ Partial Public Class CAttachmentSavePro
         ' Forcing a collection right after the field is cleared lets the runtime wrapper for the
         ' item be finalized, which releases its COM reference sooner.
         System.GC.Collect()
-        Dim milliseconds As Integer = 150
         ' The finalizers of what was collected run before the close goes on.
         GC.WaitForPendingFinalizers()
 
@@ -337,7 +336,6 @@ Partial Public Class CAttachmentSavePro
         Dim returnOfCloseItem As Integer = CloseItem(m_olMeetingItem1)
         If returnOfCloseItem <> 1 Then m_olMeetingItem1 = Nothing
         System.GC.Collect()
-        Dim milliseconds As Integer = 150
         ' The finalizers of what was collected run before the close goes on.
         GC.WaitForPendingFinalizers()
 
@@ -353,7 +351,6 @@ Partial Public Class CAttachmentSavePro
         Dim returnOfCloseItem As Integer = CloseItem(m_olMeetingItem2)
         If returnOfCloseItem <> 1 Then m_olMeetingItem2 = Nothing
         System.GC.Collect()
-        Dim milliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If returnOfCloseItem = 0 Then
@@ -368,7 +365,6 @@ Partial Public Class CAttachmentSavePro
         Dim returnOfCloseItem As Integer = CloseItem(m_olMeetingItem3)
         If returnOfCloseItem <> 1 Then m_olMeetingItem3 = Nothing
         System.GC.Collect()
-        Dim milliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If returnOfCloseItem = 0 Then
@@ -383,7 +379,6 @@ Partial Public Class CAttachmentSavePro
         Dim returnOfCloseItem As Integer = CloseItem(m_olMeetingItem4)
         If returnOfCloseItem <> 1 Then m_olMeetingItem4 = Nothing
         System.GC.Collect()
-        Dim milliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If returnOfCloseItem = 0 Then
@@ -398,7 +393,6 @@ Partial Public Class CAttachmentSavePro
         Dim returnOfCloseItem As Integer = CloseItem(m_olMeetingItem5)
         If returnOfCloseItem <> 1 Then m_olMeetingItem5 = Nothing
         System.GC.Collect()
-        Dim milliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If returnOfCloseItem = 0 Then
@@ -413,7 +407,6 @@ Partial Public Class CAttachmentSavePro
         Dim returnOfCloseItem As Integer = CloseItem(m_olMeetingItem6)
         If returnOfCloseItem <> 1 Then m_olMeetingItem6 = Nothing
         System.GC.Collect()
-        Dim milliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If returnOfCloseItem = 0 Then
@@ -428,7 +421,6 @@ Partial Public Class CAttachmentSavePro
         Dim returnOfCloseItem As Integer = CloseItem(m_olMeetingItem7)
         If returnOfCloseItem <> 1 Then m_olMeetingItem7 = Nothing
         System.GC.Collect()
-        Dim milliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If returnOfCloseItem = 0 Then
@@ -443,7 +435,6 @@ Partial Public Class CAttachmentSavePro
         Dim returnOfCloseItem As Integer = CloseItem(m_olMeetingItem8)
         If returnOfCloseItem <> 1 Then m_olMeetingItem8 = Nothing
         System.GC.Collect()
-        Dim milliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If returnOfCloseItem = 0 Then
@@ -458,7 +449,6 @@ Partial Public Class CAttachmentSavePro
         Dim returnOfCloseItem As Integer = CloseItem(m_olMeetingItem9)
         If returnOfCloseItem <> 1 Then m_olMeetingItem9 = Nothing
         System.GC.Collect()
-        Dim milliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If returnOfCloseItem = 0 Then
@@ -473,7 +463,6 @@ Partial Public Class CAttachmentSavePro
         Dim returnOfCloseItem As Integer = CloseItem(m_olMeetingItem10)
         If returnOfCloseItem <> 1 Then m_olMeetingItem10 = Nothing
         System.GC.Collect()
-        Dim milliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If returnOfCloseItem = 0 Then

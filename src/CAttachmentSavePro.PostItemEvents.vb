@@ -253,8 +253,6 @@ Err1:
 
         ' Mail slots 2 to 10 and post slots 1 to 8 repeat these steps for their own field.
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         ' This value is always overwritten at the end, so the final Cancel depends only on the
         ' result of CloseItem.
@@ -275,7 +273,6 @@ Err1:
         ' to complete
         GC.Collect()
         ' The finalizers of what was collected run before the close goes on.
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -291,8 +288,6 @@ Err1:
     Private Sub m_olMailItem2_Close(ByRef Cancel As Boolean) Handles m_olMailItem2.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         Cancel = True
 
@@ -307,7 +302,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -322,8 +316,6 @@ Err1:
     Private Sub m_olMailItem3_Close(ByRef Cancel As Boolean) Handles m_olMailItem3.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         Cancel = True
 
@@ -338,7 +330,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -353,8 +344,6 @@ Err1:
     Private Sub m_olMailItem4_Close(ByRef Cancel As Boolean) Handles m_olMailItem4.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         Cancel = True
 
@@ -369,7 +358,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -384,8 +372,6 @@ Err1:
     Private Sub m_olMailItem5_Close(ByRef Cancel As Boolean) Handles m_olMailItem5.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         Cancel = True
 
@@ -400,7 +386,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -415,8 +400,6 @@ Err1:
     Private Sub m_olMailItem6_Close(ByRef Cancel As Boolean) Handles m_olMailItem6.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         Cancel = True
 
@@ -431,7 +414,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -446,8 +428,6 @@ Err1:
     Private Sub m_olMailItem7_Close(ByRef Cancel As Boolean) Handles m_olMailItem7.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         Cancel = True
 
@@ -462,7 +442,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -477,8 +456,6 @@ Err1:
     Private Sub m_olMailItem8_Close(ByRef Cancel As Boolean) Handles m_olMailItem8.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         Cancel = True
 
@@ -493,7 +470,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -508,8 +484,6 @@ Err1:
     Private Sub m_olMailItem9_Close(ByRef Cancel As Boolean) Handles m_olMailItem9.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         Cancel = True
 
@@ -524,7 +498,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -539,8 +512,6 @@ Err1:
     Private Sub m_olMailItem10_Close(ByRef Cancel As Boolean) Handles m_olMailItem10.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         Cancel = True
 
@@ -555,7 +526,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -881,8 +851,6 @@ Err1:
     Private Sub m_olPostItem1_Close(ByRef Cancel As Boolean) Handles m_olPostItem1.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         ' Post Close uses the same steps and the same meaning of the result as mail Close.
         Cancel = True
@@ -898,7 +866,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -913,8 +880,6 @@ Err1:
     Private Sub m_olPostItem2_Close(ByRef Cancel As Boolean) Handles m_olPostItem2.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         Cancel = True
 
@@ -929,7 +894,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -944,8 +908,6 @@ Err1:
     Private Sub m_olPostItem3_Close(ByRef Cancel As Boolean) Handles m_olPostItem3.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         Cancel = True
 
@@ -960,7 +922,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -975,8 +936,6 @@ Err1:
     Private Sub m_olPostItem4_Close(ByRef Cancel As Boolean) Handles m_olPostItem4.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         Cancel = True
 
@@ -991,7 +950,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -1006,8 +964,6 @@ Err1:
     Private Sub m_olPostItem5_Close(ByRef Cancel As Boolean) Handles m_olPostItem5.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         Cancel = True
 
@@ -1022,7 +978,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -1037,8 +992,6 @@ Err1:
     Private Sub m_olPostItem6_Close(ByRef Cancel As Boolean) Handles m_olPostItem6.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         Cancel = True
 
@@ -1053,7 +1006,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -1068,8 +1020,6 @@ Err1:
     Private Sub m_olPostItem7_Close(ByRef Cancel As Boolean) Handles m_olPostItem7.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         Cancel = True
 
@@ -1084,7 +1034,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave
@@ -1099,8 +1048,6 @@ Err1:
     Private Sub m_olPostItem8_Close(ByRef Cancel As Boolean) Handles m_olPostItem8.Close
 
         Dim result As Integer
-        Dim wait As System.GCNotificationStatus
-        Dim timeout As Integer
 
         Cancel = True
 
@@ -1115,7 +1062,6 @@ Err1:
         ' wait for a complete garbage collection cycle
         ' to complete
         GC.Collect()
-        timeout = 150
         GC.WaitForPendingFinalizers()
 
         ' if we did notsave

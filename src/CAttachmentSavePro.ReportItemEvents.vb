@@ -120,7 +120,6 @@ Partial Public Class CAttachmentSavePro
         ' The collection runs after the field is cleared so the dropped item wrapper can be
         ' reclaimed in this pass, and its finalizer runs before the close goes on.
         GC.Collect()
-        Dim iTimeOutMilliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         ' 0 allows the close; every other code, including 1 and error codes, keeps it cancelled.
@@ -148,7 +147,6 @@ Partial Public Class CAttachmentSavePro
         End If
 
         GC.Collect()
-        Dim iTimeOutMilliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
@@ -175,7 +173,6 @@ Partial Public Class CAttachmentSavePro
         End If
 
         GC.Collect()
-        Dim iTimeOutMilliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
@@ -202,7 +199,6 @@ Partial Public Class CAttachmentSavePro
         End If
 
         GC.Collect()
-        Dim iTimeOutMilliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
@@ -229,7 +225,6 @@ Partial Public Class CAttachmentSavePro
         End If
 
         GC.Collect()
-        Dim iTimeOutMilliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
@@ -256,7 +251,6 @@ Partial Public Class CAttachmentSavePro
         End If
 
         GC.Collect()
-        Dim iTimeOutMilliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
@@ -283,7 +277,6 @@ Partial Public Class CAttachmentSavePro
         End If
 
         GC.Collect()
-        Dim iTimeOutMilliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
@@ -310,7 +303,6 @@ Partial Public Class CAttachmentSavePro
         End If
 
         GC.Collect()
-        Dim iTimeOutMilliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
@@ -336,7 +328,6 @@ Partial Public Class CAttachmentSavePro
         End If
 
         GC.Collect()
-        Dim iTimeOutMilliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
@@ -363,7 +354,6 @@ Partial Public Class CAttachmentSavePro
         End If
 
         GC.Collect()
-        Dim iTimeOutMilliseconds As Integer = 150
         GC.WaitForPendingFinalizers()
 
         If iCloseItemReturnCode = 0 Then
