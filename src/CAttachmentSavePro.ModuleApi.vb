@@ -13,13 +13,9 @@ Partial Public Class CAttachmentSavePro
 
 #Region "Constants"
 
-    Private Const m_explorerToolTip As String = "Save Attachments"
+    Private Const m_explorerAttachmentSaveToolTip As String = "Save Attachments"
 
-    Private Const m_explorerToolTip2 As String = "Save Emails"
-
-#End Region
-
-#Region "Module Level Variables"
+    Private Const m_explorerEmailSaveToolTip As String = "Save Emails"
 
 #End Region
 
@@ -121,15 +117,6 @@ Failed:
 
 #End Region
 
-#Region "Inspector Events"
-
-    Private Function YSInspectorDeactivate(ByVal inspector As Microsoft.Office.Interop.Outlook.Inspector) As Integer
-
-    End Function
-
-
-#End Region
-
 
     ''' <summary>
     ''' Sets up the RDO session, subscribes to Deleted Items and to every monitored folder, and
@@ -161,8 +148,8 @@ Failed:
         m_resetCount = 0
         m_noToAllWanted = False
 
-        GlobalShared.m_engine.YSAddButtonExplorer(Me, 1, 0, m_explorerToolTip, False, explorer, "AttachmentSavePro-Attachment", m_explorerToolTip)
-        GlobalShared.m_engine.YSAddButtonExplorer(Me, 3, 0, m_explorerToolTip2, False, explorer, "AttachmentSavePro-Email", m_explorerToolTip2)
+        GlobalShared.m_engine.YSAddButtonExplorer(Me, m_explorerAttachmentSaveButtonId, 0, m_explorerAttachmentSaveToolTip, False, explorer, "AttachmentSavePro-Attachment", m_explorerAttachmentSaveToolTip)
+        GlobalShared.m_engine.YSAddButtonExplorer(Me, m_explorerEmailSaveButtonId, 0, m_explorerEmailSaveToolTip, False, explorer, "AttachmentSavePro-Email", m_explorerEmailSaveToolTip)
 
         Dim rules As New CRules
         ' If Load fails, no default rules are created and no folders are mapped.
@@ -175,10 +162,10 @@ Failed:
                 Dim i As Integer
                 Dim aMonitoredFolder As COutlookFolder
 
-                WriteToLog("YSExplorerOpen", $"Preparing to map {CStr(monitoredFolders.Count)} folders")
+                WriteToLog("YSExplorerOpen", $"Preparing to map {monitoredFolders.Count} folders")
 
                 ' The folder list is zero-based here, unlike the Outlook Selection.
-                For i = 0 To CInt(monitoredFolders.Count - 1)
+                For i = 0 To monitoredFolders.Count - 1
 
                     aMonitoredFolder = monitoredFolders.Item(i)
 
@@ -207,7 +194,7 @@ Failed:
                 ' These Tag strings must match the names passed to LoadButtonRule for buttons
                 ' 1 and 3 exactly, or the button press will not find its rule.
                 aRule.RuleId = 1
-                aRule.Tag = "Save Attachments (toolbar button)"
+                aRule.Tag = GlobalShared.m_ruleNameSaveAttachmentsToolbarButton
                 aRule.ConditionTypeAllWanted = True
                 aRule.SaveOptionsSaveAttachmentsWanted = True
                 rules.Add(aRule)
@@ -216,7 +203,7 @@ Failed:
                 aRule = New CRule()
                 aRule.Enabled = True
                 aRule.RuleId = 2
-                aRule.Tag = "Save Emails (toolbar button)"
+                aRule.Tag = GlobalShared.m_ruleNameSaveEmailsToolbarButton
                 aRule.ConditionTypeAllWanted = True
                 aRule.SaveOptionsSaveEmailsWanted = True
                 rules.Add(aRule)
@@ -257,7 +244,7 @@ Failed:
         'request to undergo a pause and reset while the first request is completely processed.
         GlobalShared.m_engine.YSSendMessageToModule("EngineQueue", "AttachmentSavePro; Status:Busy")
 
-        If buttonId = 1 Then 'save attachments toolbar button
+        If buttonId = m_explorerAttachmentSaveButtonId Then
 
             Dim promptBeforeFolderSave As Boolean
             Dim dlgType As Microsoft.VisualBasic.MsgBoxStyle
@@ -302,7 +289,7 @@ Failed:
 
             Dim rules As New CRules
 
-            Dim aRule As CRule = rules.LoadButtonRule("Save Attachments (toolbar button)")
+            Dim aRule As CRule = rules.LoadButtonRule(GlobalShared.m_ruleNameSaveAttachmentsToolbarButton)
             ' The save folder is fetched and the rule saved with new dates before any item is
             ' processed. A rule is stored even if no item matches.
             aRule.SaveOptionsRootSaveFolder = GlobalShared.FetchSaveFolder(aRule)
@@ -385,7 +372,7 @@ Failed:
             explorer = Nothing
             olApp = Nothing
 
-        ElseIf buttonId = 3 Then 'save emails toolbar button
+        ElseIf buttonId = m_explorerEmailSaveButtonId Then
 
             Dim promptBeforeFolderSave As Boolean
             Dim dlgType As Microsoft.VisualBasic.MsgBoxStyle
@@ -420,7 +407,7 @@ Failed:
 
             Dim rules As New CRules
 
-            Dim aRule As CRule = rules.LoadButtonRule("Save Emails (toolbar button)")
+            Dim aRule As CRule = rules.LoadButtonRule(GlobalShared.m_ruleNameSaveEmailsToolbarButton)
             aRule.SaveOptionsRootSaveFolder = GlobalShared.FetchSaveFolder(aRule)
             aRule.SaveOptionsSaveEmailsWanted = True
             aRule.DateModified = Now()
@@ -544,7 +531,7 @@ Failed:
 
 #End Region
 
-#Region "Unused API Functions"
+#Region "Other API Functions"
 
     ''' <summary>
     ''' Unlike YSExplorerOpen, this does not reset m_noToAllWanted.
@@ -573,7 +560,7 @@ Failed:
 
     End Function
 
-    Private Function IModuleAPI_YSInspectorDeactivate(ByVal inspector As Inspector) As Integer Implements IModuleAPI.YSInspectorDeactivate
+    Private Function YSInspectorDeactivate(ByVal inspector As Inspector) As Integer Implements IModuleAPI.YSInspectorDeactivate
 
     End Function
 
