@@ -13,7 +13,6 @@ Partial Public Class CAttachmentSavePro
         Dim rules As AttachmentSaveProShared.CRules
         Dim result As Boolean
         Dim resultOverall As Boolean
-        Dim olApp As Microsoft.Office.Interop.Outlook.Application
         Dim myFolder As AttachmentSaveProShared.COutlookFolder
         Dim itemGuid As Guid
 
@@ -65,8 +64,6 @@ Partial Public Class CAttachmentSavePro
 
             If result Then
                 resultOverall = False
-
-                olApp = AttachmentSaveProShared.GlobalShared.m_engine.olApp
 
                 If Not (olItem Is Nothing) Then
                     myFolder = New AttachmentSaveProShared.COutlookFolder()
@@ -160,7 +157,6 @@ errorhandler:
             lineNumber = 170
 
             If onFolder Then
-                lineNumber = 172
                 lineNumber = 18
                 matches = rule.IsAMatch(olItem)
                 WriteToLog("SaveOneItem", "Rule " & i & ": Matched conditions: " & matches)
@@ -172,7 +168,6 @@ errorhandler:
                         result = True
                     End If
                 End If
-            Else
             End If
 
             rule = Nothing
@@ -182,7 +177,7 @@ errorhandler:
 
 errorhandler:
 
-        CYSUtil.YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, CType(0, MsgBoxResult), "AttachmentSavePro.SaveOneItem")
+        CYSUtil.YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, 0, "AttachmentSavePro.SaveOneItem")
     End Function
 
     ''' <summary>
