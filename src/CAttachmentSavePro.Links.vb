@@ -93,7 +93,6 @@ Partial Public Class CAttachmentSavePro
 
             olAttachment = Nothing 'Release COM object
 
-NextLink:
         Next i
 
         olAttachments = Nothing
@@ -415,7 +414,7 @@ ErrHandler:
 
         End Select
 
-        lineNum = &HA
+        lineNum = 10
 
         WriteToLog("Connect.DeletedItems_ItemAdd", "Item: " & bodyFormat)
 
@@ -423,7 +422,7 @@ ErrHandler:
 
 
 
-        lineNum = &HB
+        lineNum = 11
 
         'DO DELETION HERE
         Dim objExplorer As Outlook.Explorer = m_olApp.ActiveExplorer()
@@ -454,11 +453,11 @@ ErrHandler:
             End If
 
 
-            lineNum = &HE
+            lineNum = 14
 
             While CheckForLink(body, depth, bodyFormat, fileName, itemOK)
                 Dim deleteIsOK As Boolean = False
-                lineNum = &H10
+                lineNum = 16
                 Dim fileFound As Boolean = My.Computer.FileSystem.FileExists(fileName)
                 lineNum = 18
                 If fileFound Then
@@ -474,7 +473,7 @@ ErrHandler:
                             frmD.LangStrings = m_langStrings
                             frmD.FileToBeDeletedPath = fileName
 
-                            Dim dResult As System.Windows.Forms.DialogResult = frmD.ShowDialog
+                            frmD.ShowDialog()
                             response = frmD.Response
                         End If
                         If response = 3 Then
@@ -496,7 +495,7 @@ ErrHandler:
 
 
                     End If
-                    lineNum = &H16
+                    lineNum = 22
                     If deleteIsOK Or m_yesToAllWanted Then
                         WriteToLog("Connect.DeletedItems_ItemAdd", "Calling FileExists: " & fileName)
 
@@ -516,7 +515,7 @@ ErrHandler:
 
         End If
 
-        lineNum = &H18
+        lineNum = 24
 
         If m_yesToAllWanted Or m_noToAllWanted Then
             m_resetCount = m_resetCount - 1
