@@ -15,13 +15,13 @@ Partial Public Class CAttachmentSavePro
     ' Purpose: This routine Ensures settings exist for AttachmentSavePro
     '
     Private Sub EnsureSettings()
-        Dim m_saveSetting As String
-        Dim m_olNS As [NameSpace]
-        Dim m_globalPath As String
+        Dim existingSetting As String
+        Dim olNs As [NameSpace]
+        Dim globalPath As String
 
         ' This call sits above the error handler, so a failure here reaches the caller instead of
         ' the message box below.
-        m_olNS = m_olApp.GetNamespace("MAPI")
+        olNs = m_olApp.GetNamespace("MAPI")
 
         On Error GoTo Do_Error
 
@@ -29,24 +29,24 @@ Partial Public Class CAttachmentSavePro
         ' Just check for one setting.  If there is one, assume
         ' we're cool.
 
-        m_saveSetting = GetSetting(CYSUtil.YSUtil_GetAppTitle, "AttachmentSavePro", "SaveAllAttachments", "Not Found")
+        existingSetting = GetSetting(CYSUtil.YSUtil_GetAppTitle, "AttachmentSavePro", "SaveAllAttachments", "Not Found")
         ' Only SaveAllAttachments is tested, so any other key that is deleted later is not
         ' recreated; GetSetting's own defaults in LoadSettings then apply.
-        If m_saveSetting = "Not Found" Then
+        If existingSetting = "Not Found" Then
             ' Settings do not exist, create them
 
             ' Add the current Inbox as the first folder
-            Dim m_Folder As MAPIFolder
+            Dim inboxFolder As MAPIFolder
             ' The folder keys are written before SaveAllAttachments, so if one of them fails, the
             ' next run still sees "Not Found" and writes everything again.
-            m_Folder = m_olNS.GetDefaultFolder(OlDefaultFolders.olFolderInbox)
+            inboxFolder = olNs.GetDefaultFolder(OlDefaultFolders.olFolderInbox)
 
-            SaveSetting(CYSUtil.YSUtil_GetAppTitle, "AttachmentSavePro", "FolderName1", m_Folder.Name)
-            SaveSetting(CYSUtil.YSUtil_GetAppTitle, "AttachmentSavePro", "FolderEntryId1", m_Folder.EntryID)
-            SaveSetting(CYSUtil.YSUtil_GetAppTitle, "AttachmentSavePro", "FolderStoreId1", m_Folder.StoreID)
+            SaveSetting(CYSUtil.YSUtil_GetAppTitle, "AttachmentSavePro", "FolderName1", inboxFolder.Name)
+            SaveSetting(CYSUtil.YSUtil_GetAppTitle, "AttachmentSavePro", "FolderEntryId1", inboxFolder.EntryID)
+            SaveSetting(CYSUtil.YSUtil_GetAppTitle, "AttachmentSavePro", "FolderStoreId1", inboxFolder.StoreID)
             ' FolderCount matches the numeric suffix of the folder keys, which starts at 1 here.
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, "AttachmentSavePro", "FolderCount", "1")
-            m_Folder = Nothing
+            inboxFolder = Nothing
 
             ' Set the defaults.
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, "AttachmentSavePro", "SaveAllAttachments", "1")
@@ -58,11 +58,11 @@ Partial Public Class CAttachmentSavePro
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, "AttachmentSavePro", "EmailFrom", "")
             ' The stored path keeps its trailing backslash, which matches the MyDocuments & "\"
             ' fallback in LoadSettings.
-            m_globalPath = CYSUtil.YSUtil_GetUserDefaultFolder(False) & "Saved Attachments\"
+            globalPath = CYSUtil.YSUtil_GetUserDefaultFolder(False) & "Saved Attachments\"
             ' The folder is created before its path is stored, so the saved SavePath points at a
             ' folder made on first run.
-            CYSUtil.YSUtil_MakeFullPath(m_globalPath)
-            SaveSetting(CYSUtil.YSUtil_GetAppTitle, "AttachmentSavePro", "SavePath", m_globalPath)
+            CYSUtil.YSUtil_MakeFullPath(globalPath)
+            SaveSetting(CYSUtil.YSUtil_GetAppTitle, "AttachmentSavePro", "SavePath", globalPath)
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, "AttachmentSavePro", "RemoveAttachment", "1")
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, "AttachmentSavePro", "AddURL", "1")
             SaveSetting(CYSUtil.YSUtil_GetAppTitle, "AttachmentSavePro", "RetainPaperclip", "1")
@@ -76,8 +76,8 @@ Partial Public Class CAttachmentSavePro
         End If
 
         ' bail
-        m_olNS = Nothing
-        ' Skips the handler on success; on error, m_olNS is left set and the user sees a message
+        olNs = Nothing
+        ' Skips the handler on success; on error, olNs is left set and the user sees a message
         ' box.
         Exit Sub
 
@@ -293,33 +293,31 @@ Do_Error:
     ''' through ActiveInspector or the inline response.
     ''' </summary>
     Private Sub m_ExplorerButtonClickTimer_TimerTick() Handles m_ExplorerButtonClickTimer.TimerTick
-        Dim retVal As Boolean
         Dim olcurrentexplorer As Explorer
 
         ' Create the inspector window object
-        Dim aobj As Object
-        Dim olNil As Inspector
+        Dim inlineResponse As Object
+        Dim olInspector As Inspector
 
         ' Stopped first so that each click runs ProcessClick only once.
         m_ExplorerButtonClickTimer.StopTimer()
 
         ' Try to see if we have an inspector window active
-        olNil = m_engine.olApp.ActiveInspector()
+        olInspector = m_engine.olApp.ActiveInspector()
 
         ' No inspector window is active, so use the inline response's inspector
-        If olNil Is Nothing Then
+        If olInspector Is Nothing Then
 
             olcurrentexplorer = m_engine.olApp.ActiveExplorer()
-            aobj = olcurrentexplorer.ActiveInlineResponse
+            inlineResponse = olcurrentexplorer.ActiveInlineResponse
             ' No response is open (not yet, or no longer), so there is nothing to process.
-            If aobj Is Nothing Then Exit Sub
-            olNil =
-            aobj.GetInspector()
-            olNil.Activate()
+            If inlineResponse Is Nothing Then Exit Sub
+            olInspector = inlineResponse.GetInspector()
+            olInspector.Activate()
         End If
 
         ' The index is always 0 here. Type and action come from the last event handler that ran.
-        retVal = ProcessClick(m_ProcessClickType, 0, m_ProcessClickAction)
+        ProcessClick(m_ProcessClickType, 0, m_ProcessClickAction)
 
     End Sub
 
@@ -452,7 +450,6 @@ Do_Error:
         ' Even when declaring as an Object.  Only when executing the document type returned.
         ' by the compiled version of VSTO is this running.
         itemTypeName = CYSUtil.OutlookTypeName(olInsp.CurrentItem)
-        Dim o As Object = olInsp.CurrentItem
         If itemTypeName = "MailItem" Then
             Return MapMailItem(olInsp)
         Else
