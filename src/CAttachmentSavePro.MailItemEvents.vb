@@ -19,7 +19,6 @@ Partial Public Class CAttachmentSavePro
     ''' to 10, so the lowest free slot is always taken first.
     ''' </summary>
     Private Function MapMeetingItem(ByRef olInsp As Microsoft.Office.Interop.Outlook.Inspector) As Boolean
-' parameters: olInsp
         On Error GoTo ErrorHandler
         ' The result stays False unless the assignment below completes, so a failed cast reaches
         ' the handler and the caller gets False.
@@ -62,7 +61,6 @@ ErrorHandler:
     ''' to 10, so the lowest free slot is always taken first.
     ''' </summary>
     Private Function MapReportItem(ByRef olInsp As Microsoft.Office.Interop.Outlook.Inspector) As Boolean
-' parameters: olInsp
         On Error GoTo ErrorHandler
         ' The result stays False unless the assignment below completes, so a failed cast reaches
         ' the handler and the caller gets False.
@@ -105,43 +103,33 @@ ErrorHandler:
     ''' ahead.
     ''' </summary>
     Private Sub m_olMailItem1_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem1.Forward
-' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 1, "Forward")
     End Sub
     Private Sub m_olMailItem2_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem2.Forward
-' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 2, "Forward")
     End Sub
     Private Sub m_olMailItem3_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem3.Forward
-' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 3, "Forward")
     End Sub
     Private Sub m_olMailItem4_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem4.Forward
-' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 4, "Forward")
     End Sub
     Private Sub m_olMailItem5_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem5.Forward
-' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 5, "Forward")
     End Sub
     Private Sub m_olMailItem6_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem6.Forward
-' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 6, "Forward")
     End Sub
     Private Sub m_olMailItem7_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem7.Forward
-' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 7, "Forward")
     End Sub
     Private Sub m_olMailItem8_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem8.Forward
-' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 8, "Forward")
     End Sub
     Private Sub m_olMailItem9_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem9.Forward
-' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", 9, "Forward")
     End Sub
     Private Sub m_olMailItem10_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem10.Forward
-' parameters: Forward, Cancel
         Cancel = ProcessClick("MailItem", m_demoLimit, "Forward")
     End Sub
 #End Region
@@ -152,43 +140,33 @@ ErrorHandler:
     ''' shared handler can tell the action apart. A True result cancels the reply.
     ''' </summary>
     Private Sub m_olMailItem1_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem1.Reply
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 1, "Reply")
     End Sub
     Private Sub m_olMailItem2_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem2.Reply
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 2, "Reply")
     End Sub
     Private Sub m_olMailItem3_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem3.Reply
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 3, "Reply")
     End Sub
     Private Sub m_olMailItem4_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem4.Reply
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 4, "Reply")
     End Sub
     Private Sub m_olMailItem5_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem5.Reply
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 5, "Reply")
     End Sub
     Private Sub m_olMailItem6_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem6.Reply
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 6, "Reply")
     End Sub
     Private Sub m_olMailItem7_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem7.Reply
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 7, "Reply")
     End Sub
     Private Sub m_olMailItem8_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem8.Reply
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 8, "Reply")
     End Sub
     Private Sub m_olMailItem9_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem9.Reply
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 9, "Reply")
     End Sub
     Private Sub m_olMailItem10_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem10.Reply
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", m_demoLimit, "Reply")
     End Sub
 #End Region
@@ -199,43 +177,33 @@ ErrorHandler:
     ''' ProcessClick compares against.
     ''' </summary>
     Private Sub m_olMailItem1_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem1.ReplyAll
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 1, "ReplyToAll")
     End Sub
     Private Sub m_olMailItem2_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem2.ReplyAll
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 2, "ReplyToAll")
     End Sub
     Private Sub m_olMailItem3_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem3.ReplyAll
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 3, "ReplyToAll")
     End Sub
     Private Sub m_olMailItem4_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem4.ReplyAll
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 4, "ReplyToAll")
     End Sub
     Private Sub m_olMailItem5_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem5.ReplyAll
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 5, "ReplyToAll")
     End Sub
     Private Sub m_olMailItem6_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem6.ReplyAll
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 6, "ReplyToAll")
     End Sub
     Private Sub m_olMailItem7_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem7.ReplyAll
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 7, "ReplyToAll")
     End Sub
     Private Sub m_olMailItem8_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem8.ReplyAll
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 8, "ReplyToAll")
     End Sub
     Private Sub m_olMailItem9_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem9.ReplyAll
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", 9, "ReplyToAll")
     End Sub
     Private Sub m_olMailItem10_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem10.ReplyAll
-' parameters: Response, Cancel
         Cancel = ProcessClick("MailItem", m_demoLimit, "ReplyToAll")
     End Sub
 #End Region
@@ -246,43 +214,33 @@ ErrorHandler:
     ''' untouched, so the send always proceeds.
     ''' </summary>
     Private Sub m_olMailItem1_Send(ByRef Cancel As Boolean) Handles m_olMailItem1.Send
-' parameters: Cancel
         m_olMailItem1 = Nothing
     End Sub
     Private Sub m_olMailItem2_Send(ByRef Cancel As Boolean) Handles m_olMailItem2.Send
-' parameters: Cancel
         m_olMailItem2 = Nothing
     End Sub
     Private Sub m_olMailItem3_Send(ByRef Cancel As Boolean) Handles m_olMailItem3.Send
-' parameters: Cancel
         m_olMailItem3 = Nothing
     End Sub
     Private Sub m_olMailItem4_Send(ByRef Cancel As Boolean) Handles m_olMailItem4.Send
-' parameters: Cancel
         m_olMailItem4 = Nothing
     End Sub
     Private Sub m_olMailItem5_Send(ByRef Cancel As Boolean) Handles m_olMailItem5.Send
-' parameters: Cancel
         m_olMailItem5 = Nothing
     End Sub
     Private Sub m_olMailItem6_Send(ByRef Cancel As Boolean) Handles m_olMailItem6.Send
-' parameters: Cancel
         m_olMailItem6 = Nothing
     End Sub
     Private Sub m_olMailItem7_Send(ByRef Cancel As Boolean) Handles m_olMailItem7.Send
-' parameters: Cancel
         m_olMailItem7 = Nothing
     End Sub
     Private Sub m_olMailItem8_Send(ByRef Cancel As Boolean) Handles m_olMailItem8.Send
-' parameters: Cancel
         m_olMailItem8 = Nothing
     End Sub
     Private Sub m_olMailItem9_Send(ByRef Cancel As Boolean) Handles m_olMailItem9.Send
-' parameters: Cancel
         m_olMailItem9 = Nothing
     End Sub
     Private Sub m_olMailItem10_Send(ByRef Cancel As Boolean) Handles m_olMailItem10.Send
-' parameters: Cancel
         m_olMailItem10 = Nothing
     End Sub
 #End Region
@@ -310,124 +268,124 @@ ErrorHandler:
                     jErr = 6
                     ' If the named slot is Nothing, reading EntryID raises an error. Control then
                     ' jumps to the handler and any entries after this one are not processed.
-                    entryID = CType(Me.m_olMailItem1, MailItem).EntryID
+                    entryID = m_olMailItem1.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMailItem2" Then
-                    entryID = CType(Me.m_olMailItem2, MailItem).EntryID
+                    entryID = m_olMailItem2.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMailItem3" Then
-                    entryID = CType(Me.m_olMailItem3, MailItem).EntryID
+                    entryID = m_olMailItem3.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMailItem4" Then
-                    entryID = CType(Me.m_olMailItem4, MailItem).EntryID
+                    entryID = m_olMailItem4.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMailItem5" Then
-                    entryID = CType(Me.m_olMailItem5, MailItem).EntryID
+                    entryID = m_olMailItem5.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMailItem6" Then
-                    entryID = CType(Me.m_olMailItem6, MailItem).EntryID
+                    entryID = m_olMailItem6.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMailItem7" Then
-                    entryID = CType(Me.m_olMailItem7, MailItem).EntryID
+                    entryID = m_olMailItem7.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMailItem8" Then
-                    entryID = CType(Me.m_olMailItem8, MailItem).EntryID
+                    entryID = m_olMailItem8.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMailItem9" Then
-                    entryID = CType(Me.m_olMailItem9, MailItem).EntryID
+                    entryID = m_olMailItem9.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMailItem10" Then
-                    entryID = CType(Me.m_olMailItem10, MailItem).EntryID
+                    entryID = m_olMailItem10.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olPostItem1" Then
-                    entryID = CType(Me.m_olPostItem1, PostItem).EntryID
+                    entryID = m_olPostItem1.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olPostItem2" Then
-                    entryID = CType(Me.m_olPostItem2, PostItem).EntryID
+                    entryID = m_olPostItem2.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olPostItem3" Then
-                    entryID = CType(Me.m_olPostItem3, PostItem).EntryID
+                    entryID = m_olPostItem3.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olPostItem4" Then
-                    entryID = CType(Me.m_olPostItem4, PostItem).EntryID
+                    entryID = m_olPostItem4.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olPostItem5" Then
-                    entryID = CType(Me.m_olPostItem5, PostItem).EntryID
+                    entryID = m_olPostItem5.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olPostItem6" Then
-                    entryID = CType(Me.m_olPostItem6, PostItem).EntryID
+                    entryID = m_olPostItem6.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olPostItem7" Then
-                    entryID = CType(Me.m_olPostItem7, PostItem).EntryID
+                    entryID = m_olPostItem7.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olPostItem8" Then
-                    entryID = CType(Me.m_olPostItem8, PostItem).EntryID
+                    entryID = m_olPostItem8.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olPostItem9" Then
-                    entryID = CType(Me.m_olPostItem9, PostItem).EntryID
+                    entryID = m_olPostItem9.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olPostItem10" Then
-                    entryID = CType(Me.m_olPostItem10, PostItem).EntryID
+                    entryID = m_olPostItem10.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMeetingItem1" Then
-                    entryID = CType(Me.m_olMeetingItem1, MeetingItem).EntryID
+                    entryID = m_olMeetingItem1.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMeetingItem2" Then
-                    entryID = CType(Me.m_olMeetingItem2, MeetingItem).EntryID
+                    entryID = m_olMeetingItem2.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMeetingItem3" Then
-                    entryID = CType(Me.m_olMeetingItem3, MeetingItem).EntryID
+                    entryID = m_olMeetingItem3.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMeetingItem4" Then
-                    entryID = CType(Me.m_olMeetingItem4, MeetingItem).EntryID
+                    entryID = m_olMeetingItem4.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMeetingItem5" Then
-                    entryID = CType(Me.m_olMeetingItem5, MeetingItem).EntryID
+                    entryID = m_olMeetingItem5.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMeetingItem6" Then
-                    entryID = CType(Me.m_olMeetingItem6, MeetingItem).EntryID
+                    entryID = m_olMeetingItem6.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMeetingItem7" Then
-                    entryID = CType(Me.m_olMeetingItem7, MeetingItem).EntryID
+                    entryID = m_olMeetingItem7.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMeetingItem8" Then
-                    entryID = CType(Me.m_olMeetingItem8, MeetingItem).EntryID
+                    entryID = m_olMeetingItem8.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMeetingItem9" Then
-                    entryID = CType(Me.m_olMeetingItem9, MeetingItem).EntryID
+                    entryID = m_olMeetingItem9.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olMeetingItem10" Then
-                    entryID = CType(Me.m_olMeetingItem10, MeetingItem).EntryID
+                    entryID = m_olMeetingItem10.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olReportItem1" Then
-                    entryID = CType(Me.m_olReportItem1, ReportItem).EntryID
+                    entryID = m_olReportItem1.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olReportItem2" Then
-                    entryID = CType(Me.m_olReportItem2, ReportItem).EntryID
+                    entryID = m_olReportItem2.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olReportItem3" Then
-                    entryID = CType(Me.m_olReportItem3, ReportItem).EntryID
+                    entryID = m_olReportItem3.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olReportItem4" Then
-                    entryID = CType(Me.m_olReportItem4, ReportItem).EntryID
+                    entryID = m_olReportItem4.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olReportItem5" Then
-                    entryID = CType(Me.m_olReportItem5, ReportItem).EntryID
+                    entryID = m_olReportItem5.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olReportItem6" Then
-                    entryID = CType(Me.m_olReportItem6, ReportItem).EntryID
+                    entryID = m_olReportItem6.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olReportItem7" Then
-                    entryID = CType(Me.m_olReportItem7, ReportItem).EntryID
+                    entryID = m_olReportItem7.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olReportItem8" Then
-                    entryID = CType(Me.m_olReportItem8, ReportItem).EntryID
+                    entryID = m_olReportItem8.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olReportItem9" Then
-                    entryID = CType(Me.m_olReportItem9, ReportItem).EntryID
+                    entryID = m_olReportItem9.EntryID
                     Call AddToUserSavedList(entryID)
                 ElseIf m_pendingList.Item(i) = "m_olReportItem10" Then
-                    entryID = CType(Me.m_olReportItem10, ReportItem).EntryID
+                    entryID = m_olReportItem10.EntryID
                     Call AddToUserSavedList(entryID)
                 End If
                 jErr = 20
