@@ -1,6 +1,5 @@
 Imports ElnetoShared.CYSUtil
 Imports ElnetoInterfaceEngine.CModuleAPI
-Imports ElnetoShared.CConstants
 
 Partial Public Class CAttachmentSavePro
     Implements ElnetoInterfaceEngine.IModuleAPI
@@ -107,21 +106,13 @@ Err1:
     Private Function CloseItem(ByRef olItem As Object) As Integer
         On Error GoTo Err1
 
-        Dim oOutlook As Microsoft.Office.Interop.Outlook.Application
-
-        Dim oSetting As eAttachmentSaveProSetting
-
         CloseItem = 0
-
-        oOutlook = Nothing
 
         Exit Function
 
 Err1:
         Dim lineNum As Int32
         YSUtil_MsgBox("Error occurred at line " & lineNum & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AttachmentSavePro.CloseItem")
-
-        oOutlook = Nothing
     End Function
 
     '-----------------------------------

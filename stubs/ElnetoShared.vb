@@ -242,11 +242,4 @@ Namespace ElnetoShared
         End Function
     End Class
 
-    Public Class CConstants
-        ''' <summary>The module's settings.</summary>
-        Public Enum eAttachmentSaveProSetting
-            PredefinedDeleteOption
-        End Enum
-    End Class
-
 End Namespace
