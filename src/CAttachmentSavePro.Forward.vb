@@ -36,11 +36,11 @@ Partial Public Class CAttachmentSavePro
             If (insp Is Nothing) Then ' on Explorer form response window
                 Dim exp As Outlook.Explorer = GlobalShared.m_engine.olApp.ActiveExplorer()
 
-                Dim objThing = exp.ActiveInlineResponse
+                Dim inlineResponse = exp.ActiveInlineResponse
 
                 ' GetInspector gives the inline response its own Inspector, so the code after this
                 ' block can read CurrentItem the same way as for a popped-out window.
-                insp = objThing.GetInspector
+                insp = inlineResponse.GetInspector
 
                 ' Activation must come before the body is read; see the note below DoEvents.
                 insp.Activate()
@@ -54,7 +54,7 @@ Partial Public Class CAttachmentSavePro
 
             ' Note that you cannot access the body of an inline response inspector until after it has been activated.
 
-            Dim theSelectedObject = CType(insp.CurrentItem, Object)
+            Dim theSelectedObject = insp.CurrentItem
 
             Dim selitem As String = TypeName(theSelectedObject)
 
@@ -139,7 +139,7 @@ Partial Public Class CAttachmentSavePro
             ' or nothing happens and False is returned.
             If theIndex = 1 Then
 
-                If theTypeName = ("MailItem") Then
+                If theTypeName = "MailItem" Then
 
                     Dim fwdMsgMailItem = CObj(m_olMailItem1).Forward
 
@@ -219,7 +219,7 @@ Partial Public Class CAttachmentSavePro
                 End If
             ElseIf theIndex = 2 Then
 
-                If theTypeName = ("MailItem") Then
+                If theTypeName = "MailItem" Then
 
                     Dim fwdMsgMailItem = CObj(m_olMailItem2).Forward
 
@@ -287,7 +287,7 @@ Partial Public Class CAttachmentSavePro
 
             ElseIf theIndex = 3 Then
 
-                If theTypeName = ("MailItem") Then
+                If theTypeName = "MailItem" Then
 
                     Dim fwdMsgMailItem = CObj(m_olMailItem3).Forward
 
@@ -355,7 +355,7 @@ Partial Public Class CAttachmentSavePro
 
             ElseIf theIndex = 4 Then
 
-                If theTypeName = ("MailItem") Then
+                If theTypeName = "MailItem" Then
 
                     Dim fwdMsgMailItem = CObj(m_olMailItem4).Forward
 
@@ -424,7 +424,7 @@ Partial Public Class CAttachmentSavePro
 
             ElseIf theIndex = 5 Then
 
-                If theTypeName = ("MailItem") Then
+                If theTypeName = "MailItem" Then
 
                     Dim fwdMsgMailItem = CObj(m_olMailItem5).Forward
 
@@ -492,7 +492,7 @@ Partial Public Class CAttachmentSavePro
 
             ElseIf theIndex = 6 Then
 
-                If theTypeName = ("MailItem") Then
+                If theTypeName = "MailItem" Then
 
                     Dim fwdMsgMailItem = CObj(m_olMailItem6).Forward
 
@@ -560,7 +560,7 @@ Partial Public Class CAttachmentSavePro
 
             ElseIf theIndex = 7 Then
 
-                If theTypeName = ("MailItem") Then
+                If theTypeName = "MailItem" Then
 
                     Dim fwdMsgMailItem = CObj(m_olMailItem7).Forward
 
@@ -628,7 +628,7 @@ Partial Public Class CAttachmentSavePro
 
             ElseIf theIndex = 8 Then
 
-                If theTypeName = ("MailItem") Then
+                If theTypeName = "MailItem" Then
 
                     Dim fwdMsgMailItem = CObj(m_olMailItem8).Forward
 
@@ -695,7 +695,7 @@ Partial Public Class CAttachmentSavePro
                 End If
             ElseIf theIndex = 9 Then
 
-                If theTypeName = ("MailItem") Then
+                If theTypeName = "MailItem" Then
 
                     Dim fwdMsgMailItem = CObj(m_olMailItem9).Forward
 
@@ -766,7 +766,7 @@ Partial Public Class CAttachmentSavePro
                 ' This branch uses the tenth set of fields. It is tested only after 1 to 9 have
                 ' failed, so it takes effect only when m_demoLimit holds some other value; if
                 ' m_demoLimit equals one of them, that earlier branch runs instead.
-                If theTypeName = ("MailItem") Then
+                If theTypeName = "MailItem" Then
 
                     Dim fwdMsgMailItem = CObj(m_olMailItem10).Forward
 

@@ -45,8 +45,8 @@ Partial Public Class CAttachmentSavePro
             ' The type is checked by name so that each item can be handled through its own
             ' interface. An item of any other type is left unchanged and unsaved, and the function
             ' still returns True.
-            Dim theTypeName1 As String = OutlookTypeName(olTarget)
-            If theTypeName1 = "MailItem" Then
+            Dim targetTypeName As String = OutlookTypeName(olTarget)
+            If targetTypeName = "MailItem" Then
                 Dim olMailItem As MailItem = olTarget
                 JustEraseLinks(olMailItem)
                 ' The current item is saved in place so the removed links stay removed. The
@@ -54,17 +54,17 @@ Partial Public Class CAttachmentSavePro
                 olMailItem.Save()
                 ' Only clears this local reference; the item stays open in its window.
                 olMailItem = Nothing
-            ElseIf theTypeName1 = "PostItem" Then
+            ElseIf targetTypeName = "PostItem" Then
                 Dim olPostItem As PostItem = olTarget
                 JustEraseLinks(olPostItem)
                 olPostItem.Save()
                 olPostItem = Nothing
-            ElseIf theTypeName1 = "MeetingItem" Then
+            ElseIf targetTypeName = "MeetingItem" Then
                 Dim olMeetingItem As MeetingItem = olTarget
                 JustEraseLinks(olMeetingItem)
                 olMeetingItem.Save()
                 olMeetingItem = Nothing
-            ElseIf theTypeName1 = "ReportItem" Then
+            ElseIf targetTypeName = "ReportItem" Then
                 Dim olReportItem As ReportItem = olTarget
                 JustEraseLinks(olReportItem)
                 olReportItem.Save()

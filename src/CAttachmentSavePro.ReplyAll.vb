@@ -48,7 +48,7 @@ Partial Public Class CAttachmentSavePro
             Dim theInspector As Microsoft.Office.Interop.Outlook.Inspector
             theApp = AttachmentSaveProShared.GlobalShared.m_engine.olApp
             theInspector = theApp.ActiveInspector
-            If theInspector Is Nothing = True Then
+            If theInspector Is Nothing Then
                 ' In this case, the reason is likely that we are sitting on the
                 '  Inline Response form and the wrong API is getting it.
                 Dim expl As Microsoft.Office.Interop.Outlook.Explorer
