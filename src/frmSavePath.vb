@@ -70,7 +70,7 @@ Friend Class frmSavePath
 		Select Case SaveFileDialog1.ShowDialog()
 
 			' Only OK stores a new folder, and Cancel leaves the stored folder unchanged.
-			Case MsgBoxResult.Ok
+			Case DialogResult.OK
 				SaveAs = SaveFileDialog1.FileName
 
 				' Save the path
@@ -91,6 +91,6 @@ Friend Class frmSavePath
 
 errHandler:
 		SaveAs = ""
-		ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, CType(0, MsgBoxResult), "AttachmentSave.SaveAs")
+		ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 0, "AttachmentSave.SaveAs")
 	End Function
 End Class
