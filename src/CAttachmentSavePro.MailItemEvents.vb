@@ -13,7 +13,7 @@ Imports ElnetoShared.eSMTP
 Partial Public Class CAttachmentSavePro
     Implements ElnetoInterfaceEngine.IModuleAPI
 
-#Region "Partial Methods"
+#Region "Item Slots and Mail Item Events"
     ''' <summary>
     ''' Stores the inspector's current item in the first empty meeting slot, checked in order from 1
     ''' to 10, so the lowest free slot is always taken first.

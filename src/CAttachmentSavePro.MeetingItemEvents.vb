@@ -12,7 +12,7 @@ Imports System.Drawing
 Partial Public Class CAttachmentSavePro
     Implements ElnetoInterfaceEngine.IModuleAPI
 
-#Region "Supporting Items"
+#Region "Post, Meeting and Report Item Events"
 
     ''' <summary>
     ''' Close handler for the post item in slot 9. Cancel starts True, so the close stays blocked

@@ -16,7 +16,7 @@ Imports Microsoft.Office.Interop
 Partial Public Class CAttachmentSavePro
     Implements ElnetoInterfaceEngine.IModuleAPI
 
-#Region "CopyExplorerItem Methods"
+#Region "Report Item Write and Close Events"
 
     ''' <summary>
     ''' A new item has no EntryID until its first save lands in the store, so it is queued under the
