@@ -1038,13 +1038,13 @@ lHandler:
 
                     Dim bFoundIt As Boolean = False
                     Dim recip1 As Outlook.Recipient
-                    Dim folders1 As Outlook.Recipients
-                    folders1 = olMailItem.Recipients
+                    Dim recipients As Outlook.Recipients
+                    recipients = olMailItem.Recipients
                     ' Outlook collections are 1-based. Each recipient is tried by display name
                     ' first, then by SMTP address, and the first hit ends the loop. An email with
                     ' no recipients fails this condition.
-                    For i = 1 To folders1.Count
-                        recip1 = folders1.Item(i)
+                    For i = 1 To recipients.Count
+                        recip1 = recipients.Item(i)
 
                         Call WriteToLog("CRule.IsAMatch", "Comparing email To: " & recip1.Name & " [" & recip1.Address & "]")
                         If CYSUtil.YSUtil_CompareFilter(recip1.Name, Me.m_conditionToValue) Then
@@ -1065,7 +1065,7 @@ lHandler:
                     Else
                         bIsAMatch = False
                     End If
-                    folders1 = Nothing
+                    recipients = Nothing
 
                 End If
             End If
@@ -1110,12 +1110,12 @@ lHandler:
 
                     Dim bFoundIt As Boolean = False
                     Dim attach1 As Outlook.Attachment
-                    Dim folders6 As Outlook.Attachments
-                    folders6 = olMailItem.Attachments
+                    Dim attachments As Outlook.Attachments
+                    attachments = olMailItem.Attachments
                     ' Any one attachment whose file name passes the filter satisfies this
                     ' condition. An email without attachments fails it.
-                    For i = 1 To folders6.Count
-                        attach1 = folders6.Item(i)
+                    For i = 1 To attachments.Count
+                        attach1 = attachments.Item(i)
 
                         Call WriteToLog("CRule.IsAMatch", "Comparing attachment: " & attach1.FileName)
 
@@ -1134,7 +1134,7 @@ lHandler:
                     Else
                         bIsAMatch = False
                     End If
-                    folders6 = Nothing
+                    attachments = Nothing
 
                 End If
             End If
@@ -1147,12 +1147,12 @@ lHandler:
 
                     Dim bFoundIt As Boolean = False
                     Dim attach2 As Redemption.Attachment
-                    Dim folders7 As Redemption.Attachments
-                    folders7 = olMailItem.Attachments
+                    Dim rdoAttachments As Redemption.Attachments
+                    rdoAttachments = olMailItem.Attachments
                     ' One visible attachment that passes the size test is enough. An email with no
                     ' visible attachments fails this condition.
-                    For i = 1 To folders7.Count
-                        attach2 = folders7.Item(i)
+                    For i = 1 To rdoAttachments.Count
+                        attach2 = rdoAttachments.Item(i)
                         ' Hidden attachments are skipped and never count toward the size test.
                         ' Hidden is read late bound through CObj.
                         If Not CObj(attach2).Hidden Then
@@ -1189,7 +1189,7 @@ lHandler:
                     Else
                         bIsAMatch = False
                     End If
-                    folders7 = Nothing
+                    rdoAttachments = Nothing
 
                 End If
             End If
