@@ -87,7 +87,7 @@ Public Class CRule
     ''' <summary>
     ''' 0 marks the email read, 1 marks it unread, and any other value leaves it unchanged.
     ''' </summary>
-    Private m_actionsPostProcessEmail As Integer = 0
+    Private m_actionsPostProcessEmail As Integer = GlobalShared.m_optPostProcessing_read
     Private m_actionsDeleteWanted As Boolean = False
     Private m_actionsMoveToFolderWanted As Boolean = False
     Private m_actionsMoveToFolderName As String = ""
@@ -890,9 +890,9 @@ lHandler:
         End If
         ' This follows SaveEmailAndAttachments: 0 means read, 1 means unread, and any other value
         ' adds nothing.
-        If Me.m_actionsPostProcessEmail = 0 Then
+        If Me.m_actionsPostProcessEmail = GlobalShared.m_optPostProcessing_read Then
             s2 &= " and mark the email as read"
-        ElseIf Me.m_actionsPostProcessEmail = 1 Then
+        ElseIf Me.m_actionsPostProcessEmail = GlobalShared.m_optPostProcessing_unread Then
             s2 &= " and mark the email as unread"
         End If
         If Me.m_actionsMoveToFolderWanted Then
@@ -1413,10 +1413,10 @@ lHandler:
             Call WriteToLog("CRule.SaveEmailAndAttachments", "Post Process Email Action: " & Me.m_actionsPostProcessEmail)
             ' 0 marks the email read and 1 marks it unread. Any other value leaves the read state
             ' unchanged.
-            If (Me.m_actionsPostProcessEmail = 0) Then
+            If (Me.m_actionsPostProcessEmail = GlobalShared.m_optPostProcessing_read) Then
                 Call WriteToLog("CRule.SaveEmailAndAttachments", "Setting email to 'Read'")
                 olItem.UnRead = False
-            ElseIf (Me.m_actionsPostProcessEmail = 1) Then
+            ElseIf (Me.m_actionsPostProcessEmail = GlobalShared.m_optPostProcessing_unread) Then
                 Call WriteToLog("CRule.SaveEmailAndAttachments", "Setting email to 'Unread'")
                 olItem.UnRead = True
             End If

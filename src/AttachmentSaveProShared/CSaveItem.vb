@@ -341,7 +341,7 @@ HandleError:
         retBool = True
 
         '*** change email properties:
-        If m_rule.ActionsPostProcessEmail = 0 Then
+        If m_rule.ActionsPostProcessEmail = GlobalShared.m_optPostProcessing_read Then
             olMailItem.UnRead = False
         Else
             olMailItem.UnRead = True
