@@ -1337,7 +1337,7 @@ HandleError:
     ''' Exchange sender cannot be resolved, and an empty string after an error.
     ''' </summary>
     Private Function GetSenderSMTPAddress(ByVal mail As Object) As String
-        Dim PR_SENDER_EMAIL_ADDRESS As String = "http://schemas.microsoft.com/mapi/proptag/0x39FE001E"
+        Dim PR_SMTP_ADDRESS As String = "http://schemas.microsoft.com/mapi/proptag/0x39FE001E"
 
         Try
             If mail Is Nothing Then
@@ -1354,7 +1354,7 @@ HandleError:
                             Return Nothing
                         End If
                     Else
-                        Return TryCast(sender.PropertyAccessor.GetProperty(PR_SENDER_EMAIL_ADDRESS), String)
+                        Return TryCast(sender.PropertyAccessor.GetProperty(PR_SMTP_ADDRESS), String)
                     End If
                 Else
                     Return Nothing
