@@ -127,15 +127,15 @@ HandleError:
         '  or C:\Temp\Folder 2\This is the email subject.msg
         '  if user requested to rename it using a keyword.
         Dim FullPathFilename As String = ""
-        Dim sTempHTMLFilename As String = ""
+        Dim emailExtension As String = ""
         Dim tempPostPathFixer As String = ""
         Dim emailPath As String = ""
 
         Dim retBool As Boolean
         Dim returnPath As Boolean
-        Dim bSplitErr As Integer
+        Dim pathLength As Integer
         Dim emailSubject As String
-        Dim sTempHTMLContents As String
+        Dim emailBaseName As String
         Dim haveRenamed As Boolean
 
         retBool = False
@@ -197,26 +197,26 @@ HandleError:
 
         'determine extension
         If m_rule.SaveOptionsEmailFormat = Redemption.rdoSaveAsType.olDoc Then
-            sTempHTMLFilename = ".docx"
+            emailExtension = ".docx"
         ElseIf m_rule.SaveOptionsEmailFormat = Redemption.rdoSaveAsType.olHTML Then
-            sTempHTMLFilename = ".html"
+            emailExtension = ".html"
         ElseIf m_rule.SaveOptionsEmailFormat = Redemption.rdoSaveAsType.olMHTML Then
-            sTempHTMLFilename = ".mht"
+            emailExtension = ".mht"
         ElseIf m_rule.SaveOptionsEmailFormat = Redemption.rdoSaveAsType.olMSG Or m_rule.SaveOptionsEmailFormat = Redemption.rdoSaveAsType.olMSGUnicode Then
-            sTempHTMLFilename = ".msg"
+            emailExtension = ".msg"
         ElseIf m_rule.SaveOptionsEmailFormat = Redemption.rdoSaveAsType.olRTF Then
-            sTempHTMLFilename = ".rtf"
+            emailExtension = ".rtf"
         ElseIf m_rule.SaveOptionsEmailFormat = Redemption.rdoSaveAsType.olTemplate Then
-            sTempHTMLFilename = ".oft"
+            emailExtension = ".oft"
         ElseIf m_rule.SaveOptionsEmailFormat = Redemption.rdoSaveAsType.olTXT Then
-            sTempHTMLFilename = ".txt"
+            emailExtension = ".txt"
         End If
 
         ' Held as Object so the second save can swap in a different format value.
         Dim fmat As Object = m_rule.SaveOptionsEmailFormat
 
         emailSubject = olMailItem.Subject
-        sTempHTMLContents = CYSUtil.YSUtil_MakeValidFileName(emailSubject)
+        emailBaseName = CYSUtil.YSUtil_MakeValidFileName(emailSubject)
 
         ' Check automatic rename wanted
         haveRenamed = m_rule.SaveOptionsAutomaticRenameWanted
@@ -224,19 +224,19 @@ HandleError:
         ' in the keywords expands to the subject for email files.
         If haveRenamed Then
             ' rename from options... basically the subject line
-            sTempHTMLContents = RenameIt(olMailItem, sTempHTMLContents)
+            emailBaseName = RenameIt(olMailItem, emailBaseName)
         End If
 
         'makes sure length is within path restrictions
-        bSplitErr = Len(emailPath) + Len(sTempHTMLContents)
+        pathLength = Len(emailPath) + Len(emailBaseName)
 
-        If Not bSplitErr < REMAINING_PATH_POSITIONS - Len(sTempHTMLFilename) Then
+        If Not pathLength < REMAINING_PATH_POSITIONS - Len(emailExtension) Then
             ' Too many characters in subject line.
-            bSplitErr = REMAINING_PATH_POSITIONS - Len(emailPath) - Len(sTempHTMLFilename)
-            sTempHTMLContents = Microsoft.VisualBasic.Left(sTempHTMLContents, bSplitErr)
+            pathLength = REMAINING_PATH_POSITIONS - Len(emailPath) - Len(emailExtension)
+            emailBaseName = Microsoft.VisualBasic.Left(emailBaseName, pathLength)
         End If
 
-        FullPathFilename = emailPath & sTempHTMLContents & sTempHTMLFilename
+        FullPathFilename = emailPath & emailBaseName & emailExtension
 
         If m_rule.SaveOptionsRenameOverwriteWanted Then
             ' Check file vs options, delete if true
@@ -250,7 +250,7 @@ HandleError:
             Dim counter As Integer = 0
             Do Until Not My.Computer.FileSystem.FileExists(FullPathFilename)
                 counter += 1
-                FullPathFilename = emailPath & sTempHTMLContents & "-" & CStr(counter) & sTempHTMLFilename
+                FullPathFilename = emailPath & emailBaseName & "-" & CStr(counter) & emailExtension
             Loop
 
         End If
@@ -281,15 +281,15 @@ HandleError:
         If choice = 0 Then
             saveItemTwice = True
             fmat = Outlook.OlSaveAsType.olMSG
-            sTempHTMLFilename = ".msg"
+            emailExtension = ".msg"
         ElseIf choice = 1 Then
             saveItemTwice = True
             fmat = Outlook.OlSaveAsType.olHTML
-            sTempHTMLFilename = ".html"
+            emailExtension = ".html"
         ElseIf choice = 2 Then
             saveItemTwice = True
             fmat = Outlook.OlSaveAsType.olTXT
-            sTempHTMLFilename = ".txt"
+            emailExtension = ".txt"
         End If
 
         ' The name is rebuilt exactly as for the first copy. If both copies share an extension,
@@ -297,23 +297,23 @@ HandleError:
         ' "-N" suffix.
         If saveItemTwice Then
             emailSubject = olMailItem.Subject
-            sTempHTMLContents = CYSUtil.YSUtil_MakeValidFileName(emailSubject)
+            emailBaseName = CYSUtil.YSUtil_MakeValidFileName(emailSubject)
 
             haveRenamed = m_rule.SaveOptionsAutomaticRenameWanted
             If haveRenamed Then
                 ' rename from options... basically the subject line
-                sTempHTMLContents = RenameIt(olMailItem, sTempHTMLContents)
+                emailBaseName = RenameIt(olMailItem, emailBaseName)
             End If
 
-            bSplitErr = Len(emailPath) + Len(sTempHTMLContents)
+            pathLength = Len(emailPath) + Len(emailBaseName)
 
-            If Not bSplitErr < REMAINING_PATH_POSITIONS - Len(sTempHTMLFilename) Then
+            If Not pathLength < REMAINING_PATH_POSITIONS - Len(emailExtension) Then
                 ' Too many characters in subject line.
-                bSplitErr = REMAINING_PATH_POSITIONS - Len(emailPath) - Len(sTempHTMLFilename)
-                sTempHTMLContents = Microsoft.VisualBasic.Left(sTempHTMLContents, bSplitErr)
+                pathLength = REMAINING_PATH_POSITIONS - Len(emailPath) - Len(emailExtension)
+                emailBaseName = Microsoft.VisualBasic.Left(emailBaseName, pathLength)
             End If
 
-            FullPathFilename = emailPath & sTempHTMLContents & sTempHTMLFilename
+            FullPathFilename = emailPath & emailBaseName & emailExtension
 
             If m_rule.SaveOptionsRenameOverwriteWanted Then
                 ' Check file vs options, delete if true
@@ -326,7 +326,7 @@ HandleError:
                 Dim counter As Integer = 0
                 Do Until Not My.Computer.FileSystem.FileExists(FullPathFilename)
                     counter += 1
-                    FullPathFilename = emailPath & sTempHTMLContents & "-" & CStr(counter) & sTempHTMLFilename
+                    FullPathFilename = emailPath & emailBaseName & "-" & CStr(counter) & emailExtension
                 Loop
             End If
 
@@ -378,7 +378,7 @@ HandleError:
 
         Dim sAttachmentName As String = ""
 
-        Dim bSplitErr As Integer
+        Dim pathLength As Integer
 
         Dim sMsg As String
 
@@ -645,11 +645,11 @@ HandleError:
                             curLineNumber = 34
                             ' With a 60-character folder and ".pdf", a name of 184 or more
                             ' characters is cut to 184.
-                            bSplitErr = Len(tempPostPathFixer) + Len(AttachmentNameWithoutExtension)
-                            If Not bSplitErr < REMAINING_PATH_POSITIONS - Len(AttachmentExtension) Then
+                            pathLength = Len(tempPostPathFixer) + Len(AttachmentNameWithoutExtension)
+                            If Not pathLength < REMAINING_PATH_POSITIONS - Len(AttachmentExtension) Then
                                 ' Too many characters in folder name
-                                bSplitErr = REMAINING_PATH_POSITIONS - Len(tempPostPathFixer) - Len(AttachmentExtension)
-                                AttachmentNameWithoutExtension = Microsoft.VisualBasic.Left(AttachmentNameWithoutExtension, bSplitErr)
+                                pathLength = REMAINING_PATH_POSITIONS - Len(tempPostPathFixer) - Len(AttachmentExtension)
+                                AttachmentNameWithoutExtension = Microsoft.VisualBasic.Left(AttachmentNameWithoutExtension, pathLength)
                             End If
 
 
