@@ -399,7 +399,7 @@ HandleError:
         Dim AttachmentNameWithoutExtension As String = ""
         Dim AttachmentExtension As String = ""
 
-        Dim avFilename As Integer
+        Dim filterSizeKB As Integer
         Dim nFilterQuantifier As String
 
         retBool = False
@@ -534,7 +534,7 @@ HandleError:
                         sFilterFilename = m_rule.ConditionFilenameValue
                         sFilterFilename = LCase(sFilterFilename)
 
-                        avFilename = m_rule.ConditionAttachmentSizeValue
+                        filterSizeKB = m_rule.ConditionAttachmentSizeValue
                         nFilterQuantifier = m_rule.ConditionAttachmentSizeQuantifierValue 'greater than or less than
                         nFilterQuantifier = LCase(nFilterQuantifier)
 
@@ -572,7 +572,7 @@ HandleError:
                         ' product and goes to HandleError.
                         If filterSize Then
                             If nFilterQuantifier = "less" Then
-                                If olAtt.Size > avFilename * 1024 Then
+                                If olAtt.Size > filterSizeKB * 1024 Then
                                     proceedFilter = False
                                     If retainedPaperclip Then
                                         retainP = m_rule.SaveOptionsRetainPaperclipWanted
@@ -581,7 +581,7 @@ HandleError:
                                     End If
                                 End If
                             Else
-                                If olAtt.Size < avFilename * 1024 Then
+                                If olAtt.Size < filterSizeKB * 1024 Then
                                     proceedFilter = False
                                     If retainedPaperclip Then
                                         retainP = m_rule.SaveOptionsRetainPaperclipWanted
@@ -1286,11 +1286,11 @@ HandleError:
 
             GlobalShared.WriteToLog(procname, "Replacement attachment save: " & attachNameClean)
 
-            Dim P3 As Integer
+            Dim attachmentNamePos As Integer
 
-            P3 = renameStr.IndexOf("<attachment name>", System.StringComparison.OrdinalIgnoreCase)          'find <attachment name>
+            attachmentNamePos = renameStr.IndexOf("<attachment name>", System.StringComparison.OrdinalIgnoreCase)          'find <attachment name>
 
-            If P3 = -1 Then
+            If attachmentNamePos = -1 Then
                 GoTo Done
             Else
                 renameStr = Replace(
