@@ -35,13 +35,9 @@ Public Class CRules
     ' Retrieves the item from the collection at the pointed element
     Public Function Item(ByVal index As Integer) As CRule
 
-        Dim myRule As CRule
-
         ' The index is zero-based; an index outside 0 to Count - 1 raises, as there is no handler
         ' here.
-        myRule = CType(m_rules.Item(index), CRule)
-
-        Return myRule
+        Return CType(m_rules.Item(index), CRule)
 
     End Function
 

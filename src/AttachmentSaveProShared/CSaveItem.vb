@@ -602,7 +602,6 @@ HandleError:
                         ' attachment.
                         If Not String.IsNullOrWhiteSpace(exclusions) Then
                             Dim valueArray As String() = Split(exclusions, ";")
-                            valueArray = Split(exclusions, ";")
                             Dim arrayCount As Integer = UBound(valueArray)
                             Dim j As Integer
 
@@ -727,8 +726,7 @@ HandleError:
                             ' URL
                             If addURL Then
                                 curLineNumber = 48
-                                Dim aloc As String = m_rule.SaveOptionsLinkLocation
-                                retBool = UpdateEmailBody(olMailItem, "file:///" & FullPathFilename, aloc)
+                                retBool = UpdateEmailBody(olMailItem, "file:///" & FullPathFilename, m_rule.SaveOptionsLinkLocation)
 
 
                                 If retBool Then
