@@ -860,7 +860,7 @@ L0:
         MakeValidPath = path
     End Function
 
-    Public Function AttachPaperclip(ByRef olMailItem As Object, Optional ByVal forceRetain As Boolean = False, Optional m_olApp As Microsoft.Office.Interop.Outlook.Application = Nothing) As Boolean
+    Public Function AttachPaperclip(ByRef olMailItem As Object, Optional ByVal forceRetain As Boolean = False, Optional olApp As Microsoft.Office.Interop.Outlook.Application = Nothing) As Boolean
         On Error GoTo L0
         Dim position As Integer
         Dim lastLineNumber As Integer = 300
@@ -892,7 +892,7 @@ L0:
 
             Dim realAttach As New CRealAttachments
             realAttach.Section = "AttachmentSavePro"
-            realAttach.olApp = m_olApp
+            realAttach.olApp = olApp
             Dim attachmentsCount As Integer = realAttach.Count(sa)
 
             lastLineNumber = 316

@@ -1031,7 +1031,7 @@ HandleError:
     ''' Adds the paperclip icon as an attachment and saves the email. forceRetain skips the rule
     ''' check. Returns True when the icon is added or not wanted, and False after an error.
     ''' </summary>
-    Public Function AttachPaperclip(ByRef olMailItem As Object, Optional ByVal forceRetain As Boolean = False, Optional ByVal m_olApp As Outlook.Application = Nothing) As Boolean
+    Public Function AttachPaperclip(ByRef olMailItem As Object, Optional ByVal forceRetain As Boolean = False, Optional ByVal olApp As Outlook.Application = Nothing) As Boolean
 
         ' Attach the paperclip icon when the rule wants it retained
 
