@@ -275,7 +275,7 @@ ErrorHandler:
     YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 0, "AttachmentSavePro.AttachmentSaveExtended.AddAttachmentFromLink")
     Exit Function
   End Function
-  Public Function EraseString(ByRef newBody As String, Optional ByRef format_Renamed As String = "HTML") As String
+  Public Function EraseString(ByRef newBody As String, Optional ByRef bodyFormat As String = "HTML") As String
     ' Final Cleanup
     On Error GoTo ErrorHandler
     ' Retrieve file name
@@ -284,7 +284,7 @@ ErrorHandler:
     Dim FirstPart As String, LastPart As String
     Dim pos As Integer
 
-    If format_Renamed = "HTML" Then
+    If bodyFormat = "HTML" Then
       pos = InStrIgnoreCrLf(1, newBody, "Attachment", "Attachment saved to", CompareMethod.Text)
 
       If pos > 0 Then
@@ -298,7 +298,7 @@ ErrorHandler:
         WriteToLog("EraseString", "LastPart: " & LastPart)
         EraseString = FirstPart & LastPart
       End If
-    ElseIf format_Renamed = "RTF" Then
+    ElseIf bodyFormat = "RTF" Then
       Dim pos1 As Integer 'pos1 is where '">' begins
       Dim pos2 As Integer 'pos2 is where '">\par' ends, not really the 'end' of pos 1, but it is the end of the attachment line
       pos = InStrIgnoreCrLf(1, newBody, "Attachment", "Attachment saved to", CompareMethod.Text)

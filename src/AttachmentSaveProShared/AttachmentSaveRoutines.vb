@@ -109,7 +109,7 @@ Public Module AttachmentSaveRoutines
 
     Public Function CheckForAttachments(ByRef olItem As Object, ByRef saveAllAttachments As Integer, ByRef postProcessing As Integer,
                                             ByRef errorPrompt As Integer, ByRef addURL As Integer, ByRef removeAttachment As Integer,
-                                            ByRef readOnly_Renamed As Integer, ByRef savePath As String,
+                                            ByRef readWrite As Integer, ByRef savePath As String,
                                             Optional ByRef calledFromSend As Boolean = False) As Integer
         Dim retVal As Integer = AttachmentsRemovedCount
         'The assumption is that Outlook behaves like VB6 and that the "On Error GoTo L0" statements are
@@ -205,13 +205,13 @@ Public Module AttachmentSaveRoutines
                             lastLineNumber = 14
                             doSaveProcessing = CheckSave(olItem, savePath, saveBySubject, textSubject, saveByFrom, textFrom, saveByName,
                                                        textName, saveBySize, textSize, saveByDate, textDate, errorPrompt, addURL, removeAttachment,
-                                                       deleteAttachment, readOnly_Renamed, False)
+                                                       deleteAttachment, readWrite, False)
                         End If
                     End If
 
                     If doSaveProcessing Then
                         Dim filterSaidNotRead As Boolean = olItem.unread
-                        Dim boolRetainedAttachment As Boolean = SaveAttachments(olItem, errorPrompt, addURL, removeAttach, deleteAttachment, readOnly_Renamed, savePath)
+                        Dim boolRetainedAttachment As Boolean = SaveAttachments(olItem, errorPrompt, addURL, removeAttach, deleteAttachment, readWrite, savePath)
                         lastLineNumber = 36
                         If postProcessing = m_optPostProcessing_read Then
                             olItem.unread = False               'mark as read
@@ -286,9 +286,9 @@ L0:
             Dim addURL As Integer = 0
             Dim removeAttachment As Integer = 0
             Dim deleteAttachment As Integer = 0
-            Dim readOnly_Renamed As Integer = 0
+            Dim readWrite As Integer = 0
             doSaveProcessing = CheckSave(olItem, savePath, saveBySubject, textSubject, saveByFrom, textFrom, saveByName, textName,
-                                       saveBySize, textSize, saveByDate, textDate, errorPrompt, addURL, removeAttachment, deleteAttachment, readOnly_Renamed, True)
+                                       saveBySize, textSize, saveByDate, textDate, errorPrompt, addURL, removeAttachment, deleteAttachment, readWrite, True)
         End If
 
         If doSaveProcessing Then
@@ -613,7 +613,7 @@ L0:
     Private Function CheckSave(ByRef olItem As Object, ByRef path As String, ByRef saveBySubjectEnabled As Integer, ByRef textSubject As String,
                                ByRef saveByFromEnabled As Integer, ByRef textFrom As String, ByRef saveByNameEnabled As Integer, ByRef textFileName As String,
                                ByRef saveBySizeEnabled As Integer, ByRef textFileSize As Integer, ByRef saveByDateEnabled As Integer, ByRef textDate As String,
-                               ByRef errorPrompt As Integer, ByRef addURL As Integer, ByRef removeAttachment As Integer, ByRef deleteAttachment As Integer, ByRef readOnly_Renamed As Integer,
+                               ByRef errorPrompt As Integer, ByRef addURL As Integer, ByRef removeAttachment As Integer, ByRef deleteAttachment As Integer, ByRef readWrite As Integer,
                                Optional ByRef checkForEmail As Boolean = False) As Boolean
         Dim nextStatementDebug As Integer = 28
 
@@ -758,7 +758,7 @@ L0:
                         If checkForEmail Then
                             doSaveProcessing = True
                         Else
-                            SaveAttachment(olItem, curAttachment, errorPrompt, addURL, removeAttachment, deleteAttachment, readOnly_Renamed, path)
+                            SaveAttachment(olItem, curAttachment, errorPrompt, addURL, removeAttachment, deleteAttachment, readWrite, path)
                             savedAttachment = True
                             doSaveProcessing = False                        'reset it so we can continue in this loop
                         End If
@@ -790,7 +790,7 @@ L0:
                                 doSaveProcessing = True
                             Else
                                 WriteToLog("CheckSave", "Attachment Size passed")
-                                SaveAttachment(olItem, curAttachment, errorPrompt, addURL, removeAttachment, deleteAttachment, readOnly_Renamed, path)
+                                SaveAttachment(olItem, curAttachment, errorPrompt, addURL, removeAttachment, deleteAttachment, readWrite, path)
                                 savedAttachment = True
                                 doSaveProcessing = False                'reset it so we can continue in this loop
                             End If
@@ -935,7 +935,7 @@ L0:
     End Function
 
     Private Function SaveAttachments(ByRef olItem As Object, ByRef errorPrompt As Integer, ByRef addURL As Integer,
-                                     ByRef removeAttachment As Integer, ByRef deleteAttachment As Integer, ByRef readOnly_Renamed As Integer,
+                                     ByRef removeAttachment As Integer, ByRef deleteAttachment As Integer, ByRef readWrite As Integer,
                                      ByRef rawPath As String) As Boolean
         Dim CurrentAttachment_pos As Integer
         Dim statusInteger As Integer
@@ -1016,7 +1016,7 @@ L0:
 
             'don't create an array of eligible attachments due to FirstOrDefault, Where, etc, issues
             nextStatementforDebug = 16
-            statusInteger = SaveAttachment(currentItem, CurrentAttachment, errorPrompt, addURL, removeAttachment, deleteAttachment, readOnly_Renamed,
+            statusInteger = SaveAttachment(currentItem, CurrentAttachment, errorPrompt, addURL, removeAttachment, deleteAttachment, readWrite,
                                             m_sArchDir)
             nextStatementforDebug = 18
             tempPrompt = "Result: " & statusInteger
@@ -1243,7 +1243,7 @@ L0:
     End Function
 
     Private Function SaveAttachment(ByRef olMailItem As Object, ByRef olAttachment As Object, ByRef errorPrompt As Integer,
-                                     ByRef addURL As Integer, ByRef removeAttachment As Integer, ByRef deleteAttachment As Integer, ByRef readOnly_Renamed As Integer,
+                                     ByRef addURL As Integer, ByRef removeAttachment As Integer, ByRef deleteAttachment As Integer, ByRef readWrite As Integer,
                                      ByRef path As String) As Integer
         Dim intSuccess As Integer
         Dim successOrFailure As Boolean
@@ -1415,9 +1415,9 @@ L0:
             nextstatement = 9
             Dim emailReceivedTime As Date = olMailItem.ReceivedTime
             successOrFailure = ManipulateFileTime.ChangeDateTo(localPath, emailReceivedTime)
-            If readOnly_Renamed = m_optReadWrite_noChange Then
+            If readWrite = m_optReadWrite_noChange Then
                 'do nothing
-            ElseIf readOnly_Renamed = m_optReadWrite_readOnly Then
+            ElseIf readWrite = m_optReadWrite_readOnly Then
                 nextstatement = 10
                 intSuccess = GetFileAttributes(localPath)
                 tempString = Right(CStr(intSuccess), 1)
@@ -1431,7 +1431,7 @@ L0:
                 End If
 
                 nextstatement = 14
-            ElseIf readOnly_Renamed = m_optReadWrite_readWrite Then
+            ElseIf readWrite = m_optReadWrite_readWrite Then
                 nextstatement = 16
                 intSuccess = GetFileAttributes(localPath)
                 tempString = Right(CStr(intSuccess), 1)
