@@ -939,25 +939,25 @@ L0:
                                      ByRef rawPath As String) As Boolean
         Dim CurrentAttachment_pos As Integer
         Dim statusInteger As Integer
-        Dim m_sArchDir As String
+        Dim saveFolder As String
         Dim currentItem As Object
         Dim CurrentAttachment As Microsoft.Office.Interop.Outlook.Attachment
         Dim editorFormat As CEditorFormat
-        Dim sx As Object
+        Dim safeItem As Object
         Dim nextStatementforDebug As Integer = 42
 
         'The assumption is that Outlook behaves like VB6 and that the "On Error GoTo L0" statements are
         'for each function.
         On Error GoTo L0
 
-        m_sArchDir = MakeValidPath(rawPath)
+        saveFolder = MakeValidPath(rawPath)
 
         nextStatementforDebug = 43
-        If Not My.Computer.FileSystem.DirectoryExists(m_sArchDir) Then       'Let's create the path if necessary
+        If Not My.Computer.FileSystem.DirectoryExists(saveFolder) Then       'Let's create the path if necessary
             nextStatementforDebug = 44
-            Dim successOrFailure As Boolean = YSUtil_MakeFullPath(m_sArchDir)
+            Dim successOrFailure As Boolean = YSUtil_MakeFullPath(saveFolder)
             If Not successOrFailure Then
-                MsgBox(YSUtil_GetHelpForControl(m_langStrings, 294) & m_sArchDir & vbCrLf & YSUtil_GetHelpForControl(m_langStrings, 295),
+                MsgBox(YSUtil_GetHelpForControl(m_langStrings, 294) & saveFolder & vbCrLf & YSUtil_GetHelpForControl(m_langStrings, 295),
                        MsgBoxStyle.OkOnly, "AttachmentSavePro")
                 Exit Function
             End If
@@ -977,7 +977,7 @@ L0:
         Dim attachmentsCount As Integer = rAttach.Count(olItem)
         tempPrompt = "Attachments Count:" & attachmentsCount
         WriteToLog("SaveAttachments", tempPrompt)
-        tempPrompt = "SavePath:" & m_sArchDir
+        tempPrompt = "SavePath:" & saveFolder
         WriteToLog("SaveAttachments", tempPrompt)
 
         nextStatementforDebug = 8
@@ -987,7 +987,7 @@ L0:
         nextStatementforDebug = 10
         m_multipleAttachmentsPath = ""
         If attachmentsCount > 1 Then                    'Added to accomodate the feature of the delay in opening
-            m_multipleAttachmentsPath = m_sArchDir      'a goto folder for multiple manual attachments
+            m_multipleAttachmentsPath = saveFolder      'a goto folder for multiple manual attachments
         End If
 
         'We need to move back to counting the attachments by position due to the complications of WinMail.
@@ -1017,7 +1017,7 @@ L0:
             'don't create an array of eligible attachments due to FirstOrDefault, Where, etc, issues
             nextStatementforDebug = 16
             statusInteger = SaveAttachment(currentItem, CurrentAttachment, errorPrompt, addURL, removeAttachment, deleteAttachment, readWrite,
-                                            m_sArchDir)
+                                            saveFolder)
             nextStatementforDebug = 18
             tempPrompt = "Result: " & statusInteger
 
@@ -1044,15 +1044,15 @@ L0:
             If m_HTMLBody <> "" Then
 
                 If addURL Then
-                    sx = CreateObject("SSOutlook.SSSafeMailItem")
+                    safeItem = CreateObject("SSOutlook.SSSafeMailItem")
 
-                    sx.item = currentItem
+                    safeItem.item = currentItem
 
-                    sx.HTMLBody = "<Body>" & m_HTMLBody & "</Body>"
+                    safeItem.HTMLBody = "<Body>" & m_HTMLBody & "</Body>"
 
-                    sx.Save
+                    safeItem.Save
 
-                    sx = Nothing
+                    safeItem = Nothing
 
                     m_HTMLBody = ""
                 End If
@@ -1069,16 +1069,16 @@ L0:
 
 L0:
         lastError = Err.Description
-        tempPrompt = "Could not save attachments.  Reason: " & lastError & "; Attempting to save to " & m_sArchDir & " with attachment index = " & CurrentAttachment_pos
+        tempPrompt = "Could not save attachments.  Reason: " & lastError & "; Attempting to save to " & saveFolder & " with attachment index = " & CurrentAttachment_pos
         WriteToLog("SaveAttachments.Handler", tempPrompt)
         If errorPrompt Then
-            tempPrompt = "Could not save attachments.  LastLineNumber: " & nextStatementforDebug & "; Reason: " & lastError & "; Attempting to save to " & m_sArchDir & " with attachment index = " & CurrentAttachment_pos
+            tempPrompt = "Could not save attachments.  LastLineNumber: " & nextStatementforDebug & "; Reason: " & lastError & "; Attempting to save to " & saveFolder & " with attachment index = " & CurrentAttachment_pos
             tempStatus = 0
             YSUtil_MsgBox(tempPrompt, tempStatus, "AttachmentSavePro.SaveAttachments")
         End If
         CurrentAttachment = Nothing
         currentItem = Nothing
-        sx = Nothing
+        safeItem = Nothing
         editorFormat = Nothing
 
         Err.Clear()
@@ -1301,9 +1301,9 @@ L0:
             'only do rename emails if unique button & opt were clicked
             nextstatement = 430
             Dim clicked As Integer = CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_semiButtonClicked, "0"))
-            Dim optw As Integer = CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefOptionalRenameWanted, "0"))
-            WriteToLog("SaveAttachment", "ButtonClicked: " & clicked & "; OptionalRenameWanted: " & optw)
-            If optw <> 0 And clicked <> 0 Then
+            Dim optionalRenameWanted As Integer = CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefOptionalRenameWanted, "0"))
+            WriteToLog("SaveAttachment", "ButtonClicked: " & clicked & "; OptionalRenameWanted: " & optionalRenameWanted)
+            If optionalRenameWanted <> 0 And clicked <> 0 Then
                 nextstatement = 431
                 tempString = AutomaticallyRename(olMailItem, tempString, "")
 
