@@ -146,7 +146,7 @@ L0:
 
         Dim contents As String
         Dim filename As String
-        Dim isr As StreamReader = Nothing
+        Dim reader As StreamReader = Nothing
 
         If backupFullPathName <> "" Then
             filename = backupFullPathName
@@ -156,14 +156,14 @@ L0:
 
         If filename <> "" Then
             If File.Exists(filename) Then
-                isr = New StreamReader(filename)
-                contents = isr.ReadToEnd()
+                reader = New StreamReader(filename)
+                contents = reader.ReadToEnd()
 
                 success = ReadSettingsFromXML(contents)
 
-                isr.Close()
-                isr.Dispose()
-                isr = Nothing
+                reader.Close()
+                reader.Dispose()
+                reader = Nothing
                 ' Set when CheckAndFixFolder corrected a folder's ids. Save is called with no
                 ' path, so the corrected rules go to the configured location even when this load
                 ' read a backup file. A read that failed part way leaves the file as it is.
@@ -182,7 +182,7 @@ L0:
 
 L0:
         CYSUtil.YSUtil_MsgBox(("Error occurred.  Reason: " & Err.Description), , "AttachmentSavePro.CRules.Load")
-        If isr IsNot Nothing Then isr.Close()
+        If reader IsNot Nothing Then reader.Close()
         Return False
 
     End Function
@@ -208,12 +208,12 @@ L0:
                                              default:=defaultFilename)
         End If
 
-        Dim osr As StreamWriter
+        Dim writer As StreamWriter
         ' False overwrites the file rather than appending to it.
-        osr = My.Computer.FileSystem.OpenTextFileWriter(filename, False)
-        osr.Write(profilesAsXML)
-        osr.Flush()
-        osr.Close()
+        writer = My.Computer.FileSystem.OpenTextFileWriter(filename, False)
+        writer.Write(profilesAsXML)
+        writer.Flush()
+        writer.Close()
         success = True
 
         Return success
@@ -419,9 +419,9 @@ L0:
                         ' Folders are checked only while m_CheckFolderList is set; it is cleared
                         ' after a successful read, so later loads take the stored ids as they are.
                         If m_CheckFolderList Then
-                            Dim FitIt As Boolean = False
-                            CheckAndFixFolder(folder, FitIt, rule.Tag)
-                            If FitIt Then
+                            Dim folderFixed As Boolean = False
+                            CheckAndFixFolder(folder, folderFixed, rule.Tag)
+                            If folderFixed Then
                                 m_SaveRules = True
                             End If
                         End If
@@ -606,7 +606,7 @@ L0:
 
     End Function
 
-    Private Function CheckAndFixFolder(ByRef myFolder As COutlookFolder, ByRef FitIt As Boolean, Tag As String) As Boolean
+    Private Function CheckAndFixFolder(ByRef myFolder As COutlookFolder, ByRef folderFixed As Boolean, Tag As String) As Boolean
         On Error GoTo L0
         Dim AppTitle As String = CYSUtil.YSUtil_GetAppTitle
         Dim folderName As String = myFolder.FullPathName
@@ -628,8 +628,8 @@ L0:
                     myFolder.EntryId = test.EntryID
                     myFolder.StoreId = test.StoreID
                     ' Returns False on this branch too, so True means only "found unchanged";
-                    ' callers must read FitIt to learn that a repair was made.
-                    FitIt = True
+                    ' callers must read folderFixed to learn that a repair was made.
+                    folderFixed = True
                 End If
             End If
         Else
