@@ -180,7 +180,7 @@ ErrorHandler:
     On Error GoTo ErrorHandler
 
     Dim oAttachments As Attachments
-    Dim lngCount As Integer
+    Dim slashPos As Integer
     Dim stage As Integer = 2
     Dim result As Boolean = False
     Dim helper As New CLog
@@ -191,7 +191,7 @@ ErrorHandler:
 
     Dim filePath As String = Replace(inFilePath, "%20", " ")
 
-    lngCount = InStrRev(filePath, "\", -1, CompareMethod.Binary)
+    slashPos = InStrRev(filePath, "\", -1, CompareMethod.Binary)
 
     Dim localFile As String
 
@@ -213,7 +213,7 @@ ErrorHandler:
       End If
 
       stage = 10
-      oAttachments.Add(localFile, OlAttachmentType.olByValue, System.Reflection.Missing.Value, Mid(filePath, lngCount + 1))
+      oAttachments.Add(localFile, OlAttachmentType.olByValue, System.Reflection.Missing.Value, Mid(filePath, slashPos + 1))
       helper.SaveMessage("AttachmentSavePro", "TestAttachmentLink", "Found and added " & filePath, False)
       result = True
 
