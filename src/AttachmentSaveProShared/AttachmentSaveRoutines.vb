@@ -721,7 +721,7 @@ L0:
         End If
 
         nextStatementDebug = 70
-        Dim newSaveAttachmentMethod As Boolean
+        Dim passedFilter As Boolean
         Dim savedAttachment As Boolean
         If Not doSaveProcessing Then
             savedAttachment = False
@@ -736,7 +736,7 @@ L0:
 
                 Dim counter As Integer
                 For counter = attachmentCount - 1 To 0 Step -1
-                    newSaveAttachmentMethod = False
+                    passedFilter = False
                     Dim curAttachment As Object = rAttach.OutlookAttachment(counter)
 
                     Dim emailFileName As String = curAttachment.DisplayName
@@ -744,17 +744,17 @@ L0:
                     WriteToLog("CheckSave", "emailFileName (.DisplayName): " & emailFileName)
                     Dim filterResult As Integer = YSUtil_CompareFilter(emailFileName, textFileName)
                     If filterResult Then
-                        newSaveAttachmentMethod = True
+                        passedFilter = True
                     Else
                         emailFileName = curAttachment.FileName
                         emailFileName = LCase(emailFileName)
                         WriteToLog("CheckSave", "emailFileName (.FileName): " & emailFileName)
                         filterResult = YSUtil_CompareFilter(emailFileName, textFileName)
-                        If filterResult Then newSaveAttachmentMethod = True
+                        If filterResult Then passedFilter = True
                     End If
-                    WriteToLog("CheckSave", "Passed Filter: " & newSaveAttachmentMethod)
+                    WriteToLog("CheckSave", "Passed Filter: " & passedFilter)
 
-                    If newSaveAttachmentMethod Then
+                    If passedFilter Then
                         If checkForEmail Then
                             doSaveProcessing = True
                         Else
@@ -1245,7 +1245,7 @@ L0:
     Private Function SaveAttachment(ByRef olMailItem As Object, ByRef olAttachment As Object, ByRef errorPrompt As Integer,
                                      ByRef addURL As Integer, ByRef removeAttachment As Integer, ByRef deleteAttachment As Integer, ByRef readWrite As Integer,
                                      ByRef path As String) As Integer
-        Dim intSuccess As Integer
+        Dim fileAttributes As Integer
         Dim successOrFailure As Boolean
         Dim nextstatement As Integer = 2
         Dim tempString As String
@@ -1419,26 +1419,26 @@ L0:
                 'do nothing
             ElseIf readWrite = m_optReadWrite_readOnly Then
                 nextstatement = 10
-                intSuccess = GetFileAttributes(localPath)
-                tempString = Right(CStr(intSuccess), 1)
+                fileAttributes = GetFileAttributes(localPath)
+                tempString = Right(CStr(fileAttributes), 1)
                 If tempString = "1" Or tempString = "3" Or tempString = "5" Or tempString = "7" Or tempString = "9" Then
                     'file is already read only
                 Else
 
                     nextstatement = 12
                     WriteToLog("SaveAttachment", "Marking attachment read only")
-                    SetFileAttributes(localPath, intSuccess + 1)
+                    SetFileAttributes(localPath, fileAttributes + 1)
                 End If
 
                 nextstatement = 14
             ElseIf readWrite = m_optReadWrite_readWrite Then
                 nextstatement = 16
-                intSuccess = GetFileAttributes(localPath)
-                tempString = Right(CStr(intSuccess), 1)
+                fileAttributes = GetFileAttributes(localPath)
+                tempString = Right(CStr(fileAttributes), 1)
                 If tempString = "0" Or tempString = "2" Or tempString = "4" Or tempString = "6" Or tempString = "8" Then
                 Else
                     nextstatement = 18
-                    SetFileAttributes(localPath, intSuccess - 1)
+                    SetFileAttributes(localPath, fileAttributes - 1)
                 End If
             End If
 
