@@ -399,21 +399,21 @@ L0:
                 ElseIf variableName = "MonitoredFolders" Then
                     Dim monitoredFolders As XmlNode = xmlNodeList.Item(i)
                     Dim monitoredFoldersList As XmlNodeList = monitoredFolders.ChildNodes
-                    Dim attr As XmlNode
+                    Dim folderNode As XmlNode
                     currentLineNumber = 500
                     WriteToLog("ReadSettingsFromXML", monitoredFolders.Name & ": " & CStr(monitoredFoldersList.Count) & " folders")
                     For z As Integer = 0 To monitoredFoldersList.Count - 1
                         Dim folder As New COutlookFolder
 
-                        attr = monitoredFoldersList.Item(z)
+                        folderNode = monitoredFoldersList.Item(z)
 
                         ' Attributes are read by position, not by name: the first must hold the
                         ' entry id and the second the store id. A folder element with fewer than
                         ' two attributes raises an error and ends the whole load.
-                        folder.EntryId = attr.Attributes.Item(0).InnerText
-                        folder.StoreId = attr.Attributes.Item(1).InnerText
+                        folder.EntryId = folderNode.Attributes.Item(0).InnerText
+                        folder.StoreId = folderNode.Attributes.Item(1).InnerText
 
-                        folder.FullPathName = XMLDecode(attr.InnerText)
+                        folder.FullPathName = XMLDecode(folderNode.InnerText)
                         WriteToLog("ReadSettingsFromXML", "Folder " & CStr(z + 1) & ": " & folder.FullPathName)
 
                         ' Folders are checked only while m_CheckFolderList is set; it is cleared
@@ -435,7 +435,7 @@ L0:
                         End If
 
 
-                        attr = Nothing
+                        folderNode = Nothing
                         folder = Nothing
                     Next
                     monitoredFoldersList = Nothing
