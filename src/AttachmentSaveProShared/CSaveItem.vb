@@ -1242,12 +1242,12 @@ HandleError:
 
         linenumber = 4380
 
-        Dim Fsubj As String
-        Dim Fsize As Integer
-        Dim Flength As Integer
+        Dim subject As String
+        Dim keywordsLength As Integer
+        Dim maxLength As Integer
         If Not olMailItem.Subject Is Nothing Then
-            Fsubj = olMailItem.Subject
-            Fsubj = CYSUtil.YSUtil_MakeValidFileName(Fsubj)
+            subject = olMailItem.Subject
+            subject = CYSUtil.YSUtil_MakeValidFileName(subject)
 
             'check length
             linenumber = 4382
@@ -1255,20 +1255,20 @@ HandleError:
             ' than 127 characters, and it is cut to fill the rest. For example, at 40 characters
             ' the subject keeps 87. At 127 or more, or with no subject, the "<subject>" token is
             ' left in place.
-            Fsize = Len(renameStr)
-            Flength = 127
+            keywordsLength = Len(renameStr)
+            maxLength = 127
 
             ' Still room?
-            If Fsize < Flength Then
+            If keywordsLength < maxLength Then
                 linenumber = 4384
                 ' Cut down subject line if necessary
-                Fsubj = Microsoft.VisualBasic.Left(Fsubj, Flength - Fsize)
+                subject = Microsoft.VisualBasic.Left(subject, maxLength - keywordsLength)
                 linenumber = 4386
                 ' Replace <subject> with actual filename in target name
                 renameStr = Replace(
                     renameStr,
                     "<subject>",
-                    Fsubj,
+                    subject,
                     1, -1,
                     CompareMethod.Text
                     )
