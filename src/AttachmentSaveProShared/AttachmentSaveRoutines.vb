@@ -1541,8 +1541,8 @@ L0:
 
                     WriteToLog("ExecuteProgramOnEmail", "DOS Command Selected")
                     Dim fileName As String = System.IO.Path.GetFileName(pathName)
-                    Dim destFolderPath As String = CStr(GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefDOSDestinationPath, ""))
-                    Dim dosCommandName As String = CStr(GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefDOSCommand, ""))
+                    Dim destFolderPath As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefDOSDestinationPath, "")
+                    Dim dosCommandName As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefDOSCommand, "")
                     lastLineNumber = 10
                     If dosCommandName <> String.Empty AndAlso destFolderPath <> String.Empty Then
                         If System.IO.Directory.Exists(destFolderPath) Then
@@ -1557,7 +1557,7 @@ L0:
                     End If
                 Else
                     lastLineNumber = 14
-                    Dim commandLineEntry As String = CStr(GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefExecuteCommandLine, ""))
+                    Dim commandLineEntry As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefExecuteCommandLine, "")
 
                     lastLineNumber = 16
                     If Not commandLineEntry = "" Then       'Do nothing if no commands are present.
@@ -1611,8 +1611,8 @@ L0:
 
                     'Select Command
                     lastLineNumber = 8
-                    Dim destFolderPath As String = CStr(GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefDOSDestinationPath, ""))
-                    Dim dosCommandName As String = CStr(GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefDOSCommand, ""))
+                    Dim destFolderPath As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefDOSDestinationPath, "")
+                    Dim dosCommandName As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefDOSCommand, "")
 
 
                     lastLineNumber = 10
@@ -1628,7 +1628,7 @@ L0:
                     End If
                 Else
                     lastLineNumber = 12
-                    Dim commandLineEntry As String = CStr(GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefExecuteCommandLine, ""))
+                    Dim commandLineEntry As String = GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefExecuteCommandLine, "")
 
                     lastLineNumber = 14
                     If Not commandLineEntry = "" Then
