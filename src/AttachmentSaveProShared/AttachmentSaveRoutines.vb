@@ -294,26 +294,26 @@ L0:
         If doSaveProcessing Then
             doSaveProcessing = False
             'Save as the First File type.  One of the options will always be true.
-            Dim saveEmailsAs1 As Integer = GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefSaveEmailsAs1, CStr(0))
+            Dim saveEmailsAs1 As Integer = GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefSaveEmailsAs1, CStr(m_formatIndexMSG))
             Dim extension As String = ""
             Dim oFormat As Microsoft.Office.Interop.Outlook.OlSaveAsType
-            If saveEmailsAs1 = 0 Then
+            If saveEmailsAs1 = m_formatIndexMSG Then
                 doSaveProcessing = True
                 oFormat = Microsoft.Office.Interop.Outlook.OlSaveAsType.olMSG
                 extension = ".msg"
-            ElseIf saveEmailsAs1 = 1 Then
+            ElseIf saveEmailsAs1 = m_formatIndexHTML Then
                 doSaveProcessing = True
                 oFormat = Microsoft.Office.Interop.Outlook.OlSaveAsType.olHTML
                 extension = ".html"
-            ElseIf saveEmailsAs1 = 2 Then
+            ElseIf saveEmailsAs1 = m_formatIndexTEXT Then
                 doSaveProcessing = True
                 oFormat = Microsoft.Office.Interop.Outlook.OlSaveAsType.olTXT
                 extension = ".txt"
-            ElseIf saveEmailsAs1 = 3 Then
+            ElseIf saveEmailsAs1 = m_formatIndexRTF822 Then
                 doSaveProcessing = True
                 oFormat = CType(1024, Microsoft.Office.Interop.Outlook.OlSaveAsType)
                 extension = ".eml"
-            ElseIf saveEmailsAs1 = 4 Then
+            ElseIf saveEmailsAs1 = m_formatIndexTNEF Then
                 doSaveProcessing = True
                 oFormat = CType(1025, Microsoft.Office.Interop.Outlook.OlSaveAsType)
                 extension = ".tnef"
@@ -355,23 +355,23 @@ L0:
             'Save as the Second File type if wanted
             doSaveProcessing = False
             Dim saveEmailsAs2 As Integer = GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", m_prefSaveEmailsAs2, CStr(m_formatIndexNone))
-            If saveEmailsAs2 = 0 Then
+            If saveEmailsAs2 = m_formatIndexMSG Then
                 doSaveProcessing = True
                 oFormat = Microsoft.Office.Interop.Outlook.OlSaveAsType.olMSG
                 extension = ".msg"
-            ElseIf saveEmailsAs2 = 1 Then
+            ElseIf saveEmailsAs2 = m_formatIndexHTML Then
                 doSaveProcessing = True
                 oFormat = Microsoft.Office.Interop.Outlook.OlSaveAsType.olHTML
                 extension = ".html"
-            ElseIf saveEmailsAs2 = 2 Then
+            ElseIf saveEmailsAs2 = m_formatIndexTEXT Then
                 doSaveProcessing = True
                 oFormat = Microsoft.Office.Interop.Outlook.OlSaveAsType.olTXT
                 extension = ".txt"
-            ElseIf saveEmailsAs2 = 3 Then
+            ElseIf saveEmailsAs2 = m_formatIndexRTF822 Then
                 doSaveProcessing = True
                 oFormat = CType(1024, Microsoft.Office.Interop.Outlook.OlSaveAsType)
                 extension = ".eml"
-            ElseIf saveEmailsAs2 = 4 Then
+            ElseIf saveEmailsAs2 = m_formatIndexTNEF Then
                 doSaveProcessing = True
                 oFormat = CType(1025, Microsoft.Office.Interop.Outlook.OlSaveAsType)
                 extension = ".tnef"

@@ -277,16 +277,16 @@ HandleError:
         FullPathFilename = ""
         ' This registry value selects a second copy: 0 writes .msg, 1 writes .html, 2 writes .txt.
         ' The default 5, or any other value, writes no second copy.
-        Dim choice As Integer = GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", "SaveEmailsAs2", 5)
-        If choice = 0 Then
+        Dim choice As Integer = GetSetting(CYSUtil.YSUtil_GetAppTitle(), "AttachmentSavePro", "SaveEmailsAs2", AttachmentSaveRoutines.m_formatIndexNone)
+        If choice = AttachmentSaveRoutines.m_formatIndexMSG Then
             saveItemTwice = True
             fmat = Outlook.OlSaveAsType.olMSG
             emailExtension = ".msg"
-        ElseIf choice = 1 Then
+        ElseIf choice = AttachmentSaveRoutines.m_formatIndexHTML Then
             saveItemTwice = True
             fmat = Outlook.OlSaveAsType.olHTML
             emailExtension = ".html"
-        ElseIf choice = 2 Then
+        ElseIf choice = AttachmentSaveRoutines.m_formatIndexTEXT Then
             saveItemTwice = True
             fmat = Outlook.OlSaveAsType.olTXT
             emailExtension = ".txt"
