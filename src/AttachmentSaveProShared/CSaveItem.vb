@@ -128,7 +128,7 @@ HandleError:
         '  if user requested to rename it using a keyword.
         Dim FullPathFilename As String = ""
         Dim emailExtension As String = ""
-        Dim tempPostPathFixer As String = ""
+        Dim outlookFolderPath As String = ""
         Dim emailPath As String = ""
 
         Dim retBool As Boolean
@@ -152,22 +152,22 @@ HandleError:
             If Not olMailItem.Parent Is Nothing Then
                 If CYSUtil.OutlookTypeName(olMailItem.Parent) <> "MailItem" Then
                     olParent = olMailItem.Parent
-                    tempPostPathFixer = olParent.FolderPath()
+                    outlookFolderPath = olParent.FolderPath()
 
                     ' FolderPath starts with "\\" and the mailbox name, e.g.
                     ' "\\Mailbox\Inbox\Reports". Searching from index 3 finds the separator after
                     ' the name, leaving "\Inbox\Reports".
-                    If Not m_rule.SaveOptionsIncludeMailboxNameWanted AndAlso tempPostPathFixer.StartsWith("\\") Then
-                        Dim ix As Integer = tempPostPathFixer.IndexOf("\"c, 3)
+                    If Not m_rule.SaveOptionsIncludeMailboxNameWanted AndAlso outlookFolderPath.StartsWith("\\") Then
+                        Dim ix As Integer = outlookFolderPath.IndexOf("\"c, 3)
                         If ix <> -1 Then
-                            tempPostPathFixer = tempPostPathFixer.Substring(ix)
+                            outlookFolderPath = outlookFolderPath.Substring(ix)
                         End If
                     End If
                 End If
 
-                tempPostPathFixer = GlobalShared.MakeValidPath(tempPostPathFixer, "-")
+                outlookFolderPath = GlobalShared.MakeValidPath(outlookFolderPath, "-")
 
-                emailPath &= tempPostPathFixer
+                emailPath &= outlookFolderPath
 
                 returnPath = False
                 ' Collapsing doubled separators would turn a UNC root "\\server\share" into
@@ -388,7 +388,7 @@ HandleError:
 
         Dim FullPathFilename As String = ""
         Dim baseWindowsFolder As String = ""
-        Dim tempPostPathFixer As String = ""
+        Dim attachmentPath As String = ""
         Dim returnPath As Boolean
         Dim attachmentList As CRealAttachments
         Dim olAtt As Outlook.Attachment
@@ -414,7 +414,7 @@ HandleError:
         ' Store filenames here
         m_newFileNames = New Collection(Of String)
 
-        tempPostPathFixer = FullPathFilename
+        attachmentPath = FullPathFilename
 
         ' Mimic using Outlook Folder Name
         If m_rule.SaveOptionsMimicWanted Then
@@ -438,17 +438,17 @@ HandleError:
                 End If
                 curLineNumber = 12
                 baseWindowsFolder = GlobalShared.MakeValidPath(baseWindowsFolder, "-")
-                tempPostPathFixer &= baseWindowsFolder
+                attachmentPath &= baseWindowsFolder
 
                 returnPath = False
-                If tempPostPathFixer.StartsWith("\\") Then
+                If attachmentPath.StartsWith("\\") Then
                     returnPath = True
                 End If
 
-                tempPostPathFixer = tempPostPathFixer.Replace("\\", "\")
+                attachmentPath = attachmentPath.Replace("\\", "\")
 
                 If returnPath Then
-                    tempPostPathFixer = "\" & tempPostPathFixer
+                    attachmentPath = "\" & attachmentPath
                 End If
 
             End If
@@ -456,8 +456,8 @@ HandleError:
 
         ' Created subfolder if it does not exist.
         curLineNumber = 14
-        tempPostPathFixer = CYSUtil.YSUtil_FixPath(tempPostPathFixer)
-        My.Computer.FileSystem.CreateDirectory(tempPostPathFixer)
+        attachmentPath = CYSUtil.YSUtil_FixPath(attachmentPath)
+        My.Computer.FileSystem.CreateDirectory(attachmentPath)
 
         'collect the attachments here.
         attachmentList = New CRealAttachments()
@@ -466,7 +466,7 @@ HandleError:
         attachmentList.olApp = m_olApp
         'attachcount & make sure exist
         attCount = attachmentList.Count(olMailItem)
-        FullPathFilename = tempPostPathFixer
+        FullPathFilename = attachmentPath
         curLineNumber = 16
 
         ' Rule values are read once. addURL and retainP are then changed inside the loop and carry
@@ -485,7 +485,7 @@ HandleError:
                 proceedFilter = True
                 curLineNumber = 18
                 ' Each attachment starts again from the base folder.
-                FullPathFilename = tempPostPathFixer
+                FullPathFilename = attachmentPath
                 ' Get filename of attachment.
                 olAtt = attachmentList.OutlookAttachment(curAttachIndex)
                 If olAtt.Type = Outlook.OlAttachmentType.olOLE Then
@@ -644,15 +644,15 @@ HandleError:
                             curLineNumber = 34
                             ' With a 60-character folder and ".pdf", a name of 184 or more
                             ' characters is cut to 184.
-                            pathLength = Len(tempPostPathFixer) + Len(AttachmentNameWithoutExtension)
+                            pathLength = Len(attachmentPath) + Len(AttachmentNameWithoutExtension)
                             If Not pathLength < REMAINING_PATH_POSITIONS - Len(AttachmentExtension) Then
                                 ' Too many characters in folder name
-                                pathLength = REMAINING_PATH_POSITIONS - Len(tempPostPathFixer) - Len(AttachmentExtension)
+                                pathLength = REMAINING_PATH_POSITIONS - Len(attachmentPath) - Len(AttachmentExtension)
                                 AttachmentNameWithoutExtension = Microsoft.VisualBasic.Left(AttachmentNameWithoutExtension, pathLength)
                             End If
 
 
-                            FullPathFilename = tempPostPathFixer & AttachmentNameWithoutExtension & AttachmentExtension
+                            FullPathFilename = attachmentPath & AttachmentNameWithoutExtension & AttachmentExtension
 
                             curLineNumber = 36
                             If m_rule.SaveOptionsRenameOverwriteWanted Then
